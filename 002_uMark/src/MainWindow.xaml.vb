@@ -1,0 +1,220 @@
+Imports System.ComponentModel
+Imports System.IO
+Imports System.Threading
+Imports System.Windows
+Imports System.Windows.Controls
+
+<Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
+Partial Public Class MainWindow
+    Inherits Window
+
+    'Mouse Events
+    Dim DragInProgress As Boolean
+    Dim DoubleClickinProgress As Boolean
+    Dim DragLabel As Label
+    Dim OriginalLabelMousePos As System.Windows.Point
+
+    Dim WMarkCount, ShapeCount As Integer
+    Public ImageActualWidth As Integer
+    Public ImageActualHeight As Integer
+    Public CurrentImage As Integer
+
+    Dim FitScreenMode As Boolean
+    ''' <summary>
+    ''' The list is created with the window and starts empty.
+    ''' </summary>
+    Public LoadedSettings As New List(Of String)
+
+    Dim MoveFlag As Boolean
+    Dim PhotoEffect As New PhotoEffects()
+    Dim CopyrightData As CopyRight = Nothing
+    Dim WaterMarkInProgress As Boolean 'Identifies whether WaterMarking Process is in Progress
+    Private OutputFormat As New OutputOptions 'Instance that contains Output Format
+    Private FailedImages As Integer
+    Private SuccessiveFailed As Integer
+
+    'Settings
+    Private PreviousWatermark As Watermark
+    Private SaveError As String
+
+    'Image Player Task
+    Private PlayPauseMode As String = "P"
+    ''' <summary>
+    ''' It is typed As Object, so comparisons with it use late binding on the boxed Boolean.
+    ''' </summary>
+    Private LoadingComplete As Object = False
+    Private SaveLastWatermark As Boolean = False
+    'Default Preview Canvas Width & Height when the Program Loads
+
+    Dim originalWidth As Double
+    Dim originalHeight As Double
+    Dim LabelHeight As Double = 0
+    Dim LabelWidth As Double = 0
+    Dim OutputImages As String = ""
+    Dim Rotation As Integer
+
+    'List of Input Images which are to processed and saved
+    Public InputImageList As New List(Of InputImage)
+
+    Dim doc As PdfSharp.Pdf.PdfDocument
+    Dim PDFFileStream As System.IO.FileStream
+    Dim FilterListItem As ListViewItem
+    ''' <summary>
+    ''' Its Handles clauses take effect only once an instance is assigned to this field, which
+    ''' this constructor never does.
+    ''' </summary>
+    Friend WithEvents BGWorker_SaveImages As BackgroundWorker
+    ''' <summary>
+    ''' It starts non-signaled, so any thread waiting on it blocks until Set is called. As a
+    ''' ManualResetEvent, it stays signaled for every waiter until Reset is called.
+    ''' </summary>
+    Public resetevent As New ManualResetEvent(False) '' for resume and pause purpose
+    ''' <summary>
+    ''' This nullable Boolean can hold True, False or Nothing, and it starts as True.
+    ''' </summary>
+    Dim ResetWorker As Boolean? = True
+    Dim _Process_Started As Boolean = False
+    Dim Blank_Image As System.Drawing.Image
+    Dim _RecordCount As Integer = 0
+
+    Friend WithEvents RootGrid As Grid
+    Friend WithEvents Menu1 As Menu
+    Friend WithEvents MenuItem1 As MenuItem
+    Friend WithEvents MenuItem3 As MenuItem
+    Friend WithEvents MenuItem9 As MenuItem
+    Friend WithEvents mnuStartWatermarking As MenuItem
+    Friend WithEvents MenuItem2 As MenuItem
+    Friend WithEvents MenuItem5 As MenuItem
+    Friend WithEvents mniAddTextWaterMark2 As MenuItem
+    Friend WithEvents mniAddImageWaterMark2 As MenuItem
+    Friend WithEvents mniAddShape As MenuItem
+    Friend WithEvents mniAddQRCode As MenuItem
+    Friend WithEvents mniAddBorder2 As MenuItem
+    Friend WithEvents mniAddFilter As MenuItem
+    Friend WithEvents mniAddCopyRight2 As MenuItem
+    Friend WithEvents mniAddSaveWateMarks As MenuItem
+    Friend WithEvents MenuItem6 As MenuItem
+    Friend WithEvents MenuItem4 As MenuItem
+    Friend WithEvents MenuItem8 As MenuItem
+    Friend WithEvents mniAddBorder As MenuItem
+    Friend WithEvents mniAddFilter2 As MenuItem
+    Friend WithEvents mniAddCopyRight As MenuItem
+    Friend WithEvents mniAddSavedWatermark As MenuItem
+    Friend WithEvents lblAddWatermark As Label
+    Friend WithEvents btnMoveUp As Button
+    Friend WithEvents Image1 As Image
+    Friend WithEvents btnMoveDown As Button
+    Friend WithEvents btnDelete As Button
+    Friend WithEvents mnuRemoveWatermark As ContextMenu
+    Friend WithEvents mniRemoveSelectedWaterMark As MenuItem
+    Friend WithEvents mniRemoveAllWatermarks As MenuItem
+    Friend WithEvents btnSaveWatermark As Button
+    Friend WithEvents btnTmp As Button
+    Friend WithEvents Button3 As Button
+    Friend WithEvents lblStart As Label
+    Friend WithEvents btnFullSize As Button
+    Friend WithEvents lblActualSize As Label
+    Friend WithEvents btnFitScreen As Button
+    Friend WithEvents lblFitScreen As Label
+    Friend WithEvents btnZoomIn As Button
+    Friend WithEvents lblZoomIn As Label
+    Friend WithEvents btnZoomOut As Button
+    Friend WithEvents lblZoomOut As Label
+    Friend WithEvents btnFullScreen As Button
+    Friend WithEvents lblFullScreen As Label
+    Friend WithEvents spProgress As StackPanel
+    Friend WithEvents btnPause As Button
+    Friend WithEvents imgPause As Image
+    Friend WithEvents lblPause As Label
+    Friend WithEvents btnCancel As Button
+    Friend WithEvents lblCancel As Label
+    Friend WithEvents progressSave As ProgressBar
+    Friend WithEvents txtProgress As TextBlock
+    Friend WithEvents txtProgressDescr As TextBlock
+    Friend WithEvents Image4 As Image
+    Friend WithEvents Image6 As Image
+    Friend WithEvents Image5 As Image
+    Friend WithEvents lblVersionStatus As Label
+    Friend WithEvents ScrollViewer1 As ScrollViewer
+    Friend WithEvents Viewbox1 As Viewbox
+    Friend WithEvents CanvasOuter As Grid
+    Friend WithEvents CanvasBorder As Border
+    Friend WithEvents CanvasPreview As Grid
+    Friend WithEvents ImageBorder As Border
+    Friend WithEvents imgPreview As Image
+    Friend WithEvents mniActualSize As MenuItem
+    Friend WithEvents mniFitScreen As MenuItem
+    Friend WithEvents mniZoomIn As MenuItem
+    Friend WithEvents mniZoomout As MenuItem
+    Friend WithEvents mniFullScreen As MenuItem
+
+    ''' <summary>
+    ''' InitializeComponent loads the XAML and assigns the WithEvents control fields. The fields
+    ''' are Nothing until it runs, and their Handles clauses attach only at that point.
+    ''' </summary>
+    Public Sub New()
+        InitializeComponent()
+    End Sub
+
+    ''' <summary>
+    ''' The setter discards any assigned value, so the path always comes from AppDataDir.
+    ''' </summary>
+    Public Property SettingsDir As String
+        Get
+            ' Going through AppDataDir means a read of this property creates both the parent
+            ' folder and Settings if they are missing.
+            Dim DIR As String = AppDataDir & "\Settings\"
+            If Not Directory.Exists(DIR) Then
+                Directory.CreateDirectory(DIR)
+            End If
+
+            Return DIR
+        End Get
+        Set(value As String)
+
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' The setter discards any assigned value, so the path is always rebuilt from the
+    ''' environment.
+    ''' </summary>
+    Public Property AppDataDir As String
+        Get
+            ' This is the per-user roaming application data folder. The trailing backslash
+            ' lets callers append a file name directly.
+            Dim DIR As String = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\uMark\"
+            ' Each read recreates the folder if it was deleted while the app was running, so
+            ' callers never have to check that it exists.
+            If Not Directory.Exists(DIR) Then
+                Directory.CreateDirectory(DIR)
+            End If
+            Return DIR
+        End Get
+        Set(value As String)
+
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Ends the whole application, not only this window, after the temp files are removed.
+    ''' Shutdown ends the process even when other windows are still open, so the cleanup has to
+    ''' come first.
+    ''' </summary>
+    Private Sub MainWindow_Closed(sender As Object, e As EventArgs) Handles Me.Closed
+        Dim IMG_FROM_DIR As String = Environment.GetEnvironmentVariable("temp") & "\uMark\"
+
+        If Directory.Exists(IMG_FROM_DIR) Then
+
+            Dim DirInfo As DirectoryInfo = New DirectoryInfo(IMG_FROM_DIR)
+            Dim Files() As FileInfo = DirInfo.GetFiles()
+
+            For Each _F As FileInfo In Files
+                _F.Delete()
+            Next
+        End If
+
+        Application.Current.Shutdown()
+    End Sub
+
+End Class
