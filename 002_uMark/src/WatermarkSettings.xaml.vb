@@ -393,7 +393,7 @@ Partial Public Class WatermarkSettingsWindow
         ReflectWaterMark()
     End Sub
 
-    Private Sub chkUnderline_ContextMenuOpening(sender As Object, e As ContextMenuEventArgs)
+    Private Sub chkUnderline_Unchecked(sender As Object, e As RoutedEventArgs)
         _WMark.FontUnderline = btnUnderline.IsChecked
         ReflectWaterMark()
     End Sub

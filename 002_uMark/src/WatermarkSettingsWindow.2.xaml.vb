@@ -422,6 +422,8 @@ Partial Public Class WatermarkSettingsWindow
             ' starts with one selected.
             rbPresetPositionTL.IsChecked = True
         Else
+            ' rbPresetPosition_Checked restores PrevPosition, so it is this watermark's position.
+            PrevPosition = _WMark.Position
             rbPresetPosition.IsChecked = True
             Select Case _WMark.Position
                 Case WatermarkPosition.TopLeft

@@ -1,7 +1,6 @@
 Imports System.Drawing.Drawing2D
 Imports Gma.QrCodeNet.Encoding
 Imports Gma.QrCodeNet.Encoding.Windows.Render
-Imports PDFSharp = PdfSharp
 Imports PdfSharp.Pdf
 Imports PdfSharp.Drawing
 
