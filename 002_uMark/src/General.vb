@@ -14,9 +14,10 @@ Module General
 
     Public SettingsWindowLeft, SettingsWindowTop As Integer
     ''' <summary>
-    ''' Built once and reused by every DoEvents call.
+    ''' Built by the first DoEvents call and reused by every later one. Typed as Delegate so that no
+    ''' WPF type sits in a field of this module.
     ''' </summary>
-    Private exitFrameCallback As New DispatcherOperationCallback(AddressOf ExitFrame)
+    Private exitFrameCallback As [Delegate]
     Public PreviewImage As String
     Public Lang As String
     Public ExifTags As Dictionary(Of Integer, String)
@@ -30,6 +31,7 @@ Module General
     ''' </summary>
     Public Sub DoEvents()
         Dim frame As New DispatcherFrame()
+        If exitFrameCallback Is Nothing Then exitFrameCallback = New DispatcherOperationCallback(AddressOf ExitFrame)
         ' The callback is queued at Background priority, so it runs only after all higher-priority
         ' work already waiting on the dispatcher. That lets PushFrame pump input and rendering
         ' before the frame ends.
@@ -1230,5 +1232,44 @@ Module General
 
         End Try
     End Sub
+
+    ''' <summary>
+    ''' How FormatTagRational writes rationals: FRACTION as reduced fractions, NO_OP as decimals.
+    ''' </summary>
+    Enum FormatInstr
+        FRACTION
+        NO_OP
+    End Enum
+
+    ''' <summary>
+    ''' Turns the date part of a macro, such as "DD.MM.YYYY" in &lt;&lt;CREATEDATE[DD.MM.YYYY]&gt;&gt;,
+    ''' into a .NET date format ("dd\.MM\.yyyy"). Tokens, case-sensitive: YYYY YY (year), MMMM MMM MM M
+    ''' (month name, short name, two digits, digits), DDDD DDD DD D (weekday name, short name, day in
+    ''' two digits, digits), hh mm ss (24-hour time). Every other character stays literal text. A
+    ''' macro without any token gives "".
+    ''' </summary>
+    Public Function GetDateFormatFromMacro(ByVal Macro As String) As String
+        Dim Tokens() As String = {"YYYY", "YY", "MMMM", "MMM", "MM", "M", "DDDD", "DDD", "DD", "D", "hh", "mm", "ss"}
+        Dim Formats() As String = {"yyyy", "yy", "MMMM", "MMM", "MM", "M", "dddd", "ddd", "dd", "d", "HH", "mm", "ss"}
+        Dim DateFormat As New StringBuilder
+        Dim TokenCount As Integer = 0
+        Dim i As Integer = 0
+        While i < Macro.Length
+            Dim Rest As String = Macro.Substring(i)
+            Dim t As Integer = Array.FindIndex(Tokens, Function(tk) Rest.StartsWith(tk, StringComparison.Ordinal))
+            If t >= 0 Then
+                DateFormat.Append(Formats(t))
+                TokenCount += 1
+                i += Tokens(t).Length
+            Else
+                DateFormat.Append("\").Append(Macro(i))
+                i += 1
+            End If
+        End While
+        If TokenCount = 0 Then Return ""
+        ' A one-letter format such as "d" would be read as a standard format; "%" makes it custom.
+        If DateFormat.Length = 1 Then DateFormat.Insert(0, "%")
+        Return DateFormat.ToString
+    End Function
 
 End Module

@@ -14,7 +14,7 @@ Public Class LoadSettings
     ''' The trailing backslash is needed because file paths are built by plain concatenation when
     ''' deleting.
     ''' </summary>
-    Private SettingsDir As String = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) + "\uMark\Settings\"
+    Private SettingsDir As String = Main.SettingsDir
 
     Private Sub Window_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
 

@@ -383,7 +383,7 @@ Partial Public Class MainWindow
                                     ' Uses the OutputDirectory computed in Button3_Click. If no
                                     ' entry matches, ImageData is Nothing and the exception below
                                     ' marks the item as failed.
-                                    Dim ImageData As InputImage = InputImageList.Find(Function(g) g.ImageLocation = ImageFilename)
+                                    Dim ImageData As InputImage = InputImageList.Find(Function(g) g.ImageDirectory = System.IO.Path.GetDirectoryName(ImageFilename))
                                     If Not System.IO.Directory.Exists(ImageData.OutputDirectory) Then System.IO.Directory.CreateDirectory(ImageData.OutputDirectory)
 
                                     TargetFile = ImageData.OutputDirectory & "\" & NEWImageFilename & imgOutputExtension

@@ -157,18 +157,13 @@ Partial Public Class MainWindow
     End Sub
 
     ''' <summary>
-    ''' The setter discards any assigned value, so the path always comes from AppDataDir.
+    ''' The setter discards any assigned value, so the path always comes from Main.SettingsDir.
     ''' </summary>
     Public Property SettingsDir As String
         Get
-            ' Going through AppDataDir means a read of this property creates both the parent
-            ' folder and Settings if they are missing.
-            Dim DIR As String = AppDataDir & "\Settings\"
-            If Not Directory.Exists(DIR) Then
-                Directory.CreateDirectory(DIR)
-            End If
-
-            Return DIR
+            ' A read of this property creates both the parent folder and Settings if they are
+            ' missing.
+            Return Main.SettingsDir
         End Get
         Set(value As String)
 
@@ -176,20 +171,14 @@ Partial Public Class MainWindow
     End Property
 
     ''' <summary>
-    ''' The setter discards any assigned value, so the path is always rebuilt from the
-    ''' environment.
+    ''' The setter discards any assigned value, so the path always comes from Main.AppdataFolder.
     ''' </summary>
     Public Property AppDataDir As String
         Get
-            ' This is the per-user roaming application data folder. The trailing backslash
-            ' lets callers append a file name directly.
-            Dim DIR As String = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\uMark\"
-            ' Each read recreates the folder if it was deleted while the app was running, so
-            ' callers never have to check that it exists.
-            If Not Directory.Exists(DIR) Then
-                Directory.CreateDirectory(DIR)
-            End If
-            Return DIR
+            ' This is the per-user roaming application data folder. The trailing separator
+            ' lets callers append a file name directly, and each read recreates the folder if it
+            ' was deleted while the app was running.
+            Return Main.AppdataFolder
         End Get
         Set(value As String)
 
