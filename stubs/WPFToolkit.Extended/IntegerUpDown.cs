@@ -35,10 +35,17 @@ namespace Microsoft.Windows.Controls
 
         private bool syncing;
 
+        private static readonly ControlTemplate DefaultTemplate = BuildTemplate();
+
         static IntegerUpDown()
         {
-            TemplateProperty.OverrideMetadata(typeof(IntegerUpDown), new FrameworkPropertyMetadata(BuildTemplate()));
             FocusableProperty.OverrideMetadata(typeof(IntegerUpDown), new FrameworkPropertyMetadata(false));
+        }
+
+        public IntegerUpDown()
+        {
+            // Set locally so that no theme style for Control replaces it.
+            Template = DefaultTemplate;
         }
 
         public int? Value
