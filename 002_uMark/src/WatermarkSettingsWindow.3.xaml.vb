@@ -7,15 +7,16 @@ Partial Public Class WatermarkSettingsWindow
     Inherits System.Windows.Window
 
     ''' <summary>
-    ''' A watermark without a LabelName is not in the main window yet and is added there; otherwise
-    ''' the one already there is redrawn. Owner must be the MainWindow, or the cast throws.
+    ''' A watermark without a LabelName is not in the main window yet and is added there once it has
+    ''' a text or an image to show (the main window's list reads the text); otherwise the one already
+    ''' there is redrawn. Owner must be the MainWindow, or the cast throws.
     ''' </summary>
     Private Sub ReflectWaterMark()
         If IsLoaded AndAlso Not Owner Is Nothing Then
             Dim tempOwner As MainWindow = CType(Owner, MainWindow)
             If Not _WMark.LabelName Is Nothing Then
                 tempOwner.RefreshWaterMark(_WMark)
-            Else
+            ElseIf Not String.IsNullOrEmpty(_WMark.Text) Or Not String.IsNullOrEmpty(_WMark.ImagePath) Then
                 tempOwner.AddWaterMarkItem(_WMark, True)
             End If
         End If
