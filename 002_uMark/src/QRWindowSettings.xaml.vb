@@ -57,6 +57,8 @@ Public Class QRWindowSettings
             txtTop.Text = _QRMark.CustomPositionTop
             rbPresetPositionTL.IsChecked = True
         Else
+            ' rbPresetPosition_Checked restores PrevPosition, so it is this watermark's position.
+            PrevPosition = _QRMark.Position
             rbPresetPosition.IsChecked = True
             Select Case _QRMark.Position
                 Case WatermarkPosition.TopLeft : rbPresetPositionTL.IsChecked = True
@@ -238,7 +240,7 @@ Public Class QRWindowSettings
             Dim rb As RadioButton = sender
             ' All nine radios share this handler, and only the one that became checked writes the
             ' position.
-            If rb.IsChecked = True Then
+            If rb.IsChecked = True And rbPresetPosition.IsChecked Then
                 ' Tag holds a WatermarkPosition set through x:Static in the XAML. The Integer is
                 ' converted back to the enum on assignment.
                 _QRMark.Position = Convert.ToInt32(rb.Tag)

@@ -389,6 +389,8 @@ Partial Public Class ShapeSettings
                 txtTop.Text = _Shape.CustomPositionTop
                 rbPresetPositionTL.IsChecked = True
             Else
+                ' rbPresetPosition_Checked restores PrevPosition, so it is this shape's position.
+                PrevPosition = _Shape.Position
                 rbPresetPosition.IsChecked = True
                 Select Case _Shape.Position
                     Case WatermarkPosition.TopLeft
@@ -490,7 +492,7 @@ Partial Public Class ShapeSettings
     Private Sub rbPresetPositionBR_Checked(sender As Object, e As RoutedEventArgs) Handles rbPresetPositionBC.Checked, rbPresetPositionBL.Checked, rbPresetPositionBR.Checked, rbPresetPositionML.Checked, rbPresetPositionMC.Checked, rbPresetPositionMR.Checked, rbPresetPositionTC.Checked, rbPresetPositionTL.Checked, rbPresetPositionTR.Checked
         If Me.IsLoaded Then
             Dim rbSender As RadioButton = CType(sender, RadioButton)
-            If rbSender.IsChecked Then
+            If rbSender.IsChecked And rbPresetPosition.IsChecked Then
                 _Shape.Position = CType(Convert.ToInt32(rbSender.Tag), WatermarkPosition)
                 ' Remembered so that leaving custom mode returns to this preset.
                 PrevPosition = CType(Convert.ToInt32(rbSender.Tag), WatermarkPosition)
