@@ -2,7 +2,7 @@ Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Media.Animation
 Imports System.Text
-Imports Landaren.SharpZipLib.Zip
+Imports ICSharpCode.SharpZipLib.Zip
 Imports System.IO
 Imports System.Net
 Imports System.Xml
