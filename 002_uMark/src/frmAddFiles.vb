@@ -69,7 +69,7 @@ wParam As IntPtr, ByVal lParam As Object) As IntPtr
     End Sub
 
     Private Sub btnRemove_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnRemove.Click
-        For Each x As ListViewItem In lvImages.Items
+        For Each x As System.Windows.Forms.ListViewItem In lvImages.Items
             If x.Selected = True Then
                 x.Remove()
             End If
@@ -83,15 +83,15 @@ wParam As IntPtr, ByVal lParam As Object) As IntPtr
     ''' row is recorded and the batch goes on.
     ''' </summary>
     Private Sub btnStart_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnStart.Click
-        Me.Cursor = Cursors.WaitCursor
+        Me.Cursor = System.Windows.Forms.Cursors.WaitCursor
         If lvImages.Items.Count = 0 Then
             MsgBox("Please add some images to apply watermark", MsgBoxStyle.Exclamation)
-            Me.Cursor = Cursors.Arrow
+            Me.Cursor = System.Windows.Forms.Cursors.Arrow
             Exit Sub
         End If
         If txtOutputDirectory.Text = "" Then
             MsgBox("Please select a directory where watermarked images will be saved", MsgBoxStyle.Exclamation)
-            Me.Cursor = Cursors.Arrow
+            Me.Cursor = System.Windows.Forms.Cursors.Arrow
             Exit Sub
         End If
 
@@ -104,7 +104,7 @@ wParam As IntPtr, ByVal lParam As Object) As IntPtr
             imgLogo = Image.FromFile(Main.LogoPath)
         End If
 
-        For Each x As ListViewItem In lvImages.Items
+        For Each x As System.Windows.Forms.ListViewItem In lvImages.Items
 
             Try
                 img = Image.FromFile(x.Text)
@@ -125,17 +125,17 @@ wParam As IntPtr, ByVal lParam As Object) As IntPtr
                     ' The extension is lower-cased so ".JPG" matches, and the dialog filter offers
                     ' only these four.
                     Case ".bmp"
-                        img.Save(txtOutputDirectory.Text & "\" & Path.GetFileName(x.Text), System.Drawing.Imaging.ImageFormat.Bmp)
+                        img.Save(Path.Combine(txtOutputDirectory.Text, Path.GetFileName(x.Text)), System.Drawing.Imaging.ImageFormat.Bmp)
                     Case ".gif"
                         ' GIF stores at most 256 colours per frame, so the marked image is reduced
                         ' to a palette before saving.
                         Dim q As New OctreeQuantizer(255, 8)
                         img = q.Quantize(img)
-                        img.Save(txtOutputDirectory.Text & "\" & Path.GetFileName(x.Text), System.Drawing.Imaging.ImageFormat.Gif)
+                        img.Save(Path.Combine(txtOutputDirectory.Text, Path.GetFileName(x.Text)), System.Drawing.Imaging.ImageFormat.Gif)
                     Case ".jpg"
-                        img.Save(txtOutputDirectory.Text & "\" & Path.GetFileName(x.Text), System.Drawing.Imaging.ImageFormat.Jpeg)
+                        img.Save(Path.Combine(txtOutputDirectory.Text, Path.GetFileName(x.Text)), System.Drawing.Imaging.ImageFormat.Jpeg)
                     Case ".jpeg"
-                        img.Save(txtOutputDirectory.Text & "\" & Path.GetFileName(x.Text), System.Drawing.Imaging.ImageFormat.Jpeg)
+                        img.Save(Path.Combine(txtOutputDirectory.Text, Path.GetFileName(x.Text)), System.Drawing.Imaging.ImageFormat.Jpeg)
 
                 End Select
                 ' Row icons: 0 is set when a file is added, 1 marks a saved row and 2 a failed
@@ -143,25 +143,25 @@ wParam As IntPtr, ByVal lParam As Object) As IntPtr
                 x.ImageIndex = 1
                 ' The batch runs on the UI thread, so this lets the list repaint each row's new
                 ' icon as it finishes.
-                Application.DoEvents()
+                System.Windows.Forms.Application.DoEvents()
 
             Catch ex As FileNotFoundException
                 x.ImageIndex = 2
                 x.BackColor = System.Drawing.Color.LightCoral
                 x.Tag = "File not found"
-                Application.DoEvents()
+                System.Windows.Forms.Application.DoEvents()
                 bError = True
             Catch ex As Exception
                 x.ImageIndex = 2
                 x.BackColor = System.Drawing.Color.LightCoral
                 ' Tag holds the text shown when the row is double-clicked.
                 x.Tag = ex.ToString
-                Application.DoEvents()
+                System.Windows.Forms.Application.DoEvents()
                 bError = True
             End Try
 
         Next
-        Me.Cursor = Cursors.Arrow
+        Me.Cursor = System.Windows.Forms.Cursors.Arrow
 
         If bError = False Then
             MsgBox("Done!", MsgBoxStyle.Information)

@@ -124,13 +124,13 @@ Public Class frmMain
     ''' Enter refreshes the preview without the LostFocus normalisation.
     ''' </summary>
     Private Sub cmbFontSize_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles cmbFontSize.KeyPress
-        If Asc(e.KeyChar) = Keys.Enter Then LoadPreview()
+        If Asc(e.KeyChar) = System.Windows.Forms.Keys.Enter Then LoadPreview()
     End Sub
 
     Private Sub txtOpacity_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles txtOpacity.KeyPress
         ' Enter applies the same clamping as LostFocus, so the preview updates without leaving
         ' the box.
-        If Asc(e.KeyChar) = Keys.Enter Then
+        If Asc(e.KeyChar) = System.Windows.Forms.Keys.Enter Then
             If Not IsNumeric(txtOpacity.Text) Then
                 txtOpacity.Text = "50"
             Else
@@ -194,7 +194,7 @@ Public Class frmMain
     End Sub
 
     Private Sub txtLogoOpacity_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles txtLogoOpacity.KeyPress
-        If Asc(e.KeyChar) = Keys.Enter Then
+        If Asc(e.KeyChar) = System.Windows.Forms.Keys.Enter Then
             If Not IsNumeric(txtLogoOpacity.Text) Then
                 txtLogoOpacity.Text = "50"
             Else
@@ -243,7 +243,7 @@ Public Class frmMain
         ' Replaces the designer's font list with the installed families. "Verdana" is only
         ' selected if it is installed, because the list is DropDownList.
         Dim aFonts As New InstalledFontCollection
-        Dim lFamily As FontFamily
+        Dim lFamily As System.Drawing.FontFamily
         cmbFont.Items.Clear()
         For Each lFamily In aFonts.Families
             cmbFont.Items.Add(lFamily.Name)
