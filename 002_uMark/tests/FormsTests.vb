@@ -15,6 +15,14 @@ Public Class FormsTests
         Return bmp
     End Function
 
+    Private Shared Function White(ByVal w As Integer, ByVal h As Integer) As Bitmap
+        Dim bmp As New Bitmap(w, h)
+        Using g As Graphics = Graphics.FromImage(bmp)
+            g.Clear(Color.White)
+        End Using
+        Return bmp
+    End Function
+
     Private Shared Function CountPixels(ByVal img As Image, ByVal x0 As Integer, ByVal x1 As Integer, ByVal test As Func(Of Color, Boolean)) As Integer
         Dim bmp As New Bitmap(img)
         Dim n As Integer = 0
@@ -95,12 +103,12 @@ Public Class FormsTests
         Main.TextAlign = ContentAlignment.MiddleRight
         Main.TextOpacity = 100
         Dim isRed As Func(Of Color, Boolean) = Function(c) c.R > 200 And c.G < 80 And c.B < 80
-        Dim full As Image = Main.AddText(New Bitmap(300, 100))
+        Dim full As Image = Main.AddText(White(300, 100))
         Dim right As Integer = CountPixels(full, 150, 300, isRed)
         Assert.True(right > 50)
         Assert.Equal(0, CountPixels(full, 0, 150, isRed))
         Main.TextOpacity = 30
-        Assert.True(CountPixels(Main.AddText(New Bitmap(300, 100)), 150, 300, isRed) < right)
+        Assert.True(CountPixels(Main.AddText(White(300, 100)), 150, 300, isRed) < right)
     End Sub
 
     <Fact>
@@ -110,15 +118,11 @@ Public Class FormsTests
             g.Clear(Color.Blue)
             g.FillRectangle(Brushes.Magenta, 5, 5, 10, 10)
         End Using
-        Dim white As New Bitmap(200, 100)
-        Using g As Graphics = Graphics.FromImage(white)
-            g.Clear(Color.White)
-        End Using
         Main.LogoAlign = ContentAlignment.BottomLeft
         Main.LogoOpacity = 100
         Main.IsTransparent = True
         Main.TransparentColor = Color.Magenta
-        Dim marked As Bitmap = Main.AddLogo(white, logo)
+        Dim marked As Bitmap = Main.AddLogo(White(200, 100), logo)
         ' The logo sits 5 pixels in from the bottom-left corner: 5..24 across, 75..94 down.
         Assert.Equal(Color.Blue.ToArgb(), marked.GetPixel(7, 77).ToArgb())
         Assert.Equal(Color.White.ToArgb(), marked.GetPixel(15, 85).ToArgb())
@@ -141,7 +145,7 @@ Public Class FormsTests
     <Fact>
     Public Sub QuantizeGivesAnEightBitImageOfAtMostTheColoursAsked()
         Dim src As Bitmap = Photo(128, 128)
-        Dim q As Bitmap = New uMarkLib.OctreeQuantizer(64, 8).Quantize(src)
+        Dim q As Bitmap = New uMarkLib.OctreeQuantizer(255, 8).Quantize(src)
         Assert.Equal(PixelFormat.Format8bppIndexed, q.PixelFormat)
         Dim colours As New HashSet(Of Integer)
         Dim err As Long = 0
@@ -153,8 +157,8 @@ Public Class FormsTests
                 err += Math.Abs(CInt(a.R) - b.R) + Math.Abs(CInt(a.G) - b.G) + Math.Abs(CInt(a.B) - b.B)
             Next
         Next
-        Assert.InRange(colours.Count, 2, 64)
-        Assert.True(err / (128 * 128 * 3) < 12, "mean error " & err / (128 * 128 * 3))
+        Assert.InRange(colours.Count, 2, 255)
+        Assert.True(err / (128 * 128 * 3) < 8, "mean error " & err / (128 * 128 * 3))
     End Sub
 
 End Class
