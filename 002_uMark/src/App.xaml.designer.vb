@@ -1,6 +1,6 @@
 Imports System
 
-Partial Friend Class Application
+Partial Class WpfApp
     Inherits System.Windows.Application
     
     <System.Diagnostics.DebuggerHiddenAttribute()>  _

@@ -1,4 +1,4 @@
-Class Application
+Partial Class WpfApp
 
     ''' <summary>
     ''' Handled stays False, so the exception still ends the application after logging.

@@ -1,49 +1,4 @@
 Partial Class MainWindow
     Inherits System.Windows.Window
 
-    Friend WithEvents MenuItem7 As System.Windows.Controls.MenuItem
-    Friend WithEvents mnuExportSettings As System.Windows.Controls.MenuItem
-    Friend WithEvents mnuImportWatermarkSettings As System.Windows.Controls.MenuItem
-    Friend WithEvents mniOptions As System.Windows.Controls.MenuItem
-    Friend WithEvents mniExplorerContext As System.Windows.Controls.MenuItem
-    Friend WithEvents mniAutoRotateImages As System.Windows.Controls.MenuItem
-    Friend WithEvents mnuImportSettings As System.Windows.Controls.MenuItem
-    Friend WithEvents mniLanguage As System.Windows.Controls.MenuItem
-    Friend WithEvents mniHelp As System.Windows.Controls.MenuItem
-    Friend WithEvents MenuItem13 As System.Windows.Controls.MenuItem
-    Friend WithEvents MenuItem12 As System.Windows.Controls.MenuItem
-    Friend WithEvents MenuItem11 As System.Windows.Controls.MenuItem
-    Friend WithEvents mnuTips As System.Windows.Controls.MenuItem
-    Friend WithEvents mniRegister As System.Windows.Controls.MenuItem
-    Friend WithEvents mnuCheckLatestVersion As System.Windows.Controls.MenuItem
-    Friend WithEvents MenuItem10 As System.Windows.Controls.MenuItem
-    Friend WithEvents MenuItemFB As System.Windows.Controls.MenuItem
-    Friend WithEvents Image3 As System.Windows.Controls.Image
-    Friend WithEvents MenuItemWT As System.Windows.Controls.MenuItem
-    Friend WithEvents Grid1 As System.Windows.Controls.Grid
-    Friend WithEvents lstImages As System.Windows.Controls.ListBox
-    Friend WithEvents Button1 As System.Windows.Controls.Button
-    Friend WithEvents lblAddImages As System.Windows.Controls.Label
-    Friend WithEvents btnChkImages As System.Windows.Controls.Button
-    Friend WithEvents mnuChkImages As System.Windows.Controls.ContextMenu
-    Friend WithEvents mniSelectAllImages As System.Windows.Controls.MenuItem
-    Friend WithEvents mniDeSelectAllImages As System.Windows.Controls.MenuItem
-    Friend WithEvents mniToggleCheck As System.Windows.Controls.MenuItem
-    Friend WithEvents btnAddFolder As System.Windows.Controls.Button
-    Friend WithEvents lblAddFolder As System.Windows.Controls.Label
-    Friend WithEvents btnDeleteWaterMark As System.Windows.Controls.Button
-    Friend WithEvents Image2 As System.Windows.Controls.Image
-    Friend WithEvents mnuRemoveImage As System.Windows.Controls.ContextMenu
-    Friend WithEvents mniRemoveSelectedImage As System.Windows.Controls.MenuItem
-    Friend WithEvents mniRemoveCheckedImage As System.Windows.Controls.MenuItem
-    Friend WithEvents mniRemoveUncheckedImage As System.Windows.Controls.MenuItem
-    Friend WithEvents mniRemoveProcessedImages As System.Windows.Controls.MenuItem
-    Friend WithEvents mniRemoveAllImages As System.Windows.Controls.MenuItem
-    Friend WithEvents lvWatermarks As System.Windows.Controls.ListView
-    Friend WithEvents btnAddWatermark As System.Windows.Controls.Button
-    Friend WithEvents mnuAddWatermark As System.Windows.Controls.ContextMenu
-    Friend WithEvents mniAddTextWatermark As System.Windows.Controls.MenuItem
-    Friend WithEvents mniAddImageWatermark As System.Windows.Controls.MenuItem
-    Friend WithEvents mniAddShape2 As System.Windows.Controls.MenuItem
-    Friend WithEvents mniAddQRCode2 As System.Windows.Controls.MenuItem
 End Class

@@ -4,7 +4,6 @@ Imports System.Threading
 Imports System.Windows
 Imports System.Windows.Controls
 
-<Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Public Class MainWindow
     Inherits Window
 
@@ -75,78 +74,6 @@ Partial Public Class MainWindow
     Dim ResetWorker As Boolean? = True
     Dim _Process_Started As Boolean = False
     Dim Blank_Image As System.Drawing.Image
-    Dim _RecordCount As Integer = 0
-
-    Friend WithEvents RootGrid As Grid
-    Friend WithEvents Menu1 As Menu
-    Friend WithEvents MenuItem1 As MenuItem
-    Friend WithEvents MenuItem3 As MenuItem
-    Friend WithEvents MenuItem9 As MenuItem
-    Friend WithEvents mnuStartWatermarking As MenuItem
-    Friend WithEvents MenuItem2 As MenuItem
-    Friend WithEvents MenuItem5 As MenuItem
-    Friend WithEvents mniAddTextWaterMark2 As MenuItem
-    Friend WithEvents mniAddImageWaterMark2 As MenuItem
-    Friend WithEvents mniAddShape As MenuItem
-    Friend WithEvents mniAddQRCode As MenuItem
-    Friend WithEvents mniAddBorder2 As MenuItem
-    Friend WithEvents mniAddFilter As MenuItem
-    Friend WithEvents mniAddCopyRight2 As MenuItem
-    Friend WithEvents mniAddSaveWateMarks As MenuItem
-    Friend WithEvents MenuItem6 As MenuItem
-    Friend WithEvents MenuItem4 As MenuItem
-    Friend WithEvents MenuItem8 As MenuItem
-    Friend WithEvents mniAddBorder As MenuItem
-    Friend WithEvents mniAddFilter2 As MenuItem
-    Friend WithEvents mniAddCopyRight As MenuItem
-    Friend WithEvents mniAddSavedWatermark As MenuItem
-    Friend WithEvents lblAddWatermark As Label
-    Friend WithEvents btnMoveUp As Button
-    Friend WithEvents Image1 As Image
-    Friend WithEvents btnMoveDown As Button
-    Friend WithEvents btnDelete As Button
-    Friend WithEvents mnuRemoveWatermark As ContextMenu
-    Friend WithEvents mniRemoveSelectedWaterMark As MenuItem
-    Friend WithEvents mniRemoveAllWatermarks As MenuItem
-    Friend WithEvents btnSaveWatermark As Button
-    Friend WithEvents btnTmp As Button
-    Friend WithEvents Button3 As Button
-    Friend WithEvents lblStart As Label
-    Friend WithEvents btnFullSize As Button
-    Friend WithEvents lblActualSize As Label
-    Friend WithEvents btnFitScreen As Button
-    Friend WithEvents lblFitScreen As Label
-    Friend WithEvents btnZoomIn As Button
-    Friend WithEvents lblZoomIn As Label
-    Friend WithEvents btnZoomOut As Button
-    Friend WithEvents lblZoomOut As Label
-    Friend WithEvents btnFullScreen As Button
-    Friend WithEvents lblFullScreen As Label
-    Friend WithEvents spProgress As StackPanel
-    Friend WithEvents btnPause As Button
-    Friend WithEvents imgPause As Image
-    Friend WithEvents lblPause As Label
-    Friend WithEvents btnCancel As Button
-    Friend WithEvents lblCancel As Label
-    Friend WithEvents progressSave As ProgressBar
-    Friend WithEvents txtProgress As TextBlock
-    Friend WithEvents txtProgressDescr As TextBlock
-    Friend WithEvents Image4 As Image
-    Friend WithEvents Image6 As Image
-    Friend WithEvents Image5 As Image
-    Friend WithEvents lblVersionStatus As Label
-    Friend WithEvents ScrollViewer1 As ScrollViewer
-    Friend WithEvents Viewbox1 As Viewbox
-    Friend WithEvents CanvasOuter As Grid
-    Friend WithEvents CanvasBorder As Border
-    Friend WithEvents CanvasPreview As Grid
-    Friend WithEvents ImageBorder As Border
-    Friend WithEvents imgPreview As Image
-    Friend WithEvents mniActualSize As MenuItem
-    Friend WithEvents mniFitScreen As MenuItem
-    Friend WithEvents mniZoomIn As MenuItem
-    Friend WithEvents mniZoomout As MenuItem
-    Friend WithEvents mniFullScreen As MenuItem
 
     ''' <summary>
     ''' InitializeComponent loads the XAML and assigns the WithEvents control fields. The fields

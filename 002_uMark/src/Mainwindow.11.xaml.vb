@@ -33,7 +33,6 @@ Imports System.Web.Services
 
 Partial Public Class MainWindow
     Inherits System.Windows.Window
-    Implements System.Windows.Markup.IComponentConnector, System.Windows.Markup.IStyleConnector
 
 #Region "Properties"
 #Region "System Defined"
