@@ -206,7 +206,7 @@ Partial Public Class MainWindow
             newEncoder.Frames.Add(newFrame)
             ' The PNG round trip through memory turns the WPF bitmap into a GDI+ bitmap. NewBitmap
             ' reads from ms, so ms must stay open until it is used.
-            Using ms As New IO.MemoryStream
+            Using ms As New System.IO.MemoryStream
                 newEncoder.Save(ms)
                 Bitmap = Nothing
                 NewBitmap = New System.Drawing.Bitmap(ms)

@@ -585,7 +585,7 @@ Partial Public Class MainWindow
     ''' not searched, even if its subfolders hold some.
     ''' </summary>
     Private Sub CreateDirectoryStructure(ByVal SourcePath As String, ByVal destinationPath As String)
-        For Each child As String In IO.Directory.GetDirectories(SourcePath)
+        For Each child As String In System.IO.Directory.GetDirectories(SourcePath)
 
             If IsNothing(InputImageList.Find(Function(g) g.ImageDirectory = child)) = False Then
                 ' GetDirectories returns paths that begin with SourcePath, so C:\A with child
@@ -593,7 +593,7 @@ Partial Public Class MainWindow
                 Dim NewFolder As String = child.Substring(SourcePath.Length + 1)
                 Dim NewDestination As String = System.IO.Path.Combine(destinationPath, NewFolder)
                 SetOutputDirectory(child, NewDestination)
-                CreateDirectoryStructure(IO.Path.Combine(SourcePath, NewFolder), NewDestination)
+                CreateDirectoryStructure(System.IO.Path.Combine(SourcePath, NewFolder), NewDestination)
 
             End If
         Next

@@ -271,7 +271,7 @@ Partial Public Class MainWindow
                 ' square. Example: 0.25 on a 2000 px wide photo makes a 400x200 logo 500x250.
                 ' These values are written back into w.
                 If w.ResizeImage Then
-                    If w.ResizeFormat = ResizeFormat.Percentage AndAlso w.ResizeWidth > 0 Then
+                    If w.ResizeFormat = ResizeType.Percentage AndAlso w.ResizeWidth > 0 Then
                         If w.ProportionalResize = 1 Then 'Resize by width
                             w.Width = w.ResizeWidth * ImageActualWidth
                             w.Height = originalHeight / originalWidth * w.Width
