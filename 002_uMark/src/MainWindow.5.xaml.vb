@@ -209,9 +209,9 @@ Partial Public Class MainWindow
 #Region "Watermarks"
 
     Private Sub lvWatermarks_KeyDown(sender As Object, e As KeyEventArgs) Handles lvWatermarks.KeyDown
-        If e.Key = Key.Delete Then
+        If e.Key = System.Windows.Input.Key.Delete Then
             RemoveSelectedWatermark()
-        ElseIf e.Key = Key.Enter Then
+        ElseIf e.Key = System.Windows.Input.Key.Enter Then
             'edit watermark
             If lvWatermarks.SelectedItem IsNot Nothing AndAlso lvWatermarks.SelectedItem.Tag IsNot Nothing Then
                 ' Items tagged with a Filter have no settings window, so Enter does not open one
