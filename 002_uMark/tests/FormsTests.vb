@@ -34,6 +34,22 @@ Public Class FormsTests
         Return n
     End Function
 
+    ' frmMain loads with its sample text drawn into the preview, and its About box opens.
+    <Fact>
+    Public Sub MainFormShowsPreviewAndAbout()
+        Using form As New frmMain
+            form.Show()
+            Assert.StartsWith("uMark Lite ", form.Text)
+            Assert.NotNull(form.pbTextPreview.Image)
+            Assert.NotSame(form.pbSample.Image, form.pbTextPreview.Image)
+            Using about As New frmAbout
+                about.Show()
+                Assert.True(about.Visible)
+            End Using
+            form.Close()
+        End Using
+    End Sub
+
     ' A batch from frmAddFiles marks each file and writes it to the output folder.
     <Fact>
     Public Sub BatchFromAddFilesWritesMarkedFiles()
