@@ -73,11 +73,15 @@ Public Class QRWindowSettings
             End Select
         End If
 
+        ' Selecting the combo item runs its handler, which rewrites ResizeWidth from the text box's
+        ' previous value; the loaded size is put back.
+        Dim LoadedResizeWidth As Double = _QRMark.ResizeWidth
         If _QRMark.ResizeFormat = ResizeType.Precentage Then
             cmbResizeWidthType.SelectedIndex = 1
         Else
             cmbResizeWidthType.SelectedIndex = 0
         End If
+        _QRMark.ResizeWidth = LoadedResizeWidth
 
         ' Only a fully transparent ShadowColor selects the Transparent item, and any other colour
         ' shows as White. The background handler writes these two values back.
