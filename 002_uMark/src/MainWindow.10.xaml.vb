@@ -139,7 +139,7 @@ Partial Public Class MainWindow
     Private Sub Filter_KeyDown(sender As Object, e As System.Windows.Input.KeyEventArgs)
 
         If e.Key = System.Windows.Input.Key.Return Then
-            ' Unlike the double-click handler, this does not set Owner before showing the dialog.
+            FilterWindow.Instance.Owner = Me
             FilterWindow.Instance.ShowDialog()
             Return
         End If

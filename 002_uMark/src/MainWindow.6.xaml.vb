@@ -253,15 +253,16 @@ Partial Public Class MainWindow
                     Try
                         If File.Exists(ImageFilename.ToString) Then
                             imgPreview.Tag = ImageFilename
+                            MakeFilterImage()
 
                             Dim ActualWidth As Double = imgPreview.Width
                             Dim ActualHeight As Double = imgPreview.Height
                             Me.ImageActualWidth = imgPreview.Width
                             Me.ImageActualHeight = imgPreview.Height
-                            MakeFilterImage()
                             Dim DestFolder As String = ""
                             Dim imgOutputExtension As String
-                            If OutputFormat.OutputFormat = Phrases("106") Or OutputFormat.OutputFormat = "Same as source image" Then
+                            ' OutputOptionsWindow keeps the combo item's Tag: "same", "jpg", "png" or "pdf".
+                            If OutputFormat.OutputFormat = "same" Then
                                 imgOutputExtension = Path.GetExtension(ImageFilename).ToLower
                             Else
                                 imgOutputExtension = "." & OutputFormat.OutputFormat
