@@ -5,12 +5,13 @@ Imports System.Windows
 ''' Lets the user pick a date format for a date macro. ExifTagCode names the date: a whole
 ''' &lt;&lt;EXIF:...&gt;&gt; or &lt;&lt;IPTC:...&gt;&gt; macro, a bare EXIF tag number, or the
 ''' created, modified or today caption (Phrases 62, 63, 333). Macro holds the macro with the
-''' chosen format in brackets, as ParseMacros reads it; after a cancel it holds the macro
-''' without a format.
+''' chosen format in brackets, as ParseMacros reads it; with no format chosen, the macro in the form
+''' ParseMacros replaces with its default date; after a cancel it stays empty, so nothing is inserted.
 ''' </summary>
 Public Class DateFormatSettings
 
     Public Macro As String = ""
+    Private BareMacro As String = ""
     Private _ExifTagCode As Object
 
     Public Property ExifTagCode As Object
@@ -21,15 +22,15 @@ Public Class DateFormatSettings
             _ExifTagCode = value
             Dim code As String = CStr(value)
             If code.StartsWith("<<") Then
-                Macro = code
+                BareMacro = code
             ElseIf IsNumeric(code) Then
-                Macro = "<<EXIF:" & code & ">>"
+                BareMacro = "<<EXIF:" & code & ">>"
             ElseIf code = CStr(Phrases("62")) Then
-                Macro = "<<CREATEDATE>>"
+                BareMacro = "<<CREATEDATE>>"
             ElseIf code = CStr(Phrases("63")) Then
-                Macro = "<<MODDATE>>"
+                BareMacro = "<<MODDATE>>"
             ElseIf code = CStr(Phrases("333")) Then
-                Macro = "<<TODAYDATE>>"
+                BareMacro = "<<TODAYDATE>>"
             End If
             lblDate.Content = code
         End Set
@@ -49,8 +50,12 @@ Public Class DateFormatSettings
     End Sub
 
     Private Sub btnOK_Click(sender As Object, e As RoutedEventArgs) Handles btnOK.Click
+        Macro = BareMacro
         If lbFormats.SelectedItem IsNot Nothing AndAlso Macro.EndsWith(">>") Then
             Macro = Macro.Substring(0, Macro.Length - 2) & "[" & CType(lbFormats.SelectedItem, Controls.ListBoxItem).Tag & "]>>"
+        ElseIf Macro = "<<TODAYDATE>>" Then
+            ' ParseMacros replaces today's date only in brackets; empty ones give the short date.
+            Macro = "<<TODAYDATE[]>>"
         End If
         DialogResult = True
     End Sub

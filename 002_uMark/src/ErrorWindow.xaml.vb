@@ -20,7 +20,7 @@ Public Class ErrorWindow
             s.Add("err", err_text)
             s.Add("email", sender_email)
             s.Add("p", "2")
-            Dim data As Byte() = ws.UploadValues("http://www.landaren.com/PostError.ashx", "POST", s)
+            Dim data As Byte() = ws.UploadValues(ServiceAddress & "PostError.ashx", "POST", s)
             ' Only a reply body of exactly "0" counts as a failed send. Any other reply is taken
             ' as success and closes the window.
             If New System.Text.UTF8Encoding().GetString(data) = "0" Then

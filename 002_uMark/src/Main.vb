@@ -27,7 +27,8 @@ Partial Module Main
     Public ImageAmountMsg As Boolean
     Public SelectedFilter As Filter = Filter.None
     ''' <summary>
-    ''' Base address of the activation, licence-key and latest-version services, from the
+    ''' Base address of the maker's services (activation, licence key, latest version, error reports,
+    ''' language packs), from the
     ''' appSettings key "ServiceAddress" of the program's .config, e.g. "http://127.0.0.1:8321/".
     ''' </summary>
     Public ServiceAddress As String = Configuration.ConfigurationManager.AppSettings("ServiceAddress")
@@ -121,10 +122,11 @@ Partial Module Main
 
     ''' <summary>
     ''' Copies the saved settings of the older Pro program (its InstallPath\Settings\*.ucs) into
-    ''' SettingsDir, replacing files of the same name.
+    ''' SettingsDir, replacing files of the same name. Without that program or folder it imports nothing.
     ''' </summary>
     Public Sub ImportOldSettings()
         Dim OldSettingsDir As String = GetRegValue(Registry.CurrentUser, "Software\Landaren\uMark Pro", "InstallPath") & "\Settings"
+        If OldSettingsDir = "\Settings" OrElse Not Directory.Exists(OldSettingsDir) Then Return
         For Each OldFile As String In Directory.GetFiles(OldSettingsDir, "*.ucs")
             File.Copy(OldFile, SettingsDir & Path.GetFileName(OldFile), True)
         Next

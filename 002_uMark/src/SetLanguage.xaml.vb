@@ -18,7 +18,7 @@ Public Class SetLanguage
     DoEvents()
 
     Try
-      Dim url = "http://downloads.example/Products/uMark/Lang/default.xml"
+      Dim url = ServiceAddress & "Lang/default.xml"
       Dim wc As New WebClient With {.Encoding = Encoding.UTF8}
       Dim xml As String = wc.DownloadString(url)
       wc.Dispose()
@@ -103,7 +103,7 @@ Public Class SetLanguage
     If lbLanguages.SelectedIndex > -1 Then
       Try
         btnDownload.IsEnabled = False
-        Dim url As String = "http://downloads.example/Products/uMark/Lang/"
+        Dim url As String = ServiceAddress & "Lang/"
         url += CType(lbLanguages.SelectedItem, ListBoxItem).Tag
         Dim destFile As String = IO.Path.GetTempPath
         destFile += CType(lbLanguages.SelectedItem, ListBoxItem).Tag

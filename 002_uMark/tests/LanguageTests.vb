@@ -69,7 +69,7 @@ Public Class LanguageTests
         probe.Start()
         Dim port As Integer = CType(probe.LocalEndpoint, IPEndPoint).Port
         probe.Stop()
-        Dim service As HttpListener = WebServices.Program.Start(port, Path.Combine(TestFolder, "versions.txt"))
+        Dim service As HttpListener = WebServices.Program.Start(port, Path.Combine(TestFolder, "versions.txt"), Path.Combine(TestFolder, "Languages"))
         Try
             Main.ServiceAddress = "http://127.0.0.1:" & port & "/"
             Assert.Equal("6.5", New Landaren.CheckUpdates().GetLatestVersion("uMark Professional"))

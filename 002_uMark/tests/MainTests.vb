@@ -13,7 +13,7 @@ Public Class MainTests
         probe.Start()
         Dim port As Integer = CType(probe.LocalEndpoint, IPEndPoint).Port
         probe.Stop()
-        WebServices.Program.Start(port, IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "versions.txt"))
+        WebServices.Program.Start(port, IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "versions.txt"), IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Languages"))
         Return "http://127.0.0.1:" & port & "/"
     End Function
 
@@ -53,9 +53,8 @@ Public Class MainTests
     Public Sub ActivationRefusedByServiceLeavesIsActivatedFalse()
         Main.ServiceAddress = ServiceAddress
         Main.IsActivated = False
-        Dim answer As String = Main.ActivateuMark("someone@example.org")
-        ' A refusal, not the "" or "0" that Splash takes for a service it could not reach.
-        Assert.False(String.IsNullOrEmpty(answer) OrElse answer = "0", answer)
+        ' "1", the refusal Splash reports, not the "" or "0" it takes for a service it could not reach.
+        Assert.Equal("1", Main.ActivateuMark("someone@example.org"))
         Assert.False(Main.IsActivated)
         Assert.True(String.IsNullOrEmpty(Main.GetRegValue(Registry.CurrentUser, "Software\Landaren\uMark", "Activated")))
     End Sub
@@ -65,6 +64,31 @@ Public Class MainTests
         Main.ServiceAddress = "http://127.0.0.1:1/"
         Assert.Equal("0", Main.ActivateuMark("someone@example.org"))
         Assert.False(Main.IsActivated)
+    End Sub
+
+    <Fact>
+    Public Sub ImportOldSettingsCopiesTheEarlierVersionsSettingsAndNothingWithoutIt()
+        Dim proKey As String = "Software\Landaren\uMark Pro"
+        Main.DeleteRegValue(Registry.CurrentUser, proKey, "InstallPath")
+        Main.ImportOldSettings()
+
+        Dim oldDir As String = IO.Path.Combine(IO.Path.GetTempPath(), "uMarkPro.Tests")
+        IO.Directory.CreateDirectory(IO.Path.Combine(oldDir, "Settings"))
+        IO.File.WriteAllText(IO.Path.Combine(oldDir, "Settings", "Old.ucs"), "<Settings />")
+        Main.SetRegValue(Registry.CurrentUser, proKey, "InstallPath", oldDir)
+        Try
+            Main.ImportOldSettings()
+            Assert.Equal("<Settings />", IO.File.ReadAllText(Main.SettingsDir & "Old.ucs"))
+        Finally
+            Main.DeleteRegValue(Registry.CurrentUser, proKey, "InstallPath")
+            IO.File.Delete(Main.SettingsDir & "Old.ucs")
+            IO.Directory.Delete(oldDir, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ProgramCarriesItsVersion()
+        Assert.Equal(New Version(6, 5, 0, 0), GetType(Main).Assembly.GetName().Version)
     End Sub
 
     <Fact>
