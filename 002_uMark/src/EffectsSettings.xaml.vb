@@ -541,18 +541,22 @@ Public Class EffectsSettings
             ' text boxes, which still hold old text.
             Dim sz As Integer = _Effect.ShadowSize
             Dim spr As Integer = _Effect.ShadowSpread
+            ' So are the thicknesses: ticking a side box whose text is empty or 0 puts 10 into it,
+            ' and its TextChanged stores that 10. The stored thickness is written back after.
+            Dim BottomThickness As Integer = _Effect.BottomBorderThickness
+            Dim LeftThickness As Integer = _Effect.LeftBorderThickness
+            Dim RightThickness As Integer = _Effect.RightBorderThickness
+            Dim TopThickness As Integer = _Effect.TopBorderThickness
 
             recAllBorderColor.Fill = New Media.SolidColorBrush(_Effect.RightBorderColor)
-            ' All four side boxes are ticked before the sizes are written, so the default of 10 a
-            ' box may set is overwritten by the stored thickness that follows.
             chkTopSide.IsChecked = True
             chkDownSide.IsChecked = True
             chkLeftSide.IsChecked = True
             chkRightSide.IsChecked = True
-            txtDownSize.Text = _Effect.BottomBorderThickness
-            txtleftSize.Text = _Effect.LeftBorderThickness
-            txtRightSize.Text = _Effect.RightBorderThickness
-            txtTopSize.Text = _Effect.TopBorderThickness
+            txtDownSize.Text = BottomThickness
+            txtleftSize.Text = LeftThickness
+            txtRightSize.Text = RightThickness
+            txtTopSize.Text = TopThickness
 
             ' The all-sides box is ticked only when all four thicknesses match, so copying
             ' txtAllSize into the sides leaves them unchanged.
@@ -584,16 +588,18 @@ Public Class EffectsSettings
     End Sub
     ''' <summary>
     ''' Setting the toggles here fires their handlers, which call GetDirection and rewrite
-    ''' ShadowDirection. The stored angle is therefore saved in k first and written back at the end.
+    ''' ShadowDirection and EnableShadow (unchecking tglAll turns it off). The stored angle and
+    ''' EnableShadow are therefore saved first and written back at the end.
     ''' </summary>
     Private Sub SelectShadowDirection()
         Dim k As Integer = _Effect.ShadowDirection
+        Dim Enabled As Boolean = _Effect.EnableShadow
         tglAll.IsChecked = False
         Select Case k
             ' Angle 0 means all four sides when EnableShadow is set and no shadow otherwise,
             ' matching what GetDirection writes.
             Case 0
-                If _Effect.EnableShadow Then
+                If Enabled Then
                     tglAll.IsChecked = True
                 Else
                     tglAll.IsChecked = False
@@ -620,6 +626,7 @@ Public Class EffectsSettings
                 tglRight.IsChecked = True
         End Select
         _Effect.ShadowDirection = k
+        _Effect.EnableShadow = Enabled
     End Sub
 #End Region
 

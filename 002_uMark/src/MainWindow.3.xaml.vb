@@ -448,10 +448,11 @@ Partial Public Class MainWindow
 
             PositionWatermarks(wShape)
             objLabel.Cursor = Cursors.SizeAll
-            AddHandler objLabel.MouseDown, AddressOf Handle_MouseDown
             AddHandler objLabel.MouseDoubleClick, AddressOf Handle_DoubleClick
-            ' In "Free" mode only MouseDown and double-click are wired for shapes.
+            ' In "Free" mode only the double-click is wired for shapes: MouseDown captures the mouse
+            ' and MouseUp releases it, so they come together with MouseMove.
             If Mode <> "Free" Then
+                AddHandler objLabel.MouseDown, AddressOf Handle_MouseDown
                 AddHandler objLabel.MouseUp, AddressOf Handle_MouseUp
                 AddHandler objLabel.MouseMove, AddressOf Handle_MouseMove
             End If

@@ -411,7 +411,7 @@ Partial Public Class MainWindow
             renderBitmap.Render(visual)
             visual = Nothing
 
-            If controlToConvert.ActualWidth <> Width And controlToConvert.ActualHeight <> Height Then
+            If controlToConvert.ActualWidth <> Width Or controlToConvert.ActualHeight <> Height Then
                 renderBitmap = CreateResizedImage(renderBitmap, Width, Height)
             End If
 

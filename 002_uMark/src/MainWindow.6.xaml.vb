@@ -97,15 +97,16 @@ Partial Public Class MainWindow
                     ' so far and the next image can reopen it.
                     doc.Save(PDFFileStream)
                     doc.Close()
+                    PDFFileStream.Close()
                     PDFFileStream = Nothing
                 Catch ex As Exception
                 End Try
 
             End If
-            ' Mode 3 builds no arguments, so the tool is never started for it. Modes 0 and 1 clear
-            ' every tag in the output and copy tags back from the source: all of them for mode 0,
-            ' only the listed rights and creator tags for mode 1.
-            If OutputFormat.ExifDataToInclude <> 2 Then
+            ' Mode 3 (exclude all metadata) never starts the tool. Modes 0, 1 and 2 clear every tag
+            ' in the output and copy tags back from the source: all of them for modes 0 and 2 (2
+            ' without the location), only the listed rights and creator tags for mode 1.
+            If OutputFormat.ExifDataToInclude <> 3 Then
                 ' Both the source and the target must be JPEG or TIFF. Any other pairing is saved
                 ' without metadata.
                 If OriginalExtension = ".jpg" Or OriginalExtension = ".jpeg" Or OriginalExtension = ".tif" Or OriginalExtension = ".tiff" Then

@@ -71,7 +71,7 @@ Partial Public Class MainWindow
             If adf.ShowDialog = True Then
 
                 ' The dialog's extension list is ';'-separated.
-                Dim sep() As String = adf.ExtensionList.Split(";")
+                Dim sep() As String = adf.ExtensionList.Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries)
                 AddImagesfromFolder(adf.Directory, sep, adf.IncludeSubdirectories)
                 ' When nothing is selected yet, the first image is selected so the preview has
                 ' something to show.
@@ -144,7 +144,7 @@ Partial Public Class MainWindow
     End Sub
     Private Sub MoveWaterMarks(FirstIndex As Integer, SecondIndex As Integer)
         Try
-            If SelectedFilter <> Filter.None Then
+            If FilterListItem IsNot Nothing Then
                 FirstIndex -= 1
                 SecondIndex -= 1
             End If
@@ -169,8 +169,8 @@ Partial Public Class MainWindow
                 WatermarkList(FirstIndex) = WatermarkList(SecondIndex)
                 WatermarkList(SecondIndex) = CurWatermark
                 lvWatermarks.Items.Clear()
-                FilterListItem = Nothing
-                MakeFilterItem()
+                ' The filter row goes back as it is, checked or not.
+                If FilterListItem IsNot Nothing Then lvWatermarks.Items.Add(FilterListItem)
                 If CopyrightData IsNot Nothing Then
                     AddCopyrightData(CopyrightData)
                 End If
@@ -225,7 +225,7 @@ Partial Public Class MainWindow
                     CanvasPreview.Children.Remove(curlabel)
                 Else
                     Dim skip As Integer = 0
-                    If SelectedFilter <> Filter.None Then skip += 1
+                    If FilterListItem IsNot Nothing Then skip += 1
                     If CopyrightData IsNot Nothing And lvWatermarks.SelectedIndex = skip Then
                         CopyrightData = Nothing
                     End If

@@ -602,6 +602,7 @@ Partial Public Class MainWindow
         OriginalLabelMousePos = e.GetPosition(sndr)
         DragLabel = sndr
         DragInProgress = True
+        DragMoved = False
         Mouse.Capture(sndr)
 
     End Sub
@@ -648,8 +649,8 @@ Partial Public Class MainWindow
 
         Dim index As Integer = 0
 
-        ' The entry goes at the top of the list, or at position 1 when a filter is selected.
-        If SelectedFilter <> FilterType.None Then
+        ' The entry goes at the top of the list, or at position 1 below the filter row.
+        If FilterListItem IsNot Nothing Then
             index += 1
         End If
 

@@ -15,6 +15,12 @@ Partial Public Class MainWindow
         If DragInProgress = True Then
             DragLabel.ReleaseMouseCapture()
             DragInProgress = False
+            ' A click that did not move the label, such as the first click of the double-click
+            ' that opens the editor, leaves the watermark as it was.
+            If Not DragMoved Then
+                DragLabel = Nothing
+                Exit Sub
+            End If
 
             Dim l As Label = CType(sender, Label)
 
@@ -94,6 +100,7 @@ Partial Public Class MainWindow
                 DragLabel.HorizontalAlignment = HorizontalAlignment.Left
                 DragLabel.VerticalAlignment = VerticalAlignment.Top
                 DragLabel.Margin = New Thickness(x, y, 0, 0)
+                DragMoved = True
                 Dim WatermarkEffect As Watermark = DragLabel.Tag
                 ' Handle_MouseUp reads these values to compute the final anchored position.
                 WatermarkEffect.DragX = x
@@ -392,10 +399,12 @@ Partial Public Class MainWindow
             End If
         Else
             ' This relies on the panel order built above: CheckBox at 0, icon at 1 and Label at 2.
+            ' The Tag takes the new filter first: checking an unchecked row runs Filter_Checked,
+            ' which applies the row's Tag.
             Dim Panel As StackPanel = FilterListItem.Content
+            FilterListItem.Tag = Main.SelectedFilter
             CType(Panel.Children.Item(0), CheckBox).IsChecked = True
             CType(Panel.Children.Item(2), Label).Content = "Filter - " & Main.SelectedFilter.ToString()
-            FilterListItem.Tag = Main.SelectedFilter
         End If
     End Sub
     Private Sub Filter_Checked(sender As Object, e As RoutedEventArgs)

@@ -9,6 +9,10 @@ Partial Public Class MainWindow
 
     'Mouse Events
     Dim DragInProgress As Boolean
+    ''' <summary>
+    ''' Set when the pressed label has moved, so that a plain click leaves its watermark as it was.
+    ''' </summary>
+    Dim DragMoved As Boolean
     Dim DoubleClickinProgress As Boolean
     Dim DragLabel As Label
     Dim OriginalLabelMousePos As System.Windows.Point

@@ -56,6 +56,8 @@ Public Class QRWindowSettings
             txtLeft.Text = _QRMark.CustomPositionLeft
             txtTop.Text = _QRMark.CustomPositionTop
             rbPresetPositionTL.IsChecked = True
+            ' The grid shows top left, so switching back to a preset goes there.
+            PrevPosition = WatermarkPosition.TopLeft
         Else
             ' rbPresetPosition_Checked restores PrevPosition, so it is this watermark's position.
             PrevPosition = _QRMark.Position
@@ -353,6 +355,10 @@ Public Class QRWindowSettings
     End Sub
 
     Private Sub ListBoxItem_DoubleClick(sender As Object, e As MouseButtonEventArgs)
+        InsertMacro()
+    End Sub
+
+    Private Sub btnInsertMacro_Click(sender As Object, e As RoutedEventArgs) Handles btnInsertMacro.Click
         InsertMacro()
     End Sub
 

@@ -388,6 +388,8 @@ Partial Public Class ShapeSettings
                 txtLeft.Text = _Shape.CustomPositionLeft
                 txtTop.Text = _Shape.CustomPositionTop
                 rbPresetPositionTL.IsChecked = True
+                ' The grid shows top left, so switching back to a preset goes there.
+                PrevPosition = WatermarkPosition.TopLeft
             Else
                 ' rbPresetPosition_Checked restores PrevPosition, so it is this shape's position.
                 PrevPosition = _Shape.Position

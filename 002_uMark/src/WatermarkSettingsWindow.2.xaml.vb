@@ -371,6 +371,7 @@ Partial Public Class WatermarkSettingsWindow
             gbFontOptions.Visibility = System.Windows.Visibility.Collapsed
             gbTextEffects.Visibility = System.Windows.Visibility.Collapsed
             chk_TransparentColor.IsChecked = _WMark.IsTransparent
+            chkGrayscale.IsChecked = _WMark.CreateBW
             recTransparentColor.Fill = New SolidColorBrush(_WMark.TransparentColor)
 
             ' ResizeWidth is stored as a fraction and shown as a percentage, e.g. 0.25 shows as
@@ -405,6 +406,10 @@ Partial Public Class WatermarkSettingsWindow
         'Rotation
         nudRotataion.Value = _WMark.Rotation
 
+        ' Read before the tiling boxes are set: their handlers may check a preset cell, whose
+        ' handler overwrites Position.
+        Dim LoadedPosition As WatermarkPosition = _WMark.Position
+
         'Horizontal Tiling
         chkHorizontalTiling.IsChecked = _WMark.HorizontalTiling
         txtHSpacing.Text = _WMark.HorizontalSpacing
@@ -414,18 +419,19 @@ Partial Public Class WatermarkSettingsWindow
         txtVSpacing.Text = _WMark.VerticalSpacing
 
         'Position
-        If _WMark.Position = WatermarkPosition.Custom Then
+        If LoadedPosition = WatermarkPosition.Custom Then
             rbCustomPosition.IsChecked = True
             txtLeft.Text = _WMark.CustomPositionLeft
             txtTop.Text = _WMark.CustomPositionTop
             ' A custom position still checks the top left preset, so switching back to presets
-            ' starts with one selected.
+            ' starts with one selected, and there.
             rbPresetPositionTL.IsChecked = True
+            PrevPosition = WatermarkPosition.TopLeft
         Else
             ' rbPresetPosition_Checked restores PrevPosition, so it is this watermark's position.
-            PrevPosition = _WMark.Position
+            PrevPosition = LoadedPosition
             rbPresetPosition.IsChecked = True
-            Select Case _WMark.Position
+            Select Case LoadedPosition
                 Case WatermarkPosition.TopLeft
                     rbPresetPositionTL.IsChecked = True
                 Case WatermarkPosition.TopCenter

@@ -165,9 +165,75 @@ Partial Public Class WatermarkSettingsWindow
         End If
     End Sub
 
-    Private Sub cmbResizePercentType_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles cmbResizePercentType.SelectionChanged
-        If IsLoaded AndAlso cmbResizePercentType.SelectedValue IsNot Nothing Then
-            _WMark.ProportionalResize = cmbResizePercentType.SelectedValue
+    ''' <summary>
+    ''' The image's resize type and the text's proportional size type both set ProportionalResize.
+    ''' </summary>
+    Private Sub cmbResizePercentType_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles cmbResizePercentType.SelectionChanged, cmbProportionalResizeType.SelectionChanged
+        Dim SizeType As ComboBox = CType(sender, ComboBox)
+        If IsLoaded AndAlso SizeType.SelectedValue IsNot Nothing Then
+            _WMark.ProportionalResize = SizeType.SelectedValue
+            ReflectWaterMark()
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' The first item sizes the font as a percentage of the photo, capped at 100 and shown with the
+    ''' symbol, as LoadWatermark shows it; a fixed size has no practical cap.
+    ''' </summary>
+    Private Sub cmbFontSize_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles cmbFontSize.SelectionChanged
+        If IsLoaded Then
+            _WMark.IsRelative = cmbFontSize.SelectedIndex = 0
+            lblFontSymbol.Visibility = If(_WMark.IsRelative, Visibility.Visible, Visibility.Hidden)
+            txtFontSize.Maximum = If(_WMark.IsRelative, 100, Integer.MaxValue)
+            ReflectWaterMark()
+        End If
+    End Sub
+
+    Private Sub chkTransparent_Checked(sender As Object, e As RoutedEventArgs) Handles chkTransparent.Checked, chkTransparent.Unchecked
+        If IsLoaded Then
+            _WMark.UseTransParentColor = chkTransparent.IsChecked
+            ReflectWaterMark()
+        End If
+    End Sub
+
+    Private Sub chkGrayscale_Checked(sender As Object, e As RoutedEventArgs) Handles chkGrayscale.Checked, chkGrayscale.Unchecked
+        If IsLoaded Then
+            _WMark.CreateBW = chkGrayscale.IsChecked
+            ReflectWaterMark()
+        End If
+    End Sub
+
+    Private Sub chkPositionIsRelative_Checked(sender As Object, e As RoutedEventArgs) Handles chkPositionIsRelative.Checked, chkPositionIsRelative.Unchecked
+        If IsLoaded Then
+            _WMark.PositionIsRelative = chkPositionIsRelative.IsChecked
+            ReflectWaterMark()
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' LoadWatermark shows the paddings of a relative position scaled to the preview; they are
+    ''' stored scaled back to the size the position was set on, under the same condition. For
+    ''' example, 5 on a 500 wide preview is stored as 20 at an original width of 2000.
+    ''' </summary>
+    Private Sub txtPadding_TextChanged(sender As Object, e As TextChangedEventArgs) Handles txtPaddingLeft.TextChanged, txtPaddingTop.TextChanged, txtPaddingRight.TextChanged, txtPaddingBottom.TextChanged
+        Dim Box As TextBox = CType(sender, TextBox)
+        If IsLoaded AndAlso IsNumeric(Box.Text) Then
+            Dim Padding As Double = CDbl(Box.Text)
+            If PreviewImageWidth > 0 And PreviewImageHeight > 0 And
+                _WMark.PositionOriginalWidth > 0 And _WMark.PositionOriginalHeight > 0 And
+                _WMark.PositionIsRelative = True And
+                (_WMark.PositionOriginalWidth <> PreviewImageWidth Or
+                 _WMark.PositionOriginalHeight <> PreviewImageHeight) Then
+                If Box Is txtPaddingLeft Or Box Is txtPaddingRight Then
+                    Padding = Padding * _WMark.PositionOriginalWidth / PreviewImageWidth
+                Else
+                    Padding = Padding * _WMark.PositionOriginalHeight / PreviewImageHeight
+                End If
+            End If
+            If Box Is txtPaddingLeft Then _WMark.PaddingLeft = Padding
+            If Box Is txtPaddingTop Then _WMark.PaddingTop = Padding
+            If Box Is txtPaddingRight Then _WMark.PaddingRight = Padding
+            If Box Is txtPaddingBottom Then _WMark.PaddingBottom = Padding
             ReflectWaterMark()
         End If
     End Sub
