@@ -6,7 +6,10 @@
 //   exift.x -overwrite_original -all= -tagsFromFile "SOURCE" [-TAG ...] [-Orientation=1] [-n] [-geotag=]
 //           [-TAG="VALUE" ...] "TARGET"
 //
-//   -all=               clears every tag of TARGET (EXIF, XMP and the rest the package knows)
+//   -all=               clears every tag of TARGET (EXIF, XMP and the rest the package knows), but
+//                       for a TIFF target keeps the IFD0 entries that describe its own image data
+//                       (its strips are carried over whether their offsets and byte counts are
+//                       SHORT or LONG)
 //   -tagsFromFile SRC   copies the tags of SRC into TARGET: all EXIF (IFD0 with its EXIF and GPS
 //                       directories, not the entries that describe the image data) and all XMP, or,
 //                       when bare -TAG names follow, only those tags
@@ -35,6 +38,10 @@ namespace Exift
         private const string PlusNs = "http://ns.useplus.org/ldf/xmp/1.0/";
         private const ushort OrientationTag = 0x0112;
         private const ushort GpsDirectoryTag = 0x8825;
+        private const ushort XmpEntryTag = 0x02BC;
+        private const ushort IptcEntryTag = 0x83BB;
+        private const ushort StripOffsetsTag = 0x0111;
+        private const ushort StripByteCountsTag = 0x0117;
 
         /// <summary>Where a tag lives: an EXIF IFD0 text tag, an XMP property, or a field of the XMP
         /// structure Iptc4xmpCore:CreatorContactInfo.</summary>
@@ -77,7 +84,7 @@ namespace Exift
         {
             0x0100, 0x0101, 0x0102, 0x0103, 0x0106, 0x0111, 0x0115, 0x0116, 0x0117, 0x011C,
             0x013D, 0x0140, 0x0142, 0x0143, 0x0144, 0x0145, 0x0152, 0x0153, 0x0201, 0x0202,
-            0x02BC, 0x83BB,
+            XmpEntryTag, IptcEntryTag,
         };
 
         public static int Main(string[] args)
@@ -109,9 +116,21 @@ namespace Exift
                     else if (arg != "-overwrite_original" && arg != "-n" && arg.StartsWith("-"))
                         copies.Add(arg.Substring(1));
                 }
+                // A TIFF's pixels hang on its IFD0: those entries stay through -all=, its old XMP
+                // and IPTC go.
+                var imageData = new List<IFDEntry>();
+                if (target is TagLib.Tiff.File)
+                {
+                    KeepStrips(target);
+                    foreach (IFDEntry entry in target.ImageTag.Exif.Structure.Directories[0].Values)
+                        if (NotCopied.Contains(entry.Tag) && entry.Tag != XmpEntryTag && entry.Tag != IptcEntryTag)
+                            imageData.Add(entry);
+                }
                 if (clear)
                     target.RemoveTags(TagTypes.AllTags);
                 var exif = (IFDTag)target.GetTag(TagTypes.TiffIFD, true);
+                foreach (IFDEntry entry in imageData)
+                    exif.Structure.SetEntry(0, entry);
                 var xmp = (XmpTag)target.GetTag(TagTypes.XMP, true);
                 if (source != null)
                     CopyTags(source, exif, xmp, copies);
@@ -125,6 +144,31 @@ namespace Exift
                 Console.Error.WriteLine(ex.Message);
                 return 1;
             }
+        }
+
+        /// <summary>The package writes a TIFF's strips into the saved file only when their offsets and
+        /// byte counts were read as LONG; SHORT ones (libtiff writes them for small strips) are handed
+        /// to it here the same way.</summary>
+        private static void KeepStrips(TagLib.Image.File target)
+        {
+            IFDStructure structure = target.ImageTag.Exif.Structure;
+            uint[] offsets = Values(structure.GetEntry(0, StripOffsetsTag));
+            uint[] counts = Values(structure.GetEntry(0, StripByteCountsTag));
+            if (offsets != null && counts != null)
+                structure.SetEntry(0, new TagLib.IFD.Entries.StripOffsetsIFDEntry(StripOffsetsTag, offsets, counts, target));
+        }
+
+        private static uint[] Values(IFDEntry entry)
+        {
+            if (entry is TagLib.IFD.Entries.LongIFDEntry)
+                return new[] { ((TagLib.IFD.Entries.LongIFDEntry)entry).Value };
+            if (entry is TagLib.IFD.Entries.ShortIFDEntry)
+                return new uint[] { ((TagLib.IFD.Entries.ShortIFDEntry)entry).Value };
+            if (entry is TagLib.IFD.Entries.LongArrayIFDEntry)
+                return ((TagLib.IFD.Entries.LongArrayIFDEntry)entry).Values;
+            if (entry is TagLib.IFD.Entries.ShortArrayIFDEntry)
+                return Array.ConvertAll(((TagLib.IFD.Entries.ShortArrayIFDEntry)entry).Values, value => (uint)value);
+            return null;
         }
 
         /// <summary>Copies every EXIF and XMP tag of the source, or only the named tags.</summary>
