@@ -558,9 +558,9 @@ Public Class EffectsSettings
             txtRightSize.Text = RightThickness
             txtTopSize.Text = TopThickness
 
-            ' The all-sides box is ticked only when all four thicknesses match, so copying
-            ' txtAllSize into the sides leaves them unchanged.
-            If _Effect.BottomBorderThickness = _Effect.LeftBorderThickness And _Effect.BottomBorderThickness = _Effect.RightBorderThickness And _Effect.BottomBorderThickness = _Effect.TopBorderThickness Then
+            ' The all-sides box is ticked only when all four thicknesses match and are not 0, so
+            ' copying txtAllSize into the sides leaves them unchanged (ticking it on 0 gives 10).
+            If _Effect.BottomBorderThickness = _Effect.LeftBorderThickness And _Effect.BottomBorderThickness = _Effect.RightBorderThickness And _Effect.BottomBorderThickness = _Effect.TopBorderThickness And _Effect.BottomBorderThickness <> 0 Then
                 txtAllSize.Text = _Effect.BottomBorderThickness
                 chkAllSize.IsChecked = True
             End If
@@ -595,6 +595,11 @@ Public Class EffectsSettings
         Dim k As Integer = _Effect.ShadowDirection
         Dim Enabled As Boolean = _Effect.EnableShadow
         tglAll.IsChecked = False
+        ' Toggles left on by the previous effect of this reused window are cleared first.
+        tglTop.IsChecked = False
+        tglBottom.IsChecked = False
+        tglLeft.IsChecked = False
+        tglRight.IsChecked = False
         Select Case k
             ' Angle 0 means all four sides when EnableShadow is set and no shadow otherwise,
             ' matching what GetDirection writes.

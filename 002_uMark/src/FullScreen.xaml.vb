@@ -3,10 +3,6 @@ Imports System.Windows.Forms
 
 Public Class FullScreen
 
-    Private Sub FullScreen_Closed(sender As Object, e As EventArgs) Handles Me.Closed
-        Me.Close()
-    End Sub
-
     Private Sub FullScreen_Initialized(sender As Object, e As EventArgs) Handles Me.Initialized
         SetLanguage()
     End Sub

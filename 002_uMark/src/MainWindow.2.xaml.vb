@@ -75,7 +75,8 @@ Partial Public Class MainWindow
                     AddToExplorer()
                 End If
 
-                Dim OldUMarkDir As String = GetRegValue(Registry.CurrentUser, "Software\Landaren\uMark Pro", "InstallPath") + "\Settings"
+                Dim OldUMarkDir As String = GetRegValue(Registry.CurrentUser, "Software\Landaren\uMark Pro", "InstallPath")
+                If Not String.IsNullOrEmpty(OldUMarkDir) Then OldUMarkDir += "\Settings"
 
                 If Not String.IsNullOrEmpty(OldUMarkDir) AndAlso Directory.Exists(OldUMarkDir) AndAlso MsgBox(Phrases("171"), MsgBoxStyle.YesNo Or MsgBoxStyle.Question) = MsgBoxResult.Yes Then
                     ImportOldSettings()

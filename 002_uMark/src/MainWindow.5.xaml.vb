@@ -366,7 +366,7 @@ Partial Public Class MainWindow
                 ValidExtensions.Add("PNG")
                 ValidExtensions.Add("BMP")
                 ValidExtensions.Add("GIF")
-                ValidExtensions.Add("GIF")
+                ValidExtensions.Add("TIF")
                 ValidExtensions.Add("TIFF")
                 ' A file with no extension makes Remove throw, which ends in the catch, so the
                 ' method returns False.

@@ -46,6 +46,7 @@ Partial Public Class MainWindow
             If NewExtension = ".pdf" Then
                 Dim TempFile As String = Path.GetTempFileName
                 TempFileName = TempFile.Replace("tmp", "png")
+                File.Delete(TempFile)
             End If
             ' A HEIC source is always encoded as JPEG.
             If OriginalExtension = ".heic" Then
@@ -99,7 +100,13 @@ Partial Public Class MainWindow
                     doc.Close()
                     PDFFileStream.Close()
                     PDFFileStream = Nothing
+                    img1.Dispose()
+                    File.Delete(TempFileName)
                 Catch ex As Exception
+                    If PDFFileStream IsNot Nothing Then PDFFileStream.Close()
+                    PDFFileStream = Nothing
+                    SaveError = ex.Message
+                    Return False
                 End Try
 
             End If
@@ -190,9 +197,12 @@ Partial Public Class MainWindow
                                 p.StartInfo.UseShellExecute = False
                                 p.StartInfo.RedirectStandardOutput = True
                                 p.StartInfo.RedirectStandardError = True
-                                ' The tool is started without waiting for it to exit, and its
-                                ' redirected output is not read.
+                                ' Both redirected streams are read to the end, and the tool is
+                                ' waited for, so the file is written before the batch goes on.
                                 p.Start()
+                                p.StandardError.ReadToEndAsync()
+                                p.StandardOutput.ReadToEnd()
+                                p.WaitForExit()
                             End Using
                             MetaDataApp = Nothing
                         End If
@@ -308,7 +318,7 @@ Partial Public Class MainWindow
                                             ' box. 4000/3000 = 1.33 is greater than 800/800 = 1,
                                             ' so the width is pinned at 800 and the height becomes
                                             ' 600.
-                                            If (ActualWidth / ActualHeight) > (OutputFormat.ResizeWidth / OutputFormat.ResizeHeight) Then
+                                            If (CanvasOuter.ActualWidth / CanvasOuter.ActualHeight) > (OutputFormat.ResizeWidth / OutputFormat.ResizeHeight) Then
                                                 NewWidth = OutputFormat.ResizeWidth
                                                 NewHeight = (NewWidth * CanvasOuter.ActualHeight) / CanvasOuter.ActualWidth
                                             Else

@@ -244,7 +244,7 @@ Partial Public Class MainWindow
             If cur > 0 Then
                 lvWatermarks.SelectedIndex = cur - 1
             Else
-                If cur = lstImages.Items.Count And lstImages.Items.Count = 0 Then
+                If cur = lvWatermarks.Items.Count And lvWatermarks.Items.Count = 0 Then
                     lvWatermarks.SelectedIndex = -1
                 Else
                     If cur = 0 Then
@@ -344,8 +344,9 @@ Partial Public Class MainWindow
         Dim settings As New XmlWriterSettings()
         settings.Indent = True
         settings.Encoding = Encoding.UTF8
+        Dim saveWriter As XmlWriter = Nothing
         Try
-            Dim saveWriter As XmlWriter = XmlWriter.Create(fullpath, settings)
+            saveWriter = XmlWriter.Create(fullpath, settings)
             saveWriter.WriteStartDocument()
             saveWriter.WriteStartElement("Watermarklist")
             For i As Integer = 0 To lvWatermarks.Items.Count - 1
@@ -459,6 +460,7 @@ Partial Public Class MainWindow
             saveWriter.Close()
 
         Catch ex As Exception
+            If saveWriter IsNot Nothing Then saveWriter.Close()
             ' Silent saves pass ShowError False, so a failed write stays quiet for them.
             If ShowError Then
                 MsgBox(Phrases("193") & Environment.NewLine & Phrases("192"), MsgBoxStyle.Exclamation)

@@ -17,7 +17,9 @@ Partial Public Class MainWindow
     Public Function GetRegValue(ByVal HKey As Microsoft.Win32.RegistryKey, ByVal SubKey As String, ByVal ValueName As String) As String
         Dim Value As String
         Try
-            Value = CType(HKey.CreateSubKey(SubKey).GetValue(ValueName), String)
+            Using Key As Microsoft.Win32.RegistryKey = HKey.CreateSubKey(SubKey)
+                Value = CType(Key.GetValue(ValueName), String)
+            End Using
         Catch ex As Exception
             Value = ""
         End Try

@@ -92,9 +92,9 @@ Partial Public Class MainWindow
             ' Subtracting the grab point keeps the same spot of the label under the pointer.
             Dim x As Double = l.X - OriginalLabelMousePos.X
             Dim y As Double = l.Y - OriginalLabelMousePos.Y
-            ' The label only moves when both coordinates differ from the grab point. A move that
-            ' leaves either axis of the pointer exactly on the grab point is ignored.
-            If l2.X <> OriginalLabelMousePos.X And l2.Y <> OriginalLabelMousePos.Y Then
+            ' The label moves when either coordinate differs from the grab point, so straight
+            ' horizontal or vertical drags move it too.
+            If l2.X <> OriginalLabelMousePos.X Or l2.Y <> OriginalLabelMousePos.Y Then
                 ' Left/Top alignment makes the Margin an absolute offset from the canvas's
                 ' top-left corner.
                 DragLabel.HorizontalAlignment = HorizontalAlignment.Left
@@ -227,10 +227,8 @@ Partial Public Class MainWindow
             CanvasBorder.BorderThickness = New Thickness(0)
             CanvasPreview.Width = imgPreview.Width + Effect.LeftBorderThickness + Effect.RightBorderThickness
             CanvasPreview.Height = imgPreview.Height + Effect.TopBorderThickness + Effect.BottomBorderThickness
-            ' These lines read the stored PhotoEffect, not Effect. PhotoEffect is only replaced
-            ' further down, so it must already be set when this runs.
-            ImageActualWidth = imgPreview.Width + PhotoEffect.LeftBorderThickness + PhotoEffect.RightBorderThickness
-            ImageActualHeight = imgPreview.Height + PhotoEffect.TopBorderThickness + PhotoEffect.BottomBorderThickness
+            ImageActualWidth = imgPreview.Width + Effect.LeftBorderThickness + Effect.RightBorderThickness
+            ImageActualHeight = imgPreview.Height + Effect.TopBorderThickness + Effect.BottomBorderThickness
         Else
             ImageBorder.BorderThickness = New Thickness(0)
             CanvasBorder.BorderThickness = effectBorderThickness
@@ -292,7 +290,7 @@ Partial Public Class MainWindow
                 CanvasBorder.HorizontalAlignment = HorizontalAlignment.Right
                 CanvasBorder.VerticalAlignment = VerticalAlignment.Bottom
                 CanvasOuter.Height = imgPreview.Height + (ShadowEffect.BlurRadius + ShadowEffect.ShadowDepth) / 2 + Effect.TopBorderThickness + Effect.BottomBorderThickness
-                CanvasOuter.Width = imgPreview.Width + (ShadowEffect.BlurRadius + Effect.ShadowSpread) / 2 + Effect.LeftBorderThickness + Effect.RightBorderThickness
+                CanvasOuter.Width = imgPreview.Width + (ShadowEffect.BlurRadius + ShadowEffect.ShadowDepth) / 2 + Effect.LeftBorderThickness + Effect.RightBorderThickness
             Case 180
                 CanvasBorder.HorizontalAlignment = HorizontalAlignment.Right
                 CanvasBorder.VerticalAlignment = VerticalAlignment.Center
@@ -404,7 +402,7 @@ Partial Public Class MainWindow
             Dim Panel As StackPanel = FilterListItem.Content
             FilterListItem.Tag = Main.SelectedFilter
             CType(Panel.Children.Item(0), CheckBox).IsChecked = True
-            CType(Panel.Children.Item(2), Label).Content = "Filter - " & Main.SelectedFilter.ToString()
+            CType(Panel.Children.Item(2), Label).Content = General.Phrases("298") & " - " & Main.SelectedFilter.ToString()
         End If
     End Sub
     Private Sub Filter_Checked(sender As Object, e As RoutedEventArgs)
@@ -533,7 +531,8 @@ Partial Public Class MainWindow
     '''Makes the Image Filter
     '''</summary>
     Private Sub MakeFilterImage()
-        ' Precondition: imgPreview.Tag holds the path of the shown file, and PhotoEffect is set.
+        ' Needs imgPreview.Tag, the path of the shown file; without an image there is nothing to do.
+        If imgPreview.Tag Is Nothing Then Exit Sub
         Dim bs As BitmapSource
 
         ' Rotation is recomputed from the menu state on every call, overriding any value set

@@ -435,7 +435,8 @@ Public Class QRWindowSettings
 
         If Not String.IsNullOrEmpty(General.PreviewImage) Then
 
-            Dim decoder As BitmapDecoder = BitmapDecoder.Create(New FileStream(General.PreviewImage, FileMode.Open, FileAccess.Read, FileShare.Read), BitmapCreateOptions.PreservePixelFormat, BitmapCacheOption.None)
+            Dim fs As New FileStream(General.PreviewImage, FileMode.Open, FileAccess.Read, FileShare.Read)
+            Dim decoder As BitmapDecoder = BitmapDecoder.Create(fs, BitmapCreateOptions.PreservePixelFormat, BitmapCacheOption.None)
             Dim metadata As BitmapMetadata = decoder.Frames(0).Metadata
             General.AllMetadataItems.Clear()
             Dim ext = Path.GetExtension(General.PreviewImage).ToLower
@@ -512,6 +513,7 @@ Public Class QRWindowSettings
 
                 End If
             End If
+            fs.Close()
         End If
 
     End Sub

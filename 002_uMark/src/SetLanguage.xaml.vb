@@ -19,9 +19,10 @@ Public Class SetLanguage
 
     Try
       Dim url = ServiceAddress & "Lang/default.xml"
-      Dim wc As New WebClient With {.Encoding = Encoding.UTF8}
-      Dim xml As String = wc.DownloadString(url)
-      wc.Dispose()
+      Dim xml As String
+      Using wc As New WebClient With {.Encoding = Encoding.UTF8}
+        xml = wc.DownloadString(url)
+      End Using
       lbLanguages.Items.Clear()
       Dim xd As New Xml.XmlDocument
       xd.LoadXml(xml)
@@ -44,7 +45,7 @@ Public Class SetLanguage
 
   Private Sub Button1_Click(sender As Object, e As RoutedEventArgs) Handles Button1.Click
     ' Eventuell Sprache ändern
-    If CType(cmbLanguage.SelectedItem, ComboBoxItem).Tag <> Lang Then
+    If cmbLanguage.SelectedItem IsNot Nothing AndAlso CType(cmbLanguage.SelectedItem, ComboBoxItem).Tag <> Lang Then
       Lang = CType(cmbLanguage.SelectedItem, ComboBoxItem).Tag
       SetRegValue(Microsoft.Win32.Registry.CurrentUser, "Software\Landaren\uMark", "Lang", Lang)
       MsgBox(Phrases("183"), MsgBoxStyle.Information)
@@ -106,7 +107,8 @@ Public Class SetLanguage
         Dim url As String = ServiceAddress & "Lang/"
         url += CType(lbLanguages.SelectedItem, ListBoxItem).Tag
         Dim destFile As String = IO.Path.GetTempPath
-        destFile += CType(lbLanguages.SelectedItem, ListBoxItem).Tag
+        ' The pack's name comes from the server's list, so only its file name part is used.
+        destFile += IO.Path.GetFileName(CType(lbLanguages.SelectedItem, ListBoxItem).Tag)
         Dim destDir As String = AppDomain.CurrentDomain.BaseDirectory & "Languages\"
         Using client As New WebClient()
           client.DownloadFile(url, destFile)

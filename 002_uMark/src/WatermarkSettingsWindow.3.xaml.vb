@@ -353,17 +353,19 @@ Partial Public Class WatermarkSettingsWindow
         End While
         If String.IsNullOrEmpty(General.PreviewImage) Then Exit Sub
 
-        Dim decoder As BitmapDecoder = BitmapDecoder.Create(New IO.FileStream(General.PreviewImage, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read), BitmapCreateOptions.PreservePixelFormat, BitmapCacheOption.None)
+        Dim fs As New IO.FileStream(General.PreviewImage, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
+        Dim decoder As BitmapDecoder = BitmapDecoder.Create(fs, BitmapCreateOptions.PreservePixelFormat, BitmapCacheOption.None)
         Dim metadata As BitmapMetadata = decoder.Frames(0).Metadata
         General.AllMetadataItems.Clear()
         Dim ext = IO.Path.GetExtension(General.PreviewImage).ToLower
-        If IsNothing(metadata) Or Not (ext = ".jpg" Or ext = ".jpeg" Or ext = ".tif" Or ext = ".tiff") Then Exit Sub
+        If IsNothing(metadata) Or Not (ext = ".jpg" Or ext = ".jpeg" Or ext = ".tif" Or ext = ".tiff") Then fs.Close() : Exit Sub
         Try
             General.CaptureMetadata(metadata.GetQuery("/app1/ifd"), "/app1/ifd", 1)
             General.CaptureMetadata(metadata.GetQuery("/app13/{ushort=0}/{ulonglong=61857348781060}/iptc"), "/app13/{ushort=0}/{ulonglong=61857348781060}/iptc", 2)
         Catch ex As Exception
             ex.ToString()
         End Try
+        fs.Close()
 
         For Each item As RawMetadataItem In General.AllMetadataItems
             Try
