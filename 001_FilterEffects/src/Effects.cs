@@ -134,9 +134,10 @@ namespace FilterEffects
                         // The earlier clip is saved and put back so that only this fill is limited
                         // to the image bounds.
                         Region oldClip = g.Clip;
-                        g.Clip = new Region(outerRect);
+                        g.SetClip(outerRect);
                         g.FillRectangle(pgb, innerRect);
                         g.Clip = oldClip;
+                        oldClip.Dispose();
                     }
                 }
             }
@@ -179,9 +180,10 @@ namespace FilterEffects
                         pgb.Blend = blend;
 
                         Region oldClip = g.Clip;
-                        g.Clip = new Region(outerRect);
+                        g.SetClip(outerRect);
                         g.FillRectangle(pgb, innerRect);
                         g.Clip = oldClip;
+                        oldClip.Dispose();
                     }
                 }
             }
@@ -194,8 +196,8 @@ namespace FilterEffects
             Bitmap NewImage = new Bitmap(orginalImage);
             // Both bitmaps are locked as 24bpp, so pixels are three bytes each whatever format the
             // source uses; the source is also locked, so it cannot be locked elsewhere until
-            // UnlockBits runs.
-            BitmapData bmOriginalData = orginalImage.LockBits(new Rectangle(0, 0, orginalImage.Width, orginalImage.Height), ImageLockMode.ReadWrite, PixelFormat.Format24bppRgb);
+            // UnlockBits runs. The source is only read, so unlocking writes nothing back to it.
+            BitmapData bmOriginalData = orginalImage.LockBits(new Rectangle(0, 0, orginalImage.Width, orginalImage.Height), ImageLockMode.ReadOnly, PixelFormat.Format24bppRgb);
             BitmapData bmNewData = NewImage.LockBits(new Rectangle(0, 0, orginalImage.Width, orginalImage.Height), ImageLockMode.ReadWrite, PixelFormat.Format24bppRgb);
 
             int originalStride = bmOriginalData.Stride;
@@ -268,7 +270,7 @@ namespace FilterEffects
             BitmapData data = NewBitmap.LockBits(
                 new Rectangle(0, 0, NewBitmap.Width, NewBitmap.Height),
                 ImageLockMode.ReadWrite,
-                NewBitmap.PixelFormat);
+                PixelFormat.Format32bppArgb);
             int Height = NewBitmap.Height;
             int Width = NewBitmap.Width;
 
@@ -311,9 +313,9 @@ namespace FilterEffects
                         row[columnOffset + 1] = (byte)iG;
                         row[columnOffset + 2] = (byte)iR;
 
-                        // Steps four bytes per pixel, so the loop expects a 32-bit pixel format;
-                        // B, G and R are read at offsets 0 to 2 and the fourth byte is left as it
-                        // is.
+                        // Steps four bytes per pixel, matching the 32bpp ARGB lock whatever format
+                        // the bitmap has; B, G and R are read at offsets 0 to 2 and the fourth byte
+                        // is left as it is.
                         columnOffset += 4;
                     }
                 }
@@ -403,6 +405,7 @@ namespace FilterEffects
                 // from that measurement.
                 SizeF strSize = g.MeasureString(Text, font);
                 Bitmap b2 = new Bitmap((int)strSize.Width, (int)strSize.Height);
+                g.Dispose();
                 g = Graphics.FromImage(b2);
                 //-----------------------------
                 // Settings
@@ -419,9 +422,11 @@ namespace FilterEffects
                 // Font.Style is cast to int because AddString takes the style as an int.
                 p.AddString(Text, font.FontFamily, (int)font.Style, font.Size, new Rectangle(0, 0, (int)strSize.Width, (int)strSize.Height), format);
 
-                g.DrawPath(new Pen(OutlineColor, Thickness), p);
+                using (Pen pen = new Pen(OutlineColor, Thickness))
+                    g.DrawPath(pen, p);
 
                 p.Dispose();
+                g.Dispose();
                 // The StringFormat passed in is disposed here, so callers cannot use it again
                 // after the call.
                 format.Dispose();
@@ -455,6 +460,7 @@ namespace FilterEffects
                 // that ShadowOffest adds.
                 Bitmap b2 = new Bitmap((int)(sWidth + (0.11) * sWidth), (int)(sHeight + 10));
 
+                g.Dispose();
                 g = Graphics.FromImage(b2);
                 //-----------------------------
                 // Settings
@@ -468,6 +474,7 @@ namespace FilterEffects
 
                 ot.DrawString(g, font.FontFamily, font.Style, (int)font.Size, Text, new Rectangle(0, 0, (int)(sWidth + (0.11) * sWidth), (int)(sHeight + 10)), strFormat);
                 g.Dispose();
+                ot.Dispose();
 
                 return b2;
             }
@@ -495,6 +502,7 @@ namespace FilterEffects
                 // around the measured text.
                 Bitmap b2 = new Bitmap((int)(sWidth + (0.15) * sWidth), (int)sHeight + 15); // Empty Bitmap
 
+                g.Dispose();
                 g = Graphics.FromImage(b2);
 
                 //-----------------------------

@@ -41,6 +41,14 @@ namespace FilterEffects.Tests
         }
 
         [Fact]
+        public void SepiaLeavesTheSourceAlphaAlone()
+        {
+            Bitmap source = Filled(Color.FromArgb(128, 100, 100, 100));
+            Effects.Sepia(source);
+            Assert.Equal(128, source.GetPixel(1, 1).A);
+        }
+
+        [Fact]
         public void RoundCornersLeavesCornerInBackgroundAndCentreUnchanged()
         {
             Bitmap result = Effects.RoundCorners(Filled(Color.Red), 10, Color.Blue);
@@ -82,6 +90,18 @@ namespace FilterEffects.Tests
             Assert.True(result.GetPixel(30, 20).R < 80);
             Assert.True(result.GetPixel(5, 5).R > Color.LightGray.R);
             Assert.Equal(80, source.GetPixel(30, 20).R);
+        }
+
+        [Fact]
+        public void ContrastChangesEveryPixelOfA24BitImageAlike()
+        {
+            // Width 5 gives 15 bytes of pixels in a 16-byte row.
+            Bitmap source = new Bitmap(5, 3, PixelFormat.Format24bppRgb);
+            using (var g = Graphics.FromImage(source)) g.Clear(Color.FromArgb(80, 80, 80));
+            Bitmap result = Effects.Contrast(source, 50);
+            for (int y = 0; y < 3; y++)
+                for (int x = 0; x < 5; x++)
+                    Assert.Equal(Color.FromArgb(20, 20, 20).ToArgb(), result.GetPixel(x, y).ToArgb());
         }
 
         [Fact]
