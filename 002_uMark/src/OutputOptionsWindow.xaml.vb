@@ -116,7 +116,12 @@ Partial Public Class OutputOptionsWindow
             ' those run only in the Else branch.
             If Not Directory.Exists(txtSaveLocation.Text) Then
                 If MsgBox(Phrases("129"), MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
-                    Directory.CreateDirectory(txtSaveLocation.Text)
+                    Try
+                        Directory.CreateDirectory(txtSaveLocation.Text)
+                    Catch ex As Exception
+                        MsgBox(phrases("291"))
+                        Exit Sub
+                    End Try
                 Else : Exit Sub
                 End If
             Else
@@ -137,16 +142,16 @@ Partial Public Class OutputOptionsWindow
         End If
 
         ' With aspect ratio preserved, one absolute side is enough. Without it, both sides are
-        ' required.
-        If chkResize.IsChecked And rbResizeAbsolute.IsChecked Then
-            If chkPreserveAspectRatio.IsChecked Then
+        ' required. The longest side mode needs its size either way.
+        If chkResize.IsChecked And (rbResizeAbsolute.IsChecked Or rbLongest.IsChecked) Then
+            If chkPreserveAspectRatio.IsChecked And Not rbLongest.IsChecked Then
                 If txtResizeAbsoluteH.Text.Trim = "" And txtResizeAbsoluteW.Text.Trim = "" Then
                     MsgBox(Phrases("130"), MsgBoxStyle.Information)
                     Exit Sub
                 End If
             Else
                 If rbLongest.IsChecked Then
-                    If txtLongSize.Text.Trim = "" Then
+                    If Not IsNumeric(txtLongSize.Text) OrElse Math.Abs(CDbl(txtLongSize.Text)) >= Integer.MaxValue Then
                         MsgBox("You need to enter the size of the longest side of the image", MsgBoxStyle.Information)
                         Exit Sub
                     End If
@@ -218,19 +223,20 @@ Partial Public Class OutputOptionsWindow
         Me.Hide()
     End Sub
     ''' <summary>
-    ''' Tests write access by creating and deleting test.txt in the folder. Any existing test.txt
-    ''' there is overwritten and then removed. Any exception, including a missing folder, gives
+    ''' Tests write access by creating and deleting a new file with a random name in the folder.
+    ''' Only the file the probe created is removed. Any exception, including a missing folder, gives
     ''' False.
     ''' </summary>
     Private Function IsAccessible(ByVal Directory As String) As Boolean
         Dim accessible As Boolean = True
+        Dim probe As String = Directory & "\" & Path.GetRandomFileName()
         Try
-            System.IO.File.Create(Directory & "\" & "test.txt").Dispose()
+            System.IO.File.Open(probe, FileMode.CreateNew).Dispose()
         Catch ex As Exception
             accessible = False
         Finally
-            If File.Exists(Directory & "\" & "test.txt") Then
-                File.Delete(Directory & "\" & "test.txt")
+            If accessible Then
+                File.Delete(probe)
             End If
 
         End Try
@@ -282,7 +288,7 @@ Partial Public Class OutputOptionsWindow
             For Each xn As XmlNode In outputSetting.ChildNodes
                 Select Case xn.Name
                     Case "SavePath"
-                        ' The access probe writes test.txt into this folder as a side effect.
+                        ' The access probe creates and removes a randomly named file in this folder.
                         If IsAccessible(xn.ChildNodes(0).Value) Then
                             txtSaveLocation.Text = xn.ChildNodes(0).Value
                         End If
@@ -433,9 +439,11 @@ Partial Public Class OutputOptionsWindow
         End If
 
         EnableDisableResizeControls()
-        EnableDisableAbsoluteResizeControls()
-        EnableDisablePercentageResizeControls()
-        EnableDisableLongestSizeControls()
+        If chkResize.IsChecked Then
+            EnableDisableAbsoluteResizeControls()
+            EnableDisablePercentageResizeControls()
+            EnableDisableLongestSizeControls()
+        End If
     End Sub
 
     Private Sub chkResize_Unchecked(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles chkResize.Unchecked
@@ -603,7 +611,7 @@ Partial Public Class OutputOptionsWindow
     End Sub
 
     ''' <summary>
-    ''' Empty, non-numeric or negative text is replaced by 100. That assignment raises this handler
+    ''' Empty, non-numeric, negative or over-long text is replaced by 100. That assignment raises this handler
     ''' again, which then mirrors 100 to the height if aspect ratio is kept. Zero is accepted.
     ''' </summary>
     Private Sub txtResizePercentW_TextChanged(ByVal sender As System.Object, ByVal e As System.Windows.Controls.TextChangedEventArgs) Handles txtResizePercentW.TextChanged
@@ -612,7 +620,7 @@ Partial Public Class OutputOptionsWindow
             txtResizePercentW.Text = 100
             Exit Sub
         Else
-            If Not IsNumeric(txtResizePercentW.Text) Then
+            If Not IsNumeric(txtResizePercentW.Text) OrElse Math.Abs(CDbl(txtResizePercentW.Text)) >= Integer.MaxValue Then
                 txtResizePercentW.Text = 100
                 Exit Sub
             End If
@@ -635,7 +643,7 @@ Partial Public Class OutputOptionsWindow
             Exit Sub
         Else
 
-            If Not IsNumeric(txtResizePercentH.Text) Then
+            If Not IsNumeric(txtResizePercentH.Text) OrElse Math.Abs(CDbl(txtResizePercentH.Text)) >= Integer.MaxValue Then
                 txtResizePercentH.Text = 100
                 Exit Sub
             End If
@@ -653,7 +661,7 @@ Partial Public Class OutputOptionsWindow
         ' Unlike the percentage boxes, the absolute boxes may stay empty, because OK needs only
         ' one side when aspect ratio is kept.
         If txtResizeAbsoluteW.Text.Trim = "" Then Exit Sub
-        If Not IsNumeric(txtResizeAbsoluteW.Text) Then
+        If Not IsNumeric(txtResizeAbsoluteW.Text) OrElse Math.Abs(CDbl(txtResizeAbsoluteW.Text)) >= Integer.MaxValue Then
             txtResizeAbsoluteW.Text = 100
             Exit Sub
         End If
@@ -665,7 +673,7 @@ Partial Public Class OutputOptionsWindow
     Private Sub txtResizeAbsoluteH_TextChanged(ByVal sender As System.Object, ByVal e As System.Windows.Controls.TextChangedEventArgs) Handles txtResizeAbsoluteH.TextChanged
         If Not Me.IsLoaded Then Exit Sub
         If txtResizeAbsoluteH.Text.Trim = "" Then Exit Sub
-        If Not IsNumeric(txtResizeAbsoluteH.Text) Then
+        If Not IsNumeric(txtResizeAbsoluteH.Text) OrElse Math.Abs(CDbl(txtResizeAbsoluteH.Text)) >= Integer.MaxValue Then
             txtResizeAbsoluteH.Text = 100
             Exit Sub
         End If
@@ -699,7 +707,7 @@ Partial Public Class OutputOptionsWindow
         If Not Me.IsLoaded Then Exit Sub
         label77.IsEnabled = rbLongest.IsChecked
         txtLongSize.IsEnabled = rbLongest.IsChecked
-        chkDontEnlarge.IsEnabled = rbLongest.IsChecked
+        chkDontEnlarge.IsEnabled = rbLongest.IsChecked Or rbResizeAbsolute.IsChecked
     End Sub
     Private Sub EnableDisableAbsoluteResizeControls()
         If Not Me.IsLoaded Then Exit Sub
