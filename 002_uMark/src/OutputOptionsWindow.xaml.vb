@@ -119,7 +119,7 @@ Partial Public Class OutputOptionsWindow
                     Try
                         Directory.CreateDirectory(txtSaveLocation.Text)
                     Catch ex As Exception
-                        MsgBox(phrases("291"))
+                        MsgBox(Phrases("291"))
                         Exit Sub
                     End Try
                 Else : Exit Sub
@@ -128,7 +128,7 @@ Partial Public Class OutputOptionsWindow
                 'check if we have access to the folder
                 If Not Me.IsAccessible(txtSaveLocation.Text) Then
                     'no access
-                    MsgBox(phrases("291"))
+                    MsgBox(Phrases("291"))
                     Exit Sub
                 End If
                 'test if the output folder is in the list of inputs who have the original folder structure
@@ -421,7 +421,7 @@ Partial Public Class OutputOptionsWindow
             'check if we have access to the folder
             If Not Me.IsAccessible(ofd.SelectedPath) Then
                 'no access
-                MsgBox(phrases("291"))
+                MsgBox(Phrases("291"))
                 Exit Sub
             End If
             txtSaveLocation.Text = ofd.SelectedPath
