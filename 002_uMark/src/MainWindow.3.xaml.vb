@@ -307,9 +307,13 @@ Partial Public Class MainWindow
                 wLabel.Content = qrControl
                 PositionWatermarks(w)
                 wLabel.Cursor = Cursors.SizeAll
+                RemoveHandler wLabel.MouseDown, AddressOf Handle_MouseDown
                 AddHandler wLabel.MouseDown, AddressOf Handle_MouseDown
+                RemoveHandler wLabel.MouseDoubleClick, AddressOf Handle_DoubleClick
                 AddHandler wLabel.MouseDoubleClick, AddressOf Handle_DoubleClick
+                RemoveHandler wLabel.MouseUp, AddressOf Handle_MouseUp
                 AddHandler wLabel.MouseUp, AddressOf Handle_MouseUp
+                RemoveHandler wLabel.MouseMove, AddressOf Handle_MouseMove
                 AddHandler wLabel.MouseMove, AddressOf Handle_MouseMove
 
                 If w.IsEnabled Then
@@ -448,12 +452,16 @@ Partial Public Class MainWindow
 
             PositionWatermarks(wShape)
             objLabel.Cursor = Cursors.SizeAll
+            RemoveHandler objLabel.MouseDoubleClick, AddressOf Handle_DoubleClick
             AddHandler objLabel.MouseDoubleClick, AddressOf Handle_DoubleClick
             ' In "Free" mode only the double-click is wired for shapes: MouseDown captures the mouse
             ' and MouseUp releases it, so they come together with MouseMove.
             If Mode <> "Free" Then
+                RemoveHandler objLabel.MouseDown, AddressOf Handle_MouseDown
                 AddHandler objLabel.MouseDown, AddressOf Handle_MouseDown
+                RemoveHandler objLabel.MouseUp, AddressOf Handle_MouseUp
                 AddHandler objLabel.MouseUp, AddressOf Handle_MouseUp
+                RemoveHandler objLabel.MouseMove, AddressOf Handle_MouseMove
                 AddHandler objLabel.MouseMove, AddressOf Handle_MouseMove
             End If
 
@@ -693,12 +701,13 @@ Partial Public Class MainWindow
             ' screen. For example, 5% of 1000 pixels at 96 DPI is 50 px, or 37.5 pt, which rounds
             ' to 38. DpiY is used whenever Pixel equals ImageActualHeight, including when width
             ' and height are equal.
-            Dim GFX As System.Drawing.Graphics = System.Drawing.Graphics.FromHwnd(IntPtr.Zero)
-            If Pixel = ImageActualHeight Then
-                Return (((Percent / 100) * Pixel) * 72) / GFX.DpiY
-            Else
-                Return (((Percent / 100) * Pixel) * 72) / GFX.DpiX
-            End If
+            Using GFX As System.Drawing.Graphics = System.Drawing.Graphics.FromHwnd(IntPtr.Zero)
+                If Pixel = ImageActualHeight Then
+                    Return (((Percent / 100) * Pixel) * 72) / GFX.DpiY
+                Else
+                    Return (((Percent / 100) * Pixel) * 72) / GFX.DpiX
+                End If
+            End Using
         Catch ex As Exception
             LogError(ex)
             ' Returns 1 on failure, so callers always get a usable font size.

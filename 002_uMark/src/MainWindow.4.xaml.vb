@@ -138,7 +138,7 @@ Partial Public Class MainWindow
         ' Stepping by 4 visits one pixel per pass, in B, G, R, A byte order. Zeroing all four
         ' bytes gives a fully transparent pixel in premultiplied format.
         For i As Integer = 0 To CInt(arraySize - 1) Step 4
-            If ((pixels(1) = RemoveColor.R) And (RemoveColor.G = pixels(2)) And (RemoveColor.B = pixels(3))) Then
+            If ((pixels(i + 2) = RemoveColor.R) And (RemoveColor.G = pixels(i + 1)) And (RemoveColor.B = pixels(i))) Then
                 pixels(i) = 0
                 pixels(i + 1) = 0
                 pixels(i + 2) = 0
@@ -230,6 +230,7 @@ Partial Public Class MainWindow
                             Dim rect As System.Drawing.Rectangle = New System.Drawing.Rectangle(0, 0, NonTransparentBitmap.Width, NonTransparentBitmap.Height)
 
                             G.DrawImage(NewBitmap, rect, 0, 0, NewBitmap.Width, NewBitmap.Height, System.Drawing.GraphicsUnit.Pixel, ImageAttributes)
+                            NewBitmap.Dispose()
 
                             ' ---clone the bitmap as the end result---
                             ' ---so that it could be placed on top of the image without hiding it---

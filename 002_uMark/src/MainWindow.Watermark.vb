@@ -104,11 +104,11 @@ Partial Public Class MainWindow
                         If w.ShadowDirection = 45 Then
                             shadowDirection = New System.Drawing.Point(w.OutlineThickness, -1 * w.OutlineThickness)
                         ElseIf w.ShadowDirection = 135 Then
-                            shadowDirection = New System.Drawing.Point(-1 * w.OutlineThickness, w.OutlineThickness)
-                        ElseIf w.ShadowDirection = 225 Then
-                            shadowDirection = New System.Drawing.Point(w.OutlineThickness, w.OutlineThickness)
-                        ElseIf w.ShadowDirection = 315 Then
                             shadowDirection = New System.Drawing.Point(-1 * w.OutlineThickness, -1 * w.OutlineThickness)
+                        ElseIf w.ShadowDirection = 225 Then
+                            shadowDirection = New System.Drawing.Point(-1 * w.OutlineThickness, w.OutlineThickness)
+                        ElseIf w.ShadowDirection = 315 Then
+                            shadowDirection = New System.Drawing.Point(w.OutlineThickness, w.OutlineThickness)
                         End If
                         ETBB = FilterEffects.Effects.Generate3DText(labelText, textFont, ImageActualHeight, ImageActualWidth, w.OutlineThickness, outlineColor, newColor, outlineColor, w.OutlineThickness, shadowDirection, strFormat)
                     ElseIf w.TextEffect = TextEffect.EmbossedText Then
@@ -166,7 +166,9 @@ Partial Public Class MainWindow
                             lbl.Effect = Nothing
                         End If
                         If ETBB IsNot Nothing Then
-                            bs = System.Windows.Interop.Imaging.CreateBitmapSourceFromHBitmap(ETBB.GetHbitmap(), IntPtr.Zero, Int32Rect.Empty, BitmapSizeOptions.FromWidthAndHeight(ETBB.Width, ETBB.Height))
+                            Dim hBitmap As IntPtr = ETBB.GetHbitmap()
+                            bs = System.Windows.Interop.Imaging.CreateBitmapSourceFromHBitmap(hBitmap, IntPtr.Zero, Int32Rect.Empty, BitmapSizeOptions.FromWidthAndHeight(ETBB.Width, ETBB.Height))
+                            DeleteObject(hBitmap)
                         Else
                             bs = Nothing
                         End If
@@ -202,6 +204,7 @@ Partial Public Class MainWindow
                         ETBB = Nothing
                     End If
                     outlineColor = Nothing
+                    textFont.Dispose()
                     textFont = Nothing
                     newColor = Nothing
                     ETB = Nothing
@@ -229,6 +232,7 @@ Partial Public Class MainWindow
                                     imgAttr.SetRemapTable(colorMapArray)
                                     Dim rect As New Rectangle(0, 0, bitmapTemp.Width, bitmapTemp.Height)
                                     g.DrawImage(bmap, rect, 0, 0, bmap.Width, bmap.Height, GraphicsUnit.Pixel, imgAttr)
+                                    bmap.Dispose()
                                     ' Cloned so the result outlives bitmapTemp, which is disposed
                                     ' at the end of the Using block.
                                     bmap = bitmapTemp.Clone
@@ -241,9 +245,13 @@ Partial Public Class MainWindow
                     End If
                     ' Greyscale runs after the colour remap, so the remap matches the picture's
                     ' real colours rather than their grey values.
+                    Dim colorBmap As Bitmap = bmap
                     If w.CreateBW Then bmap = FilterEffects.Effects.Grayscale(bmap)
+                    If bmap IsNot colorBmap Then colorBmap.Dispose()
 
-                    bs = System.Windows.Interop.Imaging.CreateBitmapSourceFromHBitmap(bmap.GetHbitmap(), IntPtr.Zero, Int32Rect.Empty, BitmapSizeOptions.FromWidthAndHeight(bmap.Width, bmap.Height))
+                    Dim hBitmap As IntPtr = bmap.GetHbitmap()
+                    bs = System.Windows.Interop.Imaging.CreateBitmapSourceFromHBitmap(hBitmap, IntPtr.Zero, Int32Rect.Empty, BitmapSizeOptions.FromWidthAndHeight(bmap.Width, bmap.Height))
+                    DeleteObject(hBitmap)
                     '-- Dispose bitmap
                     bmap.Dispose()
                     bmap = Nothing
@@ -379,8 +387,11 @@ Partial Public Class MainWindow
                 ' Dragging handlers are attached only when the mode is not "Free".
                 If Main.Mode <> "Free" Then
                     lbl.Cursor = Cursors.SizeAll
+                    RemoveHandler lbl.MouseDown, AddressOf Handle_MouseDown
                     AddHandler lbl.MouseDown, AddressOf Handle_MouseDown
+                    RemoveHandler lbl.MouseUp, AddressOf Handle_MouseUp
                     AddHandler lbl.MouseUp, AddressOf Handle_MouseUp
+                    RemoveHandler lbl.MouseMove, AddressOf Handle_MouseMove
                     AddHandler lbl.MouseMove, AddressOf Handle_MouseMove
                 End If
             Else 'Tiling is enabled
@@ -500,10 +511,16 @@ Partial Public Class MainWindow
             End If
             ' Snapshot is taken after the sizes written into w above.
             PreviousWatermark = w.Clone
+            RemoveHandler lbl.MouseDoubleClick, AddressOf Handle_DoubleClick
             AddHandler lbl.MouseDoubleClick, AddressOf Handle_DoubleClick
             lbl = Nothing
         End If
     End Sub
+
+    ' Frees the HBITMAP that GetHbitmap hands over once a BitmapSource has been made from it.
+    <System.Runtime.InteropServices.DllImport("gdi32.dll")>
+    Private Shared Function DeleteObject(hObject As IntPtr) As Boolean
+    End Function
 
     Private Function DegToRad(degrees As Double) As Double
         Return (degrees * Math.PI) / 180
