@@ -523,7 +523,8 @@ Module General
                 Case Else : Return Str
             End Select
 
-            Dim fs As New FileStream(ImageName, FileMode.Open, FileAccess.Read, FileShare.Read)
+            ' The file is closed when the Using block is left, by a Return or a throw alike.
+            Using fs As New FileStream(ImageName, FileMode.Open, FileAccess.Read, FileShare.Read)
             Dim frame As BitmapFrame = CType(BitmapDecoder.Create(fs, _
             BitmapCreateOptions.PreservePixelFormat, BitmapCacheOption.None).Frames(0).Clone, BitmapFrame)
 
@@ -533,7 +534,8 @@ Module General
             ' ExifTagID is a decimal number held in a string. A non-numeric ID makes CDbl throw,
             ' and the outer Catch returns "". IDs below 1000 are looked up directly under the ifd
             ' block and all others under subifd, e.g. 306 gives "/app1/ifd/exif:{uint=306}" and
-            ' 36867 gives "/app1/ifd/exif/subifd:{uint=36867}".
+            ' 36867 gives "/app1/ifd/exif/subifd:{uint=36867}". A tag above 1000 that subifd lacks
+            ' is looked up under the ifd block as well, where Copyright, XPTitle and XPAuthor sit.
             If CDbl(ExifTagID) < 1000 Then
                 Query = "/app1/ifd/exif:{uint=" & ExifTagID & "}"
             Else
@@ -541,7 +543,9 @@ Module General
             End If
             Try
                 Dim result As Object = CType(data.GetQuery(Query), Object)
-                ' A 64-bit result is read as one packed rational. BitConverter.GetBytes puts the
+                If result Is Nothing Then result = data.GetQuery("/app1/ifd/exif:{uint=" & ExifTagID & "}")
+                ' A 64-bit result is read as one packed rational, signed (SRATIONAL) when it is an
+                ' Int64 and unsigned when a ULong. BitConverter.GetBytes puts the
                 ' low 32 bits first on little-endian hardware, so the numerator comes from the low
                 ' half and the denominator from the high half. A negative Int64 makes
                 ' Convert.ToUInt64 throw, and the tag then comes back as "".
@@ -550,9 +554,9 @@ Module General
                     ' kept as a fraction. Every other rational becomes a decimal, e.g. 28/10 gives
                     ' "2.8" and 5/1 gives "5.0".
                     If CDbl(ExifTagID) = 33434 Or CDbl(ExifTagID) = 37377 Then
-                        Return FormatTagRational(BitConverter.GetBytes(Convert.ToUInt64(result)), FormatInstr.FRACTION)
+                        Return FormatTagRational(BitConverter.GetBytes(Convert.ToUInt64(result)), FormatInstr.FRACTION, TypeOf result Is Int64)
                     Else
-                        Return FormatTagRational(BitConverter.GetBytes(Convert.ToUInt64(result)), FormatInstr.NO_OP)
+                        Return FormatTagRational(BitConverter.GetBytes(Convert.ToUInt64(result)), FormatInstr.NO_OP, TypeOf result Is Int64)
                     End If
                 ElseIf IsArray(result) Then
                     Dim Layer1 As System.Array = CType(result, System.Array)
@@ -618,6 +622,7 @@ Module General
             Catch ex As Exception
                 Return ""
             End Try
+            End Using
         Catch ex As Exception
             Return ""
         End Try
@@ -626,9 +631,10 @@ Module General
 
     ''' <summary>
     ''' Turns packed rationals into text. FRACTION keeps them as fractions via UFraction, and NO_OP
-    ''' divides them into decimals with at least one and at most five decimal places.
+    ''' divides them into decimals with at least one and at most five decimal places. Signed marks
+    ''' signed rationals, whose negative numerators are written with a leading "-".
     ''' </summary>
-    Private Function FormatTagRational(ByVal Fraction As Byte(), ByVal instruction As FormatInstr) As String
+    Friend Function FormatTagRational(ByVal Fraction As Byte(), ByVal instruction As FormatInstr, Optional ByVal Signed As Boolean = False) As String
 
         Try
 
@@ -643,6 +649,10 @@ Module General
                 Dim numeratorS As Integer = BitConverter.ToInt32(Fraction, i)
                 Dim denominator As UInteger = BitConverter.ToUInt32(Fraction, i + 4)
                 Dim denominatorS As Integer = BitConverter.ToInt32(Fraction, i + 4)
+                If Signed AndAlso numeratorS < 0 Then
+                    Value = String.Concat(Value, "-")
+                    numerator = CUInt(-CLng(numeratorS))
+                End If
 
                 If instruction = FormatInstr.FRACTION Then
                     Dim v As New UFraction(numerator, denominator)
@@ -687,7 +697,8 @@ Module General
             Case Else : Return Str
         End Select
 
-        Dim fs As New FileStream(ImageName, FileMode.Open, FileAccess.Read, FileShare.Read)
+        ' The file is closed when the Using block is left, also when decoding or the query throws.
+        Using fs As New FileStream(ImageName, FileMode.Open, FileAccess.Read, FileShare.Read)
         Dim frame As BitmapFrame = CType(BitmapDecoder.Create(fs, _
         BitmapCreateOptions.PreservePixelFormat, BitmapCacheOption.None).Frames(0).Clone, BitmapFrame)
 
@@ -732,6 +743,7 @@ Module General
         Else
             Str = result.ToString
         End If
+        End Using
 
         Return Str
 
@@ -753,7 +765,7 @@ Module General
         Dim lc As String = ExifTags.Item(ExifTagID)
         Select Case lc
             Case "LightSource"
-                ' Every branch converts the code with CInt. A non-numeric code, such as a
+                ' Each branch but ApertureValue uses CInt. A non-numeric code, such as a
                 ' space-separated array string from GetEXIFValue, throws InvalidCastException. A
                 ' fractional code is rounded to the nearest even integer, e.g. "2.5" gives 2.
                 Select Case CInt(ExifCode)
@@ -797,18 +809,9 @@ Module General
                     Case Else : ExifValue = "reserved"
                 End Select
             Case "ApertureValue"
-                Select Case CInt(ExifCode)
-                    Case 0 : ExifValue = "Not defined"
-                    Case 1 : ExifValue = "Manual"
-                    Case 2 : ExifValue = "Normal program"
-                    Case 3 : ExifValue = "Aperture priority"
-                    Case 4 : ExifValue = "Shutter priority"
-                    Case 5 : ExifValue = "Creative program (biased toward depth of field)"
-                    Case 6 : ExifValue = "Action program (biased toward fast shutter speed)"
-                    Case 7 : ExifValue = "Portrait mode (for closeup photos with the background out of focus)"
-                    Case 8 : ExifValue = "Landscape mode (for landscape photos with the background in focus)"
-                    Case Else : ExifValue = "reserved"
-                End Select
+                ' An APEX aperture value Av is shown as its f-number, 2^(Av/2), with one decimal
+                ' place, e.g. "5.0" gives "5.7".
+                ExifValue = (2 ^ (CDbl(ExifCode) / 2)).ToString("0.0")
             Case "SensingMethod"
                 Select Case CInt(ExifCode)
                     Case 1 : ExifValue = "Not defined"
@@ -1156,11 +1159,16 @@ Module General
             ' The folder name is the language code itself, so Lang must match a folder under
             ' Languages.
             Dim LangPhrasesFile = AppDomain.CurrentDomain.BaseDirectory & "\Languages\" & Lang & "\phrases.lr"
-            ' Phrases is created before the file is loaded. A missing or unreadable file therefore
-            ' leaves an empty table rather than Nothing, and the outer Catch only resets Lang.
+            ' Phrases is created before the file is loaded. A missing or unreadable file falls back
+            ' to the English phrases; only when those fail too does the table stay empty.
             Phrases = New Hashtable
             Dim LangDoc As New XmlDocument
-            LangDoc.Load(LangPhrasesFile)
+            Try
+                LangDoc.Load(LangPhrasesFile)
+            Catch ex As Exception
+                Lang = "en"
+                LangDoc.Load(AppDomain.CurrentDomain.BaseDirectory & "\Languages\en\phrases.lr")
+            End Try
             Dim PhrasesNode As XmlNode
             PhrasesNode = LangDoc.SelectSingleNode("LanguagePhrases/Phrases")
 

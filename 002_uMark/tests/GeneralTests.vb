@@ -8,6 +8,16 @@ Public Class GeneralTests
         Assert.Equal("reserved", General.GetExifValueFromCode(&H9209, "2"))
         Assert.Equal("Canon", General.GetExifValueFromCode(&H10F, "Canon"))
         Assert.Equal("", General.GetExifValueFromCode(&H9209, "  "))
+        ' ApertureValue is an APEX value, shown as its f-number: 2^(5/2) is about 5.66.
+        Assert.Equal((5.7).ToString("0.0"), General.GetExifValueFromCode(&H9202, "5"))
+    End Sub
+
+    <Fact>
+    Public Sub FormatTagRationalKeepsTheSignOfASignedRational()
+        ' -2/3, as an exposure compensation is stored: numerator then denominator, 4 bytes each.
+        Dim minusTwoThirds() As Byte = BitConverter.GetBytes(-2).Concat(BitConverter.GetBytes(3)).ToArray
+        Assert.Equal((-0.66667).ToString("0.0####"), General.FormatTagRational(minusTwoThirds, General.FormatInstr.NO_OP, True))
+        Assert.Equal("-2/3", General.FormatTagRational(minusTwoThirds, General.FormatInstr.FRACTION, True))
     End Sub
 
     <Fact>
