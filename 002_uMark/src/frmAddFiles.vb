@@ -99,26 +99,41 @@ wParam As IntPtr, ByVal lParam As Object) As IntPtr
         Dim bError As Boolean
         Dim imgLogo As Image
         ' The logo is loaded once and reused for every image. Loading it is outside the per-row
-        ' Try.
+        ' Try; a logo that can't be loaded stops the batch before any row.
         If Main.AddLogoMark Then
-            imgLogo = Image.FromFile(Main.LogoPath)
+            Try
+                imgLogo = Image.FromFile(Main.LogoPath)
+            Catch ex As Exception
+                MsgBox("Please select a logo to be added as watermark", MsgBoxStyle.Exclamation)
+                Me.Cursor = System.Windows.Forms.Cursors.Arrow
+                Exit Sub
+            End Try
         End If
 
         For Each x As System.Windows.Forms.ListViewItem In lvImages.Items
 
             Try
                 img = Image.FromFile(x.Text)
+                ' Each step draws on a copy, so the image it replaces is disposed; this also
+                ' closes the source file before the marked copy is saved.
+                Dim prev As Image
 
                 If Main.AddTextMark = True Then
+                    prev = img
                     img = Main.AddText(img)
+                    prev.Dispose()
                 End If
 
                 If Main.AddLogoMark Then
+                    prev = img
                     img = Main.AddLogo(img, imgLogo)
+                    prev.Dispose()
                 End If
 
                 'Add uMark
+                prev = img
                 img = Main.AdduMark(img)
+                prev.Dispose()
 
                 'Saving image
                 Select Case LCase(Path.GetExtension(x.Text))
@@ -130,7 +145,9 @@ wParam As IntPtr, ByVal lParam As Object) As IntPtr
                         ' GIF stores at most 256 colours per frame, so the marked image is reduced
                         ' to a palette before saving.
                         Dim q As New OctreeQuantizer(255, 8)
+                        prev = img
                         img = q.Quantize(img)
+                        prev.Dispose()
                         img.Save(Path.Combine(txtOutputDirectory.Text, Path.GetFileName(x.Text)), System.Drawing.Imaging.ImageFormat.Gif)
                     Case ".jpg"
                         img.Save(Path.Combine(txtOutputDirectory.Text, Path.GetFileName(x.Text)), System.Drawing.Imaging.ImageFormat.Jpeg)
@@ -138,6 +155,7 @@ wParam As IntPtr, ByVal lParam As Object) As IntPtr
                         img.Save(Path.Combine(txtOutputDirectory.Text, Path.GetFileName(x.Text)), System.Drawing.Imaging.ImageFormat.Jpeg)
 
                 End Select
+                img.Dispose()
                 ' Row icons: 0 is set when a file is added, 1 marks a saved row and 2 a failed
                 ' one.
                 x.ImageIndex = 1
@@ -161,6 +179,7 @@ wParam As IntPtr, ByVal lParam As Object) As IntPtr
             End Try
 
         Next
+        If Main.AddLogoMark Then imgLogo.Dispose()
         Me.Cursor = System.Windows.Forms.Cursors.Arrow
 
         If bError = False Then

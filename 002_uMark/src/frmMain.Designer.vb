@@ -210,7 +210,7 @@ Partial Public Class frmMain
         'cmbFont
         '
         Me.cmbFont.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
-        Me.cmbFont.Items.AddRange(New Object() {"Arial", "Verdana", "Timer New Roman", "Courier New"})
+        Me.cmbFont.Items.AddRange(New Object() {"Arial", "Verdana", "Times New Roman", "Courier New"})
         Me.cmbFont.Location = New System.Drawing.Point(96, 56)
         Me.cmbFont.Name = "cmbFont"
         Me.cmbFont.Size = New System.Drawing.Size(112, 21)

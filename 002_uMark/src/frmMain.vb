@@ -20,16 +20,16 @@ Public Class frmMain
 
     ''' <summary>
     ''' ColorDialog1 is shared by all three colour pickers, so it opens on whichever colour was
-    ''' picked last.
+    ''' picked last. Cancel keeps the colour as it was.
     ''' </summary>
     Private Sub btnTextColor_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnTextColor.Click
-        ColorDialog1.ShowDialog()
+        If ColorDialog1.ShowDialog() = System.Windows.Forms.DialogResult.Cancel Then Exit Sub
         lblTextColor.BackColor = ColorDialog1.Color
         LoadPreview()
     End Sub
 
     Private Sub btnShadowColor_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnShadowColor.Click
-        ColorDialog1.ShowDialog()
+        If ColorDialog1.ShowDialog() = System.Windows.Forms.DialogResult.Cancel Then Exit Sub
         lblShadowColor.BackColor = ColorDialog1.Color
         LoadPreview()
     End Sub
@@ -54,9 +54,11 @@ Public Class frmMain
         If Not IsNumeric(cmbFontSize.Text) Then
             cmbFontSize.Text = "10"
         Else
-            ' Negative sizes are made positive, so "-14" becomes "14". Zero stays zero.
+            ' Negative sizes are made positive, so "-14" becomes "14". Zero, which no font can
+            ' take, resets to 10 like non-numeric text.
             cmbFontSize.Text = Math.Ceiling(CInt(cmbFontSize.Text))
             If CInt(cmbFontSize.Text) < 1 Then cmbFontSize.Text = cmbFontSize.Text * -1
+            If CInt(cmbFontSize.Text) = 0 Then cmbFontSize.Text = "10"
         End If
         LoadPreview()
     End Sub
@@ -121,10 +123,11 @@ Public Class frmMain
     End Sub
 
     ''' <summary>
-    ''' Enter refreshes the preview without the LostFocus normalisation.
+    ''' Enter applies the same normalisation as LostFocus, so the preview updates without
+    ''' leaving the box.
     ''' </summary>
     Private Sub cmbFontSize_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles cmbFontSize.KeyPress
-        If Asc(e.KeyChar) = System.Windows.Forms.Keys.Enter Then LoadPreview()
+        If Asc(e.KeyChar) = System.Windows.Forms.Keys.Enter Then cmbFontSize_LostFocus(sender, e)
     End Sub
 
     Private Sub txtOpacity_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles txtOpacity.KeyPress
@@ -161,7 +164,10 @@ Public Class frmMain
         ' An empty FileName means no file was chosen, so the logo controls stay as they were.
         If OpenFileDialog1.FileName = "" Then Exit Sub
         ' Image.FromFile keeps the file open for as long as the image lives.
+        ' The logo it replaces is disposed, which closes that logo's file.
+        Dim oldLogo As System.Drawing.Image = pbLogo.Image
         pbLogo.Image = System.Drawing.Image.FromFile(OpenFileDialog1.FileName)
+        If oldLogo IsNot Nothing Then oldLogo.Dispose()
         txtLogoOpacity.Enabled = True
         btnLogoAlign.Enabled = True
         chkTransparent.Enabled = True
@@ -215,7 +221,7 @@ Public Class frmMain
     End Sub
 
     Private Sub btnPickTransCol_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnPickTransCol.Click
-        ColorDialog1.ShowDialog()
+        If ColorDialog1.ShowDialog() = System.Windows.Forms.DialogResult.Cancel Then Exit Sub
         lblTransparent.BackColor = ColorDialog1.Color
         LoadLogoPreview()
     End Sub

@@ -108,6 +108,84 @@ Public Class FormsTests
         Directory.Delete(dir, True)
     End Sub
 
+    ' A timer that closes every open form but keep (a message box or a dialog), as Cancel would.
+    Private Shared Function Closer(ByVal keep As WinForms.Form) As WinForms.Timer
+        Dim t As New WinForms.Timer With {.Interval = 100}
+        AddHandler t.Tick,
+            Sub()
+                For Each f As WinForms.Form In WinForms.Application.OpenForms.Cast(Of WinForms.Form).ToList()
+                    If f IsNot keep Then f.Close()
+                Next
+            End Sub
+        t.Start()
+        Return t
+    End Function
+
+    ' Raises a control's event the way the framework does on a key press or focus change.
+    Private Shared Sub Raise(ByVal c As WinForms.Control, ByVal name As String, ByVal e As EventArgs)
+        GetType(WinForms.Control).GetMethod(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(c, {e})
+    End Sub
+
+    ' Enter on non-numeric text, or leaving the box at 0, redraws the preview instead of throwing.
+    <Fact>
+    Public Sub FontSizeBoxTakesBadTextAndZero()
+        Using form As New frmMain
+            form.Show()
+            form.cmbFontSize.Text = "abc"
+            Raise(form.cmbFontSize, "OnKeyPress", New WinForms.KeyPressEventArgs(ChrW(13)))
+            Assert.True(IsNumeric(form.cmbFontSize.Text))
+            form.cmbFontSize.Text = "0"
+            Raise(form.cmbFontSize, "OnLostFocus", EventArgs.Empty)
+            Assert.True(CInt(form.cmbFontSize.Text) > 0)
+            form.Close()
+        End Using
+    End Sub
+
+    ' The colour pickers share one dialog; cancelling keeps the colour the label had.
+    <Fact>
+    Public Sub CancelledColourPickersKeepTheirColours()
+        Using form As New frmMain
+            form.Show()
+            form.chkAddText.Checked = True
+            form.lblTextColor.BackColor = Color.Red
+            form.lblShadowColor.BackColor = Color.Blue
+            ' The colour picked last in the shared dialog.
+            form.ColorDialog1.Color = Color.Lime
+            Dim t As WinForms.Timer = Closer(form)
+            form.btnTextColor.PerformClick()
+            form.btnShadowColor.PerformClick()
+            t.Stop()
+            Assert.Equal(Color.Red, form.lblTextColor.BackColor)
+            Assert.Equal(Color.Blue, form.lblShadowColor.BackColor)
+            form.Close()
+        End Using
+    End Sub
+
+    ' A logo file that is gone stops the batch with a message and the arrow cursor back.
+    <Fact>
+    Public Sub BatchWithAMissingLogoStopsWithAMessage()
+        Dim dir As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        Directory.CreateDirectory(dir)
+        Using bmp As Bitmap = Photo(40, 30)
+            bmp.Save(Path.Combine(dir, "a.bmp"), ImageFormat.Bmp)
+        End Using
+        Main.AddTextMark = False
+        Main.AddLogoMark = True
+        Main.LogoPath = Path.Combine(dir, "gone.bmp")
+        Using add As New frmAddFiles
+            add.Show()
+            add.lvImages.Items.Add(Path.Combine(dir, "a.bmp"), 0)
+            add.txtOutputDirectory.Text = dir
+            Dim t As WinForms.Timer = Closer(add)
+            add.btnStart.PerformClick()
+            t.Stop()
+            Assert.Equal(WinForms.Cursors.Arrow, add.Cursor)
+            Assert.Equal(0, add.lvImages.Items(0).ImageIndex)
+        End Using
+        Main.AddLogoMark = False
+        Directory.Delete(dir, True)
+    End Sub
+
     <Fact>
     Public Sub AddTextDrawsAtTheAlignedSideAndLessAtLowerOpacity()
         Main.WatermarkText = "WWWW"
