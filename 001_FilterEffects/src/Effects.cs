@@ -32,9 +32,9 @@ namespace FilterEffects
                         gp.AddArc(0, 0, CornerRadius, CornerRadius, 180, 90);
                         // The -1 keeps the right and bottom arcs inside the last pixel column and
                         // row.
-                        gp.AddArc(0 + RoundedImage.Width - CornerRadius - 1, 0, CornerRadius, CornerRadius, 270, 90);
-                        gp.AddArc(0 + RoundedImage.Width - CornerRadius - 1, 0 + RoundedImage.Height - CornerRadius - 1, CornerRadius, CornerRadius, 0, 90);
-                        gp.AddArc(0, 0 + RoundedImage.Height - CornerRadius - 1, CornerRadius, CornerRadius, 90, 90);
+                        gp.AddArc(RoundedImage.Width - CornerRadius - 1, 0, CornerRadius, CornerRadius, 270, 90);
+                        gp.AddArc(RoundedImage.Width - CornerRadius - 1, RoundedImage.Height - CornerRadius - 1, CornerRadius, CornerRadius, 0, 90);
+                        gp.AddArc(0, RoundedImage.Height - CornerRadius - 1, CornerRadius, CornerRadius, 90, 90);
                         // A path made only of arcs is joined with straight edges between them, so
                         // filling it gives the rounded rectangle; the texture brush tiles from the
                         // origin, so the pixels line up with the source.
@@ -92,7 +92,7 @@ namespace FilterEffects
             }
         }
 
-        //Addes Vignette
+        //Adds Vignette
         public static Bitmap Vignette(Bitmap b)
         {
             Bitmap b2 = new Bitmap(b);
@@ -144,7 +144,7 @@ namespace FilterEffects
             return b2;
         }
 
-        //Addes Vignette by color
+        //Adds Vignette by color
         public static Bitmap ColorVignette(Bitmap b, Color vColor)
         {
             Bitmap b2 = new Bitmap(b);
@@ -191,14 +191,14 @@ namespace FilterEffects
         }
 
         //make image sepia colored
-        public static Bitmap Sepia(Bitmap orginalImage)
+        public static Bitmap Sepia(Bitmap originalImage)
         {
-            Bitmap NewImage = new Bitmap(orginalImage);
+            Bitmap NewImage = new Bitmap(originalImage);
             // Both bitmaps are locked as 24bpp, so pixels are three bytes each whatever format the
             // source uses; the source is also locked, so it cannot be locked elsewhere until
             // UnlockBits runs. The source is only read, so unlocking writes nothing back to it.
-            BitmapData bmOriginalData = orginalImage.LockBits(new Rectangle(0, 0, orginalImage.Width, orginalImage.Height), ImageLockMode.ReadOnly, PixelFormat.Format24bppRgb);
-            BitmapData bmNewData = NewImage.LockBits(new Rectangle(0, 0, orginalImage.Width, orginalImage.Height), ImageLockMode.ReadWrite, PixelFormat.Format24bppRgb);
+            BitmapData bmOriginalData = originalImage.LockBits(new Rectangle(0, 0, originalImage.Width, originalImage.Height), ImageLockMode.ReadOnly, PixelFormat.Format24bppRgb);
+            BitmapData bmNewData = NewImage.LockBits(new Rectangle(0, 0, originalImage.Width, originalImage.Height), ImageLockMode.ReadWrite, PixelFormat.Format24bppRgb);
 
             int originalStride = bmOriginalData.Stride;
             IntPtr ptrOriginalData = bmOriginalData.Scan0;
@@ -207,39 +207,39 @@ namespace FilterEffects
 
             unsafe
             {
-                byte* ptrOriginal = (byte*)(void*)ptrOriginalData;
-                byte* ptrNew = (byte*)(void*)ptrNewData;
+                byte* ptrOriginal = (byte*)ptrOriginalData;
+                byte* ptrNew = (byte*)ptrNewData;
 
                 // Padding bytes at the end of each row; both bitmaps are locked with the same size
                 // and format, so the same gap is used for both pointers.
-                int offset = (originalStride - (orginalImage.Width * 3));
+                int offset = (originalStride - (originalImage.Width * 3));
                 byte blue;
                 byte green;
                 byte red;
 
-                for (int y = 0; y < orginalImage.Height; y++)
+                for (int y = 0; y < originalImage.Height; y++)
                 {
-                    for (int x = 0; x < orginalImage.Width; x++)
+                    for (int x = 0; x < originalImage.Width; x++)
                     {
-                        red = ptrOriginal[0];
+                        blue = ptrOriginal[0];
                         green = ptrOriginal[1];
-                        blue = ptrOriginal[2];
+                        red = ptrOriginal[2];
 
                         // Integer division is applied to each term, so each output channel is a
                         // little below the exact weighted sum; bright pixels can still go past
                         // 255.
-                        int tBlue = ((blue * 393) / 1000) + ((green * 769) / 1000) + ((red * 189) / 1000);
-                        int tGreen = ((blue * 349) / 1000) + ((green * 686) / 1000) + ((red * 168) / 1000);
-                        int tRed = ((blue * 272) / 1000) + ((green * 534) / 1000) + ((red * 131) / 1000);
+                        int tRed = ((red * 393) / 1000) + ((green * 769) / 1000) + ((blue * 189) / 1000);
+                        int tGreen = ((red * 349) / 1000) + ((green * 686) / 1000) + ((blue * 168) / 1000);
+                        int tBlue = ((red * 272) / 1000) + ((green * 534) / 1000) + ((blue * 131) / 1000);
 
                         // Clamps to the byte range so Convert.ToByte does not throw on overflow.
                         tBlue = Math.Min(tBlue, 255);
                         tGreen = Math.Min(tGreen, 255);
                         tRed = Math.Min(tRed, 255);
 
-                        ptrNew[0] = Convert.ToByte(tRed);
+                        ptrNew[0] = Convert.ToByte(tBlue);
                         ptrNew[1] = Convert.ToByte(tGreen);
-                        ptrNew[2] = Convert.ToByte(tBlue);
+                        ptrNew[2] = Convert.ToByte(tRed);
 
                         ptrOriginal += 3;
                         ptrNew += 3;
@@ -250,11 +250,8 @@ namespace FilterEffects
                 }
             }
             // Both locks have to be released before the bitmaps are used or disposed.
-            orginalImage.UnlockBits(bmOriginalData);
+            originalImage.UnlockBits(bmOriginalData);
             NewImage.UnlockBits(bmNewData);
-
-            bmOriginalData = null;
-            bmNewData = null;
 
             return NewImage;
         }
@@ -322,11 +319,9 @@ namespace FilterEffects
             }
 
             NewBitmap.UnlockBits(data);
-            data = null;
             return NewBitmap;
         }
 
-        //1
         public static Bitmap GenerateOutlineText(string Text, Font font, int Height, int Width, int Thickness, Color OutlineColor, StringFormat strFormat)
         {
             using (Bitmap b = new Bitmap(Width, Height)) // Empty Bitmap
@@ -343,7 +338,6 @@ namespace FilterEffects
                     g.CompositingQuality = CompositingQuality.HighQuality;
                     g.CompositingMode = CompositingMode.SourceOver;
 
-                    FontFamily ff = font.FontFamily;
                     BmpOutlineText bmpOutlineText = new BmpOutlineText();
                     using (OutlineText ot = new OutlineText())
                     {
@@ -373,20 +367,15 @@ namespace FilterEffects
                             ColorList.Add(OutlineColor);
                             // Built to the far extent of the mask so the gradient covers every
                             // pixel that Render samples.
-                            using (Bitmap testing = new Bitmap((int)maxx, (int)maxy, PixelFormat.Format32bppArgb))
+                            using (Bitmap gradient = new Bitmap((int)maxx, (int)maxy, PixelFormat.Format32bppArgb))
                             {
-                                DrawGradient.Draw(testing, ColorList, false);
+                                DrawGradient.Draw(gradient, ColorList, false);
 
-                                Rectangle BoundingBox = new Rectangle((int)x2, (int)y2, (int)w2, (int)h2);
-
-                                bmpOutlineText.Render(0, 0, b, minx, miny, testing);
+                                bmpOutlineText.Render(0, 0, b, minx, miny, gradient);
 
                                 // The result belongs to bmpOutlineText, not to b, so it is still
                                 // valid after the using blocks dispose b.
                                 Bitmap ret = bmpOutlineText.GetResultImage();
-
-                                testing.Dispose();
-                                ColorList = null;
 
                                 return ret;
                             }
@@ -436,28 +425,25 @@ namespace FilterEffects
             } // using Bitmap b
         }
 
-        //3
-        public static Bitmap Generate3DText(string Text, Font font, int Height, int Width, int Thickness, Color OutlineColor, Color TextColor, Color ShadowColor, int ShadowThickness, Point ShadowOffest, StringFormat strFormat)
+        public static Bitmap Generate3DText(string Text, Font font, int Height, int Width, int Thickness, Color OutlineColor, Color TextColor, Color ShadowColor, int ShadowThickness, Point ShadowOffset, StringFormat strFormat)
         {
             using (Bitmap b = new Bitmap(10, 10)) // Empty Bitmap
             {
                 Graphics g = Graphics.FromImage(b);
-                SizeF strSize = g.MeasureString(Text, font);
-
                 OutlineText ot = new OutlineText();
                 ot.TextOutline(TextColor, Color.Transparent, 0);
                 ot.EnableShadow(true);
                 // Shadow is switched on but the flat shadow is cleared, so only the extrusion from
                 // the Extrude call is drawn.
                 ot.SetNullShadow();
-                ot.Extrude(ShadowColor, ShadowThickness, ShadowOffest);
+                ot.Extrude(ShadowColor, ShadowThickness, ShadowOffset);
 
                 float sWidth = 0f, sHeight = 0f;
                 float renderOffX = 0f, renderOffY = 0f;
 
                 ot.MeasureString(g, font.FontFamily, font.Style, (int)font.Size, Text, new Point(0, 0), strFormat, ref renderOffX, ref renderOffY, ref sWidth, ref sHeight);
                 // Widened by 11% and made 10 pixels taller to leave space for the extruded shadow
-                // that ShadowOffest adds.
+                // that ShadowOffset adds.
                 Bitmap b2 = new Bitmap((int)(sWidth + (0.11) * sWidth), (int)(sHeight + 10));
 
                 g.Dispose();
@@ -479,7 +465,6 @@ namespace FilterEffects
                 return b2;
             }
         }
-        //4
         public static Bitmap GenerateColoredOutlineText(string Text, Font font, int Height, int Width, int Thickness, Color OutlineColor, Color TextColor, StringFormat strFormat)
         {
             using (Bitmap b = new Bitmap(10, 10)) // Empty Bitmap
@@ -560,7 +545,6 @@ namespace FilterEffects
                0, 0, original.Width, original.Height, GraphicsUnit.Pixel, attributes);
 
             attributes.Dispose();
-            colorMatrix = null;
             g.Dispose();
 
             //return the image
@@ -603,9 +587,9 @@ namespace FilterEffects
 
         public static Bitmap Saturation(Bitmap bmp, float saturation)
         {
-            using (System.Drawing.Imaging.ImageAttributes attributes = new System.Drawing.Imaging.ImageAttributes())
+            using (ImageAttributes attributes = new ImageAttributes())
             {
-                System.Drawing.Imaging.ColorMatrix matrix = new System.Drawing.Imaging.ColorMatrix();
+                ColorMatrix matrix = new ColorMatrix();
                 float s = 1.0f - saturation;
                 // Each row mixes a luminance part, weighted by s, with the identity, weighted by
                 // saturation: 1 keeps colours, 0 gives grey, and values above 1 push colours
@@ -619,14 +603,12 @@ namespace FilterEffects
                 matrix[2, 0] = s * 0.082f;
                 matrix[2, 1] = s * 0.082f;
                 matrix[2, 2] = s * 0.082f + saturation;
-                attributes.SetColorMatrix(matrix, System.Drawing.Imaging.ColorMatrixFlag.Default, System.Drawing.Imaging.ColorAdjustType.Bitmap);
+                attributes.SetColorMatrix(matrix, ColorMatrixFlag.Default, ColorAdjustType.Bitmap);
 
                 // Draws the bitmap onto itself with the matrix, so the caller's bitmap is changed
                 // in place and also returned.
-                using (System.Drawing.Graphics g = System.Drawing.Graphics.FromImage(bmp))
-                    g.DrawImage(bmp, new System.Drawing.Rectangle(0, 0, bmp.Width, bmp.Height), 0, 0, bmp.Width, bmp.Height, System.Drawing.GraphicsUnit.Pixel, attributes);
-
-                matrix = null;
+                using (Graphics g = Graphics.FromImage(bmp))
+                    g.DrawImage(bmp, new Rectangle(0, 0, bmp.Width, bmp.Height), 0, 0, bmp.Width, bmp.Height, GraphicsUnit.Pixel, attributes);
             }
 
             return bmp;
