@@ -20,7 +20,7 @@ namespace FilterEffects.Example
             Directory.CreateDirectory(args[1]);
             Bitmap source;
             using (Image loaded = Image.FromFile(args[0]))
-                source = new Bitmap(loaded); // 32 bpp, as Contrast expects
+                source = new Bitmap(loaded); // a copy, so the file is closed
             Font font = new Font(FontFamily.GenericSansSerif, 36, FontStyle.Bold);
             var results = new Dictionary<string, Func<Bitmap>>
             {
