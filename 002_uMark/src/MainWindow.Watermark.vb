@@ -22,12 +22,11 @@ Partial Public Class MainWindow
             lbl.Tag = w
             lbl.Visibility = Visibility.Visible
             lbl.Padding = New Thickness(0)
-            Dim rotatedHeight As Double, rotatedWidth As Double, angle1 As Double
+            Dim rotatedHeight As Double, rotatedWidth As Double, angle As Double
             If w.Type = WatermarkType.Text Then
                 Dim labelText As String = ""
                 If w.TextEffect = TextEffect.None Then
                     Dim tb As TextBlock = GetTextBlock(w)
-                    Dim textSize As Integer = tb.FontSize
                     labelText = tb.Text
                     '-- Rotate text if required 
                     If w.Rotation > 0 Then
@@ -49,7 +48,7 @@ Partial Public Class MainWindow
                         lbl.Visibility = Visibility.Collapsed
                         Exit Sub
                     End If
-                    Dim ETB As TextBlock = Nothing
+                    Dim embossTextBlock As TextBlock = Nothing
                     Dim strFormat As New StringFormat
                     ' Any other alignment, such as Justify, keeps the StringFormat default, Near.
                     If w.TextAlign = System.Windows.TextAlignment.Left Then
@@ -82,21 +81,21 @@ Partial Public Class MainWindow
                     Dim newColor As System.Drawing.Color = System.Drawing.Color.FromArgb(w.TextColor.A, w.TextColor.R, w.TextColor.G, w.TextColor.B)
                     Dim outlineColor As System.Drawing.Color = System.Drawing.Color.FromArgb(w.OutlineColor.A, w.OutlineColor.R, w.OutlineColor.G, w.OutlineColor.B)
                     Dim shadowColor As System.Drawing.Color = System.Drawing.Color.FromArgb(w.ShadowColor.A, w.ShadowColor.R, w.ShadowColor.G, w.ShadowColor.B)
-                    Dim ETBB As Bitmap = Nothing
+                    Dim effectTextBitmap As Bitmap = Nothing
                     If w.TextEffect = TextEffect.OuterGlow Then
                         If w.UseTransParentColor Then
                             ' A transparent glow needs an outline, so a thickness of 0 or less is
                             ' drawn as 1.
                             If w.OutlineThickness > 0 Then
-                                ETBB = FilterEffects.Effects.GenerateOutlineText(labelText, textFont, ImageActualHeight, ImageActualWidth, w.OutlineThickness, outlineColor, strFormat)
+                                effectTextBitmap = FilterEffects.Effects.GenerateOutlineText(labelText, textFont, ImageActualHeight, ImageActualWidth, w.OutlineThickness, outlineColor, strFormat)
                             Else
-                                ETBB = FilterEffects.Effects.GenerateOutlineText(labelText, textFont, ImageActualHeight, ImageActualWidth, 1, outlineColor, strFormat)
+                                effectTextBitmap = FilterEffects.Effects.GenerateOutlineText(labelText, textFont, ImageActualHeight, ImageActualWidth, 1, outlineColor, strFormat)
                             End If
                         Else
-                            ETBB = FilterEffects.Effects.GenerateColoredOutlineText(labelText, textFont, ImageActualHeight, ImageActualWidth, w.OutlineThickness, outlineColor, newColor, strFormat)
+                            effectTextBitmap = FilterEffects.Effects.GenerateColoredOutlineText(labelText, textFont, ImageActualHeight, ImageActualWidth, w.OutlineThickness, outlineColor, newColor, strFormat)
                         End If
                     ElseIf w.TextEffect = TextEffect.Outline Then
-                        ETBB = FilterEffects.Effects.GenerateOutlineText(labelText, textFont, w.OutlineThickness, outlineColor, strFormat)
+                        effectTextBitmap = FilterEffects.Effects.GenerateOutlineText(labelText, textFont, w.OutlineThickness, outlineColor, strFormat)
                     ElseIf w.TextEffect = TextEffect.ThreeDText Then
                         ' Only 45, 135, 225 and 315 are recognised; any other value leaves a zero
                         ' offset. Example: thickness 3 at 45 gives (3, -3).
@@ -110,12 +109,12 @@ Partial Public Class MainWindow
                         ElseIf w.ShadowDirection = 315 Then
                             shadowDirection = New System.Drawing.Point(w.OutlineThickness, w.OutlineThickness)
                         End If
-                        ETBB = FilterEffects.Effects.Generate3DText(labelText, textFont, ImageActualHeight, ImageActualWidth, w.OutlineThickness, outlineColor, newColor, outlineColor, w.OutlineThickness, shadowDirection, strFormat)
+                        effectTextBitmap = FilterEffects.Effects.Generate3DText(labelText, textFont, ImageActualHeight, ImageActualWidth, w.OutlineThickness, outlineColor, newColor, outlineColor, w.OutlineThickness, shadowDirection, strFormat)
                     ElseIf w.TextEffect = TextEffect.EmbossedText Then
-                        ETB = GetTextBlock(w)
+                        embossTextBlock = GetTextBlock(w)
                         '-- Rotate Embossed text if required
                         If w.Rotation > 0 And Not w.UseTransParentColor Then
-                            ETB.LayoutTransform = New RotateTransform(w.Rotation)
+                            embossTextBlock.LayoutTransform = New RotateTransform(w.Rotation)
                         End If
 
                         ' Emboss offset is 2% of the font size, at least 2 px. Example: size 60
@@ -127,27 +126,27 @@ Partial Public Class MainWindow
                         ' Emboss is two hard-edged shadows in opposite directions. A white one at
                         ' 135 degrees sits on the label and a black one at 315 degrees sits on the
                         ' text.
-                        Dim eff As New System.Windows.Media.Effects.DropShadowEffect()
-                        eff.BlurRadius = 0
-                        eff.ShadowDepth = shadowDepth
-                        eff.Color = Colors.White
-                        eff.Direction = 135
-                        eff.Opacity = 0.75
-                        lbl.Effect = eff
-                        eff = Nothing
-                        Dim e1 As New System.Windows.Media.Effects.DropShadowEffect()
-                        e1.BlurRadius = 0
-                        e1.ShadowDepth = shadowDepth
-                        e1.Color = Colors.Black
-                        e1.Direction = 315
-                        e1.Opacity = 0.75
-                        ETB.Effect = e1
-                        e1 = Nothing
+                        Dim whiteShadow As New System.Windows.Media.Effects.DropShadowEffect()
+                        whiteShadow.BlurRadius = 0
+                        whiteShadow.ShadowDepth = shadowDepth
+                        whiteShadow.Color = Colors.White
+                        whiteShadow.Direction = 135
+                        whiteShadow.Opacity = 0.75
+                        lbl.Effect = whiteShadow
+                        whiteShadow = Nothing
+                        Dim blackShadow As New System.Windows.Media.Effects.DropShadowEffect()
+                        blackShadow.BlurRadius = 0
+                        blackShadow.ShadowDepth = shadowDepth
+                        blackShadow.Color = Colors.Black
+                        blackShadow.Direction = 315
+                        blackShadow.Opacity = 0.75
+                        embossTextBlock.Effect = blackShadow
+                        blackShadow = Nothing
                     End If
                     If w.TextEffect = TextEffect.EmbossedText And Not w.UseTransParentColor Then
-                        If ETB IsNot Nothing Then
-                            lbl.Content = ETB
-                            actualSize = ETB.DesiredSize
+                        If embossTextBlock IsNot Nothing Then
+                            lbl.Content = embossTextBlock
+                            actualSize = embossTextBlock.DesiredSize
                         End If
                     Else
                         Dim bs As BitmapSource
@@ -156,18 +155,18 @@ Partial Public Class MainWindow
                         ' leaving room for the shadow offsets. The white shadow moves to that
                         ' label and is removed from lbl so it is not applied twice.
                         If w.TextEffect = TextEffect.EmbossedText And w.UseTransParentColor Then
-                            Dim label1 As New Controls.Label
-                            label1.Content = ETB
-                            label1.Width = ETB.DesiredSize.Width + 10
-                            label1.Height = ETB.DesiredSize.Height + 10
-                            label1.Effect = lbl.Effect
-                            ETBB = getImageFromControl(label1)
-                            label1 = Nothing
+                            Dim embossLabel As New Controls.Label
+                            embossLabel.Content = embossTextBlock
+                            embossLabel.Width = embossTextBlock.DesiredSize.Width + 10
+                            embossLabel.Height = embossTextBlock.DesiredSize.Height + 10
+                            embossLabel.Effect = lbl.Effect
+                            effectTextBitmap = getImageFromControl(embossLabel)
+                            embossLabel = Nothing
                             lbl.Effect = Nothing
                         End If
-                        If ETBB IsNot Nothing Then
-                            Dim hBitmap As IntPtr = ETBB.GetHbitmap()
-                            bs = System.Windows.Interop.Imaging.CreateBitmapSourceFromHBitmap(hBitmap, IntPtr.Zero, Int32Rect.Empty, BitmapSizeOptions.FromWidthAndHeight(ETBB.Width, ETBB.Height))
+                        If effectTextBitmap IsNot Nothing Then
+                            Dim hBitmap As IntPtr = effectTextBitmap.GetHbitmap()
+                            bs = System.Windows.Interop.Imaging.CreateBitmapSourceFromHBitmap(hBitmap, IntPtr.Zero, Int32Rect.Empty, BitmapSizeOptions.FromWidthAndHeight(effectTextBitmap.Width, effectTextBitmap.Height))
                             DeleteObject(hBitmap)
                         Else
                             bs = Nothing
@@ -199,15 +198,15 @@ Partial Public Class MainWindow
                     End If
                     ' The BitmapSource was built from the separate HBITMAP returned by GetHbitmap,
                     ' so the GDI+ bitmap can be disposed now.
-                    If ETBB Is Nothing = False Then
-                        ETBB.Dispose()
-                        ETBB = Nothing
+                    If effectTextBitmap Is Nothing = False Then
+                        effectTextBitmap.Dispose()
+                        effectTextBitmap = Nothing
                     End If
                     outlineColor = Nothing
                     textFont.Dispose()
                     textFont = Nothing
                     newColor = Nothing
-                    ETB = Nothing
+                    embossTextBlock = Nothing
                 End If
                 ' Clears any effect left from an earlier render. Embossed text keeps the white
                 ' shadow set on the label.
@@ -259,8 +258,7 @@ Partial Public Class MainWindow
                     ' If the default decode throws, the file is decoded again, ignoring its
                     ' embedded colour profile. With OnLoad the whole image is read at EndInit.
                     Try
-                        Dim imgS As New BitmapImage(New Uri(w.ImagePath))
-                        bs = imgS
+                        bs = New BitmapImage(New Uri(w.ImagePath))
                     Catch ex As Exception
                         Dim img As New BitmapImage
                         img.BeginInit()
@@ -271,7 +269,7 @@ Partial Public Class MainWindow
                         bs = img
                     End Try
                 End If
-                Dim lbl1 As New System.Windows.Controls.Label
+                Dim imageLabel As New System.Windows.Controls.Label
                 originalHeight = bs.PixelHeight
                 originalWidth = bs.PixelWidth
                 ' ResizeWidth is a fraction of the photo. Mode 1 scales to the photo width, mode 2
@@ -298,22 +296,22 @@ Partial Public Class MainWindow
                     End If
                     ' A zero width or height falls back to the picture's pixel size.
                     If w.Width = 0 Then
-                        lbl1.Width = bs.PixelWidth
+                        imageLabel.Width = bs.PixelWidth
                         lbl.Width = bs.PixelWidth
                     Else
-                        lbl1.Width = w.Width
+                        imageLabel.Width = w.Width
                         lbl.Width = w.Width
                     End If
                     If w.Height = 0 Then
-                        lbl1.Height = bs.PixelHeight
+                        imageLabel.Height = bs.PixelHeight
                         lbl.Height = bs.PixelHeight
                     Else
-                        lbl1.Height = w.Height
+                        imageLabel.Height = w.Height
                         lbl.Height = w.Height
                     End If
                 Else
-                    lbl1.Height = bs.PixelHeight
-                    lbl1.Width = bs.PixelWidth
+                    imageLabel.Height = bs.PixelHeight
+                    imageLabel.Width = bs.PixelWidth
                     lbl.Height = bs.PixelHeight
                     lbl.Width = bs.PixelWidth
                     ' Records the natural width as a fraction of the photo width. Example: 300 px
@@ -322,11 +320,11 @@ Partial Public Class MainWindow
                 End If
                 '-- Rotate Image
                 lbl.LayoutTransform = New RotateTransform(w.Rotation)
-                lbl1.Background = New ImageBrush(bs)
-                lbl.Content = lbl1
-                actualSize = New System.Windows.Size(lbl1.Width, lbl1.Height)
+                imageLabel.Background = New ImageBrush(bs)
+                lbl.Content = imageLabel
+                actualSize = New System.Windows.Size(imageLabel.Width, imageLabel.Height)
                 bs = Nothing
-                lbl1 = Nothing
+                imageLabel = Nothing
             End If
             '-- Opacity
             lbl.Opacity = (100 - w.Transparency) / 100
@@ -406,12 +404,12 @@ Partial Public Class MainWindow
                 ' Example: 100x20 at 30 degrees gives 0.866*100+0.5*20 = 96.6, rounded to 97 wide,
                 ' and 0.866*20+0.5*100 = 67.3, rounded to 67 high.
                 If w.Rotation > 90 Then
-                    angle1 = w.Rotation Mod 90
+                    angle = w.Rotation Mod 90
                 Else
-                    angle1 = w.Rotation
+                    angle = w.Rotation
                 End If
-                rotatedWidth = Math.Round(System.Math.Cos(DegToRad(angle1)) * actualSize.Width + System.Math.Sin(DegToRad(angle1)) * actualSize.Height)
-                rotatedHeight = Math.Round(System.Math.Cos(DegToRad(angle1)) * actualSize.Height + System.Math.Sin(DegToRad(angle1)) * actualSize.Width)
+                rotatedWidth = Math.Round(System.Math.Cos(DegToRad(angle)) * actualSize.Width + System.Math.Sin(DegToRad(angle)) * actualSize.Height)
+                rotatedHeight = Math.Round(System.Math.Cos(DegToRad(angle)) * actualSize.Height + System.Math.Sin(DegToRad(angle)) * actualSize.Width)
                 ' In the second and fourth quarter turns the box lies on its side, so width and
                 ' height are swapped. At 100 degrees the box is about 0.17W+0.98H wide, which is
                 ' the height computed from 10 degrees.
