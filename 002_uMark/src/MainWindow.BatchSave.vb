@@ -240,7 +240,7 @@ Partial Public Class MainWindow
     ''' Processes list item i on the UI thread. Returns False on failure and updates the item's
     ''' status icon and Tag.
     ''' </summary>
-    Private Function GetListItem(i As Integer) As Boolean
+    Private Function ProcessListItem(i As Integer) As Boolean
         Try
             Dim ImageFilename As String
             Dim NEWImageFilename As String
@@ -388,7 +388,6 @@ Partial Public Class MainWindow
                             ' With no output path nothing is saved, and ReturnValue keeps its
                             ' default of False.
                             If Not String.IsNullOrEmpty(OutputFormat.OutputPath) Then
-                                Dim IndexOfFile As Integer = lstImages.Items.IndexOf(ImageFilename)
                                 DestFolder = OutputFormat.OutputPath
 
                                 If OutputFormat.KeepDirectoryStructure And OutputFormat.CombineToSinglePDF = False Then
@@ -438,8 +437,8 @@ Partial Public Class MainWindow
                         itm.Tag = SaveError
                     End If
 
-                    Dim cmse As Image = DirectCast(ChildStack.Children(1), Image)
-                    cmse.Source = New BitmapImage(imgStatus)
+                    Dim statusIcon As Image = DirectCast(ChildStack.Children(1), Image)
+                    statusIcon.Source = New BitmapImage(imgStatus)
                     General.DoEvents()
                     imgStatus = Nothing
                 End If
@@ -470,10 +469,10 @@ Partial Public Class MainWindow
                 ' sets it before the loop can begin.
                 resetevent.WaitOne()
 
-                ' Invoke runs GetListItem synchronously on the UI thread, because it touches WPF
+                ' Invoke runs ProcessListItem synchronously on the UI thread, because it touches WPF
                 ' controls that only their owning thread may use. So SuccessiveFailed, read right
                 ' after, already reflects item i.
-                lstImages.Dispatcher.Invoke(New GetListBoxItem(AddressOf GetListItem), i)
+                lstImages.Dispatcher.Invoke(New ProcessListBoxItem(AddressOf ProcessListItem), i)
                 ' The prompt fires only when the count equals exactly 3. After a Yes the count
                 ' keeps rising past 3, so there is no further prompt until a success resets it and
                 ' three more failures follow.
@@ -538,8 +537,8 @@ Partial Public Class MainWindow
                     For p As Integer = 0 To lstImages.Items.Count - 1
                         Dim itm As ListBoxItem = DirectCast(lstImages.Items(p), ListBoxItem)
                         Dim ChildStack As StackPanel = DirectCast(itm.Content, StackPanel)
-                        Dim cmse As Image = DirectCast(ChildStack.Children(1), Image)
-                        cmse.Source = New BitmapImage(Process)
+                        Dim statusIcon As Image = DirectCast(ChildStack.Children(1), Image)
+                        statusIcon.Source = New BitmapImage(Process)
                     Next
 
                     DisableControls()

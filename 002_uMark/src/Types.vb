@@ -77,8 +77,8 @@ Public Enum Filter
 End Enum
 
 ''' <summary>
-''' Reads list item i on the dispatcher thread while the images are saved.
+''' Processes list item i on the dispatcher thread while the images are saved.
 ''' </summary>
-Public Delegate Function GetListBoxItem(ByVal i As Integer) As Boolean
+Public Delegate Function ProcessListBoxItem(ByVal i As Integer) As Boolean
 
 Public Delegate Sub EnableDisableControls()
