@@ -391,7 +391,7 @@ Partial Public Class MainWindow
                                 DestFolder = OutputFormat.OutputPath
 
                                 If OutputFormat.KeepDirectoryStructure And OutputFormat.CombineToSinglePDF = False Then
-                                    ' Uses the OutputDirectory computed in Button3_Click. If no
+                                    ' Uses the OutputDirectory computed in btnStartWatermarking_Click. If no
                                     ' entry matches, ImageData is Nothing and the exception below
                                     ' marks the item as failed.
                                     Dim ImageData As InputImage = InputImageList.Find(Function(g) g.ImageDirectory = System.IO.Path.GetDirectoryName(ImageFilename))
@@ -465,7 +465,7 @@ Partial Public Class MainWindow
             CurrentImage = 0
             RecordCount = lstImages.Items.Count
             For i As Integer = 0 To lstImages.Items.Count - 1
-                ' The worker blocks here between images while the event is reset. Button3_Click
+                ' The worker blocks here between images while the event is reset. btnStartWatermarking_Click
                 ' sets it before the loop can begin.
                 resetevent.WaitOne()
 
@@ -513,7 +513,7 @@ Partial Public Class MainWindow
         End Try
     End Sub
 
-    Private Sub Button3_Click(sender As Object, e As RoutedEventArgs) Handles mnuStartWatermarking.Click, Button3.Click
+    Private Sub btnStartWatermarking_Click(sender As Object, e As RoutedEventArgs) Handles mnuStartWatermarking.Click, btnStartWatermarking.Click
 
         Try
             If lstImages.Items.Count < 1 Then

@@ -39,7 +39,7 @@ Partial Public Class MainWindow
             btnSaveWatermark.IsEnabled = False
             btnMoveUp.IsEnabled = False
             btnMoveDown.IsEnabled = False
-            Button3.IsEnabled = False
+            btnStartWatermarking.IsEnabled = False
             MenuItem5.IsEnabled = False
             lvWatermarks.ContextMenu.IsEnabled = False
             CanvasOuter.Visibility = Windows.Visibility.Hidden
@@ -49,17 +49,17 @@ Partial Public Class MainWindow
             btnDelete.IsEnabled = True
             btnMoveUp.IsEnabled = True
             btnMoveDown.IsEnabled = True
-            Button3.IsEnabled = True
+            btnStartWatermarking.IsEnabled = True
             MenuItem5.IsEnabled = True
             lvWatermarks.ContextMenu.IsEnabled = True
             CanvasOuter.Visibility = Windows.Visibility.Visible
         End If
     End Sub
 
-    Private Sub btnDeleteWaterMark_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnDeleteWaterMark.Click
+    Private Sub btnRemoveImages_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnRemoveImages.Click
 
         ' The removal menu is anchored to the button and opens above it rather than at the mouse.
-        mnuRemoveImage.PlacementTarget = btnDeleteWaterMark
+        mnuRemoveImage.PlacementTarget = btnRemoveImages
         mnuRemoveImage.Placement = PlacementMode.Top
         mnuRemoveImage.IsOpen = True
     End Sub
@@ -341,8 +341,8 @@ Partial Public Class MainWindow
         btnChkImages.IsEnabled = False
         btnAddWatermark.IsEnabled = False
         btnDelete.IsEnabled = False
-        Button1.IsEnabled = False
-        btnDeleteWaterMark.IsEnabled = False
+        btnAddImages.IsEnabled = False
+        btnRemoveImages.IsEnabled = False
         btnFullSize.IsEnabled = False
         btnFitScreen.IsEnabled = False
         btnZoomIn.IsEnabled = False
@@ -352,7 +352,7 @@ Partial Public Class MainWindow
         btnMoveDown.IsEnabled = False
 
         btnDelete.IsEnabled = False
-        Button3.IsEnabled = False
+        btnStartWatermarking.IsEnabled = False
 
         btnSaveWatermark.IsEnabled = False
         MenuItem5.IsEnabled = False
@@ -371,8 +371,8 @@ Partial Public Class MainWindow
         btnChkImages.IsEnabled = True
         btnAddWatermark.IsEnabled = True
         btnDelete.IsEnabled = True
-        Button1.IsEnabled = True
-        btnDeleteWaterMark.IsEnabled = True
+        btnAddImages.IsEnabled = True
+        btnRemoveImages.IsEnabled = True
         btnFullSize.IsEnabled = True
         btnFitScreen.IsEnabled = True
         btnZoomIn.IsEnabled = True
@@ -382,7 +382,7 @@ Partial Public Class MainWindow
         btnMoveDown.IsEnabled = True
 
         btnDelete.IsEnabled = True
-        Button3.IsEnabled = True
+        btnStartWatermarking.IsEnabled = True
 
         btnSaveWatermark.IsEnabled = True
         ' Restores the normal cursor when controls come back.
@@ -476,15 +476,15 @@ Partial Public Class MainWindow
         System.Diagnostics.Process.Start("http://www.facebook.com/umarkwatermark")
     End Sub
 
-    Private Sub Image4_MouseDown(ByVal sender As System.Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles Image4.MouseDown
+    Private Sub imgFacebook_MouseDown(ByVal sender As System.Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles imgFacebook.MouseDown
         System.Diagnostics.Process.Start("http://www.facebook.com/umarkwatermark")
     End Sub
 
-    Private Sub Image5_MouseDown(ByVal sender As System.Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles Image5.MouseDown
+    Private Sub imgBlog_MouseDown(ByVal sender As System.Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles imgBlog.MouseDown
         System.Diagnostics.Process.Start("http://www.landaren.example/Products/uMark/Blog/")
     End Sub
 
-    Private Sub Image6_MouseDown(ByVal sender As System.Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles Image6.MouseDown
+    Private Sub imgTwitter_MouseDown(ByVal sender As System.Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles imgTwitter.MouseDown
         System.Diagnostics.Process.Start("https://twitter.com/uMarkWatermark")
     End Sub
 

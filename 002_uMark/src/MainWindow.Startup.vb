@@ -134,7 +134,7 @@ Partial Public Class MainWindow
                 mniAddFilter2.Header = Phrases("297")
                 mniAddTextWaterMark2.Header = Phrases("9")
                 mniAddImageWaterMark2.Header = Phrases("6")
-                mniAddSaveWateMarks.Header = Phrases("8")
+                mniAddSavedWatermark2.Header = Phrases("8")
                 MenuItem6.Header = Phrases("35")
                 MenuItem4.Header = Phrases("27")
                 MenuItem8.Header = Phrases("26")
@@ -160,9 +160,9 @@ Partial Public Class MainWindow
 
                 lblFullScreen.Content = Phrases("22")
 
-                Image4.ToolTip = Phrases("42")
-                Image5.ToolTip = Phrases("266")
-                Image6.ToolTip = Phrases("264")
+                imgFacebook.ToolTip = Phrases("42")
+                imgBlog.ToolTip = Phrases("266")
+                imgTwitter.ToolTip = Phrases("264")
 
                 mniAddBorder.Header = Phrases("263")
                 mniAddBorder2.Header = Phrases("263")
@@ -275,7 +275,7 @@ Partial Public Class MainWindow
         End Try
     End Sub
 
-    Private Sub Button1_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Button1.Click
+    Private Sub btnAddImages_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnAddImages.Click
         Try
             ' Clears the limit-message flag so the free-mode notice can show once for this batch.
             ImageAmountMsg = False

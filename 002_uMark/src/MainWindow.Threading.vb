@@ -160,8 +160,8 @@ Partial Public Class MainWindow
     Private Sub Window_KeyDown(sender As Object, e As System.Windows.Input.KeyEventArgs)
         ' This needs exactly Ctrl, so Ctrl+Shift+S does not save.
         If e.Key = System.Windows.Input.Key.S And System.Windows.Input.Keyboard.Modifiers = System.Windows.Input.ModifierKeys.Control Then
-            ' Button3_Click gets Nothing for both arguments and must not rely on sender or e.
-            Button3_Click(Nothing, Nothing)
+            ' btnStartWatermarking_Click gets Nothing for both arguments and must not rely on sender or e.
+            btnStartWatermarking_Click(Nothing, Nothing)
             Return
         End If
     End Sub

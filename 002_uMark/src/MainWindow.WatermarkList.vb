@@ -488,7 +488,7 @@ Partial Public Class MainWindow
         mnuRemoveWatermark.IsOpen = True
     End Sub
 
-    Private Sub mniAddSavedWatermark_Click(sender As Object, e As RoutedEventArgs) Handles mniAddSaveWateMarks.Click, mniAddSavedWatermark.Click
+    Private Sub mniAddSavedWatermark_Click(sender As Object, e As RoutedEventArgs) Handles mniAddSavedWatermark2.Click, mniAddSavedWatermark.Click
         ' Loading saved layouts is limited to paid editions.
         If Mode <> "Free" Then
             Dim settings As New LoadSettings()
