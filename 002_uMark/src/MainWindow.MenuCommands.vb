@@ -40,7 +40,7 @@ Partial Public Class MainWindow
             btnMoveUp.IsEnabled = False
             btnMoveDown.IsEnabled = False
             btnStartWatermarking.IsEnabled = False
-            MenuItem5.IsEnabled = False
+            mnuWatermark.IsEnabled = False
             lvWatermarks.ContextMenu.IsEnabled = False
             CanvasOuter.Visibility = Windows.Visibility.Hidden
         Else
@@ -50,7 +50,7 @@ Partial Public Class MainWindow
             btnMoveUp.IsEnabled = True
             btnMoveDown.IsEnabled = True
             btnStartWatermarking.IsEnabled = True
-            MenuItem5.IsEnabled = True
+            mnuWatermark.IsEnabled = True
             lvWatermarks.ContextMenu.IsEnabled = True
             CanvasOuter.Visibility = Windows.Visibility.Visible
         End If
@@ -300,7 +300,7 @@ Partial Public Class MainWindow
         Main.ImportOldSettings()
     End Sub
 
-    Private Sub MenuItem10_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles MenuItem10.Click
+    Private Sub mniAbout_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles mniAbout.Click
         Dim About As New About
         About.ShowDialog()
     End Sub
@@ -318,7 +318,7 @@ Partial Public Class MainWindow
 
     End Sub
 
-    Private Sub MenuItem11_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles MenuItem11.Click
+    Private Sub mniContactUs_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles mniContactUs.Click
         System.Diagnostics.Process.Start("http://www.landaren.example/Contact.aspx?s=uMark")
     End Sub
 
@@ -327,7 +327,7 @@ Partial Public Class MainWindow
         Tips.ShowDialog()
     End Sub
 
-    Private Sub MenuItem12_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles MenuItem12.Click
+    Private Sub mniVideoTutorials_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles mniVideoTutorials.Click
         System.Diagnostics.Process.Start("http://www.landaren.example/Products/umark/Videos.aspx")
     End Sub
 
@@ -355,8 +355,8 @@ Partial Public Class MainWindow
         btnStartWatermarking.IsEnabled = False
 
         btnSaveWatermark.IsEnabled = False
-        MenuItem5.IsEnabled = False
-        MenuItem1.IsEnabled = False
+        mnuWatermark.IsEnabled = False
+        mnuFile.IsEnabled = False
         lvWatermarks.IsEnabled = False
         lstImages.ContextMenu.IsEnabled = False
         lvWatermarks.ContextMenu.IsEnabled = False
@@ -387,8 +387,8 @@ Partial Public Class MainWindow
         btnSaveWatermark.IsEnabled = True
         ' Restores the normal cursor when controls come back.
         Me.Cursor = Cursors.Arrow
-        MenuItem5.IsEnabled = True
-        MenuItem1.IsEnabled = True
+        mnuWatermark.IsEnabled = True
+        mnuFile.IsEnabled = True
         lvWatermarks.IsEnabled = True
         lstImages.ContextMenu.IsEnabled = True
         lvWatermarks.ContextMenu.IsEnabled = True
@@ -435,7 +435,7 @@ Partial Public Class MainWindow
         RemoveSelectedWatermark()
     End Sub
 
-    Private Sub MenuItem13_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles MenuItem13.Click
+    Private Sub mniHelpContents_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles mniHelpContents.Click
         System.Diagnostics.Process.Start(AppDomain.CurrentDomain.BaseDirectory & "Languages\" & Lang & "\uMark.chm")
     End Sub
 

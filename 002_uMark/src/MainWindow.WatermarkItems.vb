@@ -50,7 +50,7 @@ Partial Public Class MainWindow
         End If
     End Sub
 
-    Private Sub MenuItem2_Click(sender As Object, e As RoutedEventArgs) Handles MenuItem2.Click
+    Private Sub mniExit_Click(sender As Object, e As RoutedEventArgs) Handles mniExit.Click
         Application.Current.Shutdown()
     End Sub
 

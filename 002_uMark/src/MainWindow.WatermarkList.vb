@@ -64,7 +64,7 @@ Partial Public Class MainWindow
 
         Return tmp
     End Function
-    Private Sub btnAddFolder_Click(sender As Object, e As RoutedEventArgs) Handles btnAddFolder.Click, MenuItem9.Click
+    Private Sub btnAddFolder_Click(sender As Object, e As RoutedEventArgs) Handles btnAddFolder.Click, mniAddFolder.Click
         Try
             ImageAmountMsg = False
             Dim adf As New AddFolder
@@ -114,7 +114,7 @@ Partial Public Class MainWindow
         ' user saves with that name is the same file.
         SaveSetting("LastWatermark", True, False)
     End Sub
-    Private Sub MenuItem3_Click(sender As Object, e As RoutedEventArgs) Handles MenuItem3.Click
+    Private Sub mniAddImages_Click(sender As Object, e As RoutedEventArgs) Handles mniAddImages.Click
         ImageAmountMsg = False
         Dim dlg As New OpenFileDialog
 
@@ -135,11 +135,11 @@ Partial Public Class MainWindow
             End If
         End If
     End Sub
-    Private Sub MenuItem4_Click(sender As Object, e As RoutedEventArgs) Handles MenuItem4.Click
+    Private Sub mniMoveUp_Click(sender As Object, e As RoutedEventArgs) Handles mniMoveUp.Click
         MoveUp()
     End Sub
 
-    Private Sub MenuItem6_Click(sender As Object, e As RoutedEventArgs) Handles MenuItem6.Click
+    Private Sub mniRemoveSelectedWaterMark2_Click(sender As Object, e As RoutedEventArgs) Handles mniRemoveSelectedWaterMark2.Click
         RemoveSelectedWatermark()
     End Sub
     Private Sub MoveWaterMarks(FirstIndex As Integer, SecondIndex As Integer)
@@ -287,7 +287,7 @@ Partial Public Class MainWindow
 
 
     End Sub
-    Private Sub MenuItem7_Click(sender As Object, e As RoutedEventArgs) Handles MenuItem7.Click, btnSaveWatermark.Click
+    Private Sub mniSaveWatermark_Click(sender As Object, e As RoutedEventArgs) Handles mniSaveWatermark.Click, btnSaveWatermark.Click
         Try
             If lvWatermarks.Items.Count <= 0 Then Exit Sub
             ' Saving layouts is limited to paid editions.
@@ -470,7 +470,7 @@ Partial Public Class MainWindow
 
     End Sub
 
-    Private Sub MenuItem8_Click(sender As Object, e As RoutedEventArgs) Handles MenuItem8.Click
+    Private Sub mniMoveDown_Click(sender As Object, e As RoutedEventArgs) Handles mniMoveDown.Click
         MoveDown()
     End Sub
     Private Sub btnMoveUp_Click(sender As Object, e As RoutedEventArgs) Handles btnMoveUp.Click

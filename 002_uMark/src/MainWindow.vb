@@ -45,7 +45,7 @@ Partial Public Class MainWindow
             Dim doc As New Xml.XmlDocument
 
             doc.Load(path)
-            ' MenuItem7_Click offers to overwrite the one set that is loaded.
+            ' mniSaveWatermark_Click offers to overwrite the one set that is loaded.
             If Not LoadedSettings.Contains(Setting) Then LoadedSettings.Add(Setting)
             ' XPath names are case-sensitive. A "Watermarklist" root is read as the older format,
             ' and a "WatermarkList" root marks version2.
