@@ -21,8 +21,8 @@ Partial Public Class MainWindow
     Private Function ParseMacros(ByVal Text As String, ByVal ImgPath As String) As String
         ' Quick exit when the text holds no <<...>> token at all, so plain text never triggers
         ' file access or an image decode.
-        Dim AutoNumberRegex As New Regex("<<(.+?)>>")
-        If AutoNumberRegex.Matches(Text).Count = 0 Then
+        Dim MacroRegex As New Regex("<<(.+?)>>")
+        If MacroRegex.Matches(Text).Count = 0 Then
             Return Text
         End If
         Text = Text.Replace("<<IMGNAME>>", IO.Path.GetFileNameWithoutExtension(ImgPath))
@@ -405,8 +405,8 @@ Partial Public Class MainWindow
 
                 ' The grid is drawn through a VisualBrush onto a new visual, so the image starts
                 ' at the origin wherever the grid sits in its parent.
-                Dim border As New VisualBrush(controlToConvert)
-                dc.DrawRectangle(border, Nothing, New Rect(New Point(), size))
+                Dim gridBrush As New VisualBrush(controlToConvert)
+                dc.DrawRectangle(gridBrush, Nothing, New Rect(New Point(), size))
             End Using
             renderBitmap.Render(visual)
             visual = Nothing

@@ -395,7 +395,7 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub mniRemoveAllWatermarks_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles mniRemoveAllWatermarks.Click
-        RemoveAllWateMarks()
+        RemoveAllWatermarks()
     End Sub
 
     Private Sub mniRemoveSelectedWaterMark_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles mniRemoveSelectedWaterMark.Click

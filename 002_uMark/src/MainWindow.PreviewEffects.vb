@@ -101,10 +101,10 @@ Partial Public Class MainWindow
                 DragLabel.VerticalAlignment = VerticalAlignment.Top
                 DragLabel.Margin = New Thickness(x, y, 0, 0)
                 DragMoved = True
-                Dim WatermarkEffect As Watermark = DragLabel.Tag
+                Dim draggedWatermark As Watermark = DragLabel.Tag
                 ' Handle_MouseUp reads these values to compute the final anchored position.
-                WatermarkEffect.DragX = x
-                WatermarkEffect.DragY = y
+                draggedWatermark.DragX = x
+                draggedWatermark.DragY = y
             End If
         End If
     End Sub
@@ -570,17 +570,17 @@ Partial Public Class MainWindow
         End If
 
         If Rotation > 0 Then
-            Dim bitemp As New TransformedBitmap
-            bitemp.BeginInit()
-            bitemp.Source = bs
-            bitemp.Transform = New RotateTransform(Rotation)
-            bitemp.EndInit()
-            imgPreview.Source = CType(bitemp, ImageSource)
+            Dim rotatedBitmap As New TransformedBitmap
+            rotatedBitmap.BeginInit()
+            rotatedBitmap.Source = bs
+            rotatedBitmap.Transform = New RotateTransform(Rotation)
+            rotatedBitmap.EndInit()
+            imgPreview.Source = CType(rotatedBitmap, ImageSource)
             ' The sizes come from the rotated bitmap, so 90 and 270 swap them: a 4000x3000 photo
             ' with orientation 6 shows as 3000x4000. One preview unit equals one source pixel.
-            imgPreview.Width = bitemp.PixelWidth
-            imgPreview.Height = bitemp.PixelHeight
-            bitemp = Nothing
+            imgPreview.Width = rotatedBitmap.PixelWidth
+            imgPreview.Height = rotatedBitmap.PixelHeight
+            rotatedBitmap = Nothing
         Else
             imgPreview.Source = bs
             imgPreview.Width = bs.PixelWidth

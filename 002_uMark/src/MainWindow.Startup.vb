@@ -370,7 +370,7 @@ Partial Public Class MainWindow
                 AddHandler Chk.Checked, AddressOf chkImage_Checked
                 AddHandler Chk.Unchecked, AddressOf chkImage_UnChecked
 
-                ' Keep this order. SetCheckUnckedImages reads child 0 as the checkbox, and the
+                ' Keep this order. SetCurrentImage reads child 0 as the checkbox, and the
                 ' duplicate test reads child 2 as the path.
                 mSP.Children.Add(Chk)
                 mSP.Children.Add(mImage)
@@ -432,7 +432,7 @@ Partial Public Class MainWindow
     ''' checked] with row 2 selected, one unchecked row precedes it, so CurrentImage = 2 - 1 = 1. A
     ''' row must be selected, because SelectedItem is read without a check.
     ''' </summary>
-    Private Sub SetCheckUnckedImages()
+    Private Sub SetCurrentImage()
         Dim EndIndex As Integer
 
         ' An unchecked selected row is left out of its own count. For [checked, unchecked] with

@@ -71,22 +71,22 @@ Partial Public Class MainWindow
             x.FontStyle = FontStyles.Italic
         End If
         If w.FontUnderline = True Then
-            Dim object1 As New TextDecoration
-            object1.Location = TextDecorationLocation.Underline
-            x.TextDecorations.Add(object1)
+            Dim decoration As New TextDecoration
+            decoration.Location = TextDecorationLocation.Underline
+            x.TextDecorations.Add(decoration)
         End If
         If w.FontStrikethrough = True Then
-            Dim object1 As New TextDecoration
-            object1.Location = TextDecorationLocation.Strikethrough
-            x.TextDecorations.Add(object1)
+            Dim decoration As New TextDecoration
+            decoration.Location = TextDecorationLocation.Strikethrough
+            x.TextDecorations.Add(decoration)
         End If
         If w.Shadow = True Then
-            Dim shadow2 As New DropShadowEffect
-            shadow2.BlurRadius = 2.0
-            shadow2.ShadowDepth = 2.0
-            shadow2.Color = w.ShadowColor
+            Dim dropShadow As New DropShadowEffect
+            dropShadow.BlurRadius = 2.0
+            dropShadow.ShadowDepth = 2.0
+            dropShadow.Color = w.ShadowColor
 
-            x.Effect = shadow2
+            x.Effect = dropShadow
         End If
         ' Measuring with infinite space lets DesiredSize report the unconstrained text size, which
         ' callers can use to position the block.
@@ -213,9 +213,9 @@ Partial Public Class MainWindow
 
                 ' A new Bitmap defaults to 32bpp ARGB, so it can hold the transparent pixels the
                 ' remap produces.
-                Using NonTransparentBitmap = New System.Drawing.Bitmap(NewBitmap.Width, NewBitmap.Height)
+                Using TransparentBitmap = New System.Drawing.Bitmap(NewBitmap.Width, NewBitmap.Height)
 
-                    Using G As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(NonTransparentBitmap)
+                    Using G As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(TransparentBitmap)
                         Using ImageAttributes As New ImageAttributes()
 
                             'make any color transparent
@@ -227,7 +227,7 @@ Partial Public Class MainWindow
 
                             ImageAttributes.SetRemapTable(remapTable)
 
-                            Dim rect As System.Drawing.Rectangle = New System.Drawing.Rectangle(0, 0, NonTransparentBitmap.Width, NonTransparentBitmap.Height)
+                            Dim rect As System.Drawing.Rectangle = New System.Drawing.Rectangle(0, 0, TransparentBitmap.Width, TransparentBitmap.Height)
 
                             G.DrawImage(NewBitmap, rect, 0, 0, NewBitmap.Width, NewBitmap.Height, System.Drawing.GraphicsUnit.Pixel, ImageAttributes)
                             NewBitmap.Dispose()
@@ -235,7 +235,7 @@ Partial Public Class MainWindow
                             ' ---clone the bitmap as the end result---
                             ' ---so that it could be placed on top of the image without hiding it---
                             'https://groups.google.com/forum/#!topic/microsoft.public.windows.winforms.graphics.gdiplus/tPf8GTqEKas
-                            NewBitmap = CType(NonTransparentBitmap.Clone, System.Drawing.Bitmap)
+                            NewBitmap = CType(TransparentBitmap.Clone, System.Drawing.Bitmap)
 
 
                             remapEntry = Nothing

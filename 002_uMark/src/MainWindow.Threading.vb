@@ -126,13 +126,13 @@ Partial Public Class MainWindow
 
     Private Sub chkImage_Checked(sender As Object, e As System.Windows.RoutedEventArgs)
 
-        SetCheckUnckedImages()
+        SetCurrentImage()
         RefreshWatermarks()
     End Sub
 
     Private Sub chkImage_UnChecked(sender As Object, e As System.Windows.RoutedEventArgs)
 
-        SetCheckUnckedImages()
+        SetCurrentImage()
         RefreshWatermarks()
     End Sub
 

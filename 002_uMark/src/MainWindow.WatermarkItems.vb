@@ -16,7 +16,7 @@ Partial Public Class MainWindow
             Try
                 If lstImages.SelectedIndex >= 0 Then
                     Dim s As StackPanel = lstImages.SelectedItem.content
-                    SetCheckUnckedImages()
+                    SetCurrentImage()
                     ' Child 2 of the row is the label holding the photo's full path.
                     Dim ImagePath As String = DirectCast(s.Children(2), Label).Content
                     If File.Exists(ImagePath) Then

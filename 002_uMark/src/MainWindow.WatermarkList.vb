@@ -34,8 +34,8 @@ Partial Public Class MainWindow
                 ' gives 1.
                 start = 1
             Else
-                Dim lenghtStart As Integer = ClosingBracketIndex - (LastHash + 1)
-                Dim StartStr As String = MacroValue.Substring(LastHash + 1, lenghtStart)
+                Dim startLength As Integer = ClosingBracketIndex - (LastHash + 1)
+                Dim StartStr As String = MacroValue.Substring(LastHash + 1, startLength)
                 If String.IsNullOrEmpty(StartStr) Then
                     start = 1
                 Else
@@ -71,8 +71,8 @@ Partial Public Class MainWindow
             If adf.ShowDialog = True Then
 
                 ' The dialog's extension list is ';'-separated.
-                Dim sep() As String = adf.ExtensionList.Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries)
-                AddImagesfromFolder(adf.Directory, sep, adf.IncludeSubdirectories)
+                Dim extensions() As String = adf.ExtensionList.Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries)
+                AddImagesfromFolder(adf.Directory, extensions, adf.IncludeSubdirectories)
                 ' When nothing is selected yet, the first image is selected so the preview has
                 ' something to show.
                 If lstImages.HasItems And lstImages.SelectedIndex = -1 Then
@@ -86,7 +86,7 @@ Partial Public Class MainWindow
 
     End Sub
 
-    Private Sub AddImagesfromFolder(FolderName As String, Extenstions() As String, IncludeSubdirectories As Boolean)
+    Private Sub AddImagesfromFolder(FolderName As String, Extensions() As String, IncludeSubdirectories As Boolean)
         Try
 
             ' Files come before subfolders. An error in a subfolder is caught in its own call, so
@@ -94,13 +94,13 @@ Partial Public Class MainWindow
             For Each tmp As String In Directory.GetFiles(FolderName)
                 ' GetExtension keeps the leading dot and is lowercased, so list entries must look
                 ' like ".jpg".
-                If Extenstions.Contains(System.IO.Path.GetExtension(tmp).ToLower) Then
+                If Extensions.Contains(System.IO.Path.GetExtension(tmp).ToLower) Then
                     AddImageToList(tmp)
                 End If
             Next
             If IncludeSubdirectories = True Then
                 For Each tmp As String In Directory.GetDirectories(FolderName)
-                    AddImagesfromFolder(tmp, Extenstions, IncludeSubdirectories)
+                    AddImagesfromFolder(tmp, Extensions, IncludeSubdirectories)
                 Next
             End If
 
@@ -255,7 +255,7 @@ Partial Public Class MainWindow
 
         End If
     End Sub
-    Private Sub RemoveAllWateMarks()
+    Private Sub RemoveAllWatermarks()
 
         For i = 0 To lvWatermarks.Items.Count - 1
             If Not lvWatermarks.Items(i).equals(FilterListItem) Then
