@@ -348,7 +348,7 @@ Partial Public Class MainWindow
     Private Sub MakeFilterItem()
         ' Only one filter row ever exists; later calls update it instead of adding another.
         If IsNothing(FilterListItem) Then
-            If Main.SelectedFilter > 0 Then
+            If Main.SelectedFilter > Filter.None Then
                 FilterListItem = New ListViewItem
                 FilterListItem.Tag = Main.SelectedFilter
 
@@ -575,7 +575,7 @@ Partial Public Class MainWindow
             rotatedBitmap.Source = bs
             rotatedBitmap.Transform = New RotateTransform(Rotation)
             rotatedBitmap.EndInit()
-            imgPreview.Source = CType(rotatedBitmap, ImageSource)
+            imgPreview.Source = rotatedBitmap
             ' The sizes come from the rotated bitmap, so 90 and 270 swap them: a 4000x3000 photo
             ' with orientation 6 shows as 3000x4000. One preview unit equals one source pixel.
             imgPreview.Width = rotatedBitmap.PixelWidth

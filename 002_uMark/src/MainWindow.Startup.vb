@@ -382,8 +382,6 @@ Partial Public Class MainWindow
 
                 Dim ImgDir As String = Path.GetDirectoryName(ImgPath)
 
-                InputImageList.Find(Function(p) p.ImageDirectory = ImgDir)
-
                 ' Keeps one InputImage per distinct folder, created with an empty OutputDirectory.
                 If IsNothing(InputImageList.Find(Function(l) l.ImageDirectory = ImgDir)) Then
                     Dim NewImage As New InputImage

@@ -148,16 +148,10 @@ Partial Public Class MainWindow
 
 
 
-        ' --------------------------------
-        ' create an encoder of some type 
-        ' ---------------------------------
         Dim WBitmap As New WriteableBitmap(Bitmap.PixelWidth, Bitmap.PixelHeight, Bitmap.DpiX, Bitmap.DpiY, Bitmap.Format, Nothing)
         ' RenderTargetBitmap has no WritePixels, so the edited pixels go into a new
         ' WriteableBitmap of the same size, DPI and format.
         WBitmap.WritePixels(New Int32Rect(0, 0, Bitmap.PixelWidth, Bitmap.PixelHeight), pixels, CType(stride, Integer), 0)
-
-        Dim encoder = New PngBitmapEncoder()
-        encoder.Frames.Add(BitmapFrame.Create(Bitmap))
 
         ' Clear drops the rendered content once its pixels have been copied.
         Bitmap.Clear()
@@ -200,8 +194,7 @@ Partial Public Class MainWindow
             Bitmap.Render(controlToConvert)
 
             ' ----convert to bitmapsource to bitmap-------------------
-            Dim BitmapSourceRenderTarget = Bitmap
-            Dim newFrame = BitmapFrame.Create(BitmapSourceRenderTarget)
+            Dim newFrame = BitmapFrame.Create(Bitmap)
             Dim newEncoder = New PngBitmapEncoder()
             newEncoder.Frames.Add(newFrame)
             ' The PNG round trip through memory turns the WPF bitmap into a GDI+ bitmap. NewBitmap

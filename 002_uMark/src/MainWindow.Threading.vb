@@ -17,8 +17,6 @@ Partial Public Class MainWindow
 
     Private Sub Filter_DoubleClick(sender As Object, e As System.Windows.Input.MouseButtonEventArgs)
 
-        Dim num = CInt(sender.Tag)
-
         FilterWindow.Instance.Owner = Me
         FilterWindow.Instance.ShowDialog()
     End Sub
@@ -40,7 +38,6 @@ Partial Public Class MainWindow
             ' On Windows a three-letter extension pattern also matches longer extensions that
             ' start with it, so "*.ucs" can pick up files like "x.ucsx".
             Dim lstFiles As String() = Directory.GetFiles(objImportSettings.txtDirectory.Text, "*.ucs")
-            Dim nSavedCount As Integer = 0
             For Each sFile As String In lstFiles
                 ' The check runs for each file, so SettingsDir is only created when there is at
                 ' least one file to copy.
@@ -54,7 +51,6 @@ Partial Public Class MainWindow
                     nRepeat += 1
                 End While
                 File.Copy(sFile, SettingsCopyFile)
-                nSavedCount += 1
             Next
             ' The message is shown even when no files were found.
             MsgBox(Phrases("319"))
@@ -71,7 +67,6 @@ Partial Public Class MainWindow
             ' The destination must exist before File.Copy, which does not create folders.
             If Not Directory.Exists(DestCopyDir) Then : Directory.CreateDirectory(DestCopyDir) : End If
             Dim lstFiles As String() = Directory.GetFiles(SettingsDir, "*.ucs")
-            Dim nSavedCount As Integer = 0
             For Each sFile As String In lstFiles
                 Dim SettingsCopyFile As String = Path.Combine(DestCopyDir, Path.GetFileName(sFile))
                 If File.Exists(SettingsCopyFile) Then
@@ -84,7 +79,6 @@ Partial Public Class MainWindow
                     End While
                 End If
                 File.Copy(sFile, SettingsCopyFile)
-                nSavedCount += 1
             Next
             MsgBox(Phrases("318"))
         End If

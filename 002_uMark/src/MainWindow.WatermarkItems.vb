@@ -303,7 +303,6 @@ Partial Public Class MainWindow
                 qrControl.Width = WaterMarkWidth
                 qrControl.Height = WaterMarkWidth
 
-                Dim wImage As New Label
                 wLabel.Content = qrControl
                 PositionWatermarks(w)
                 wLabel.Cursor = Cursors.SizeAll
@@ -542,7 +541,7 @@ Partial Public Class MainWindow
                     End If
                 ElseIf wOrg.Type = WatermarkType.Image Then
                     Dim wSender As Label = DirectCast(sender, Label)
-                    Dim wContent As Label = DirectCast(DirectCast(sender, Label).Content, Label)
+                    Dim wContent As Label = DirectCast(wSender.Content, Label)
                     If wSender.Height <> wContent.Height Or wSender.Width <> wContent.Width Then
                         If e.NewSize.Width > 0 And e.NewSize.Height > 0 Then
                             SaveLastWatermark = True
