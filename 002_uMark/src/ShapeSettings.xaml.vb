@@ -271,7 +271,7 @@ Partial Public Class ShapeSettings
             If selIndex <> -1 Then
                 ' This only sets the spinner; its ValueChanged handler stores the rotation and
                 ' refreshes. Each item's Tag must be integer text.
-                nudRotataion.Value = CInt(cmbPresetRotation.Items(selIndex).Tag.ToString())
+                nudRotation.Value = CInt(cmbPresetRotation.Items(selIndex).Tag.ToString())
             End If
         End If
     End Sub
@@ -312,13 +312,13 @@ Partial Public Class ShapeSettings
         End If
     End Sub
 
-    Private Sub nudRotataion_ValueChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of Object)) Handles nudRotataion.ValueChanged
+    Private Sub nudRotation_ValueChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of Object)) Handles nudRotation.ValueChanged
         If Me.IsLoaded Then
             ' An emptied spinner is reset to 0, which raises ValueChanged again with that value.
-            If String.IsNullOrEmpty(nudRotataion.Text.Trim()) Then
-                nudRotataion.Value = 0
+            If String.IsNullOrEmpty(nudRotation.Text.Trim()) Then
+                nudRotation.Value = 0
             End If
-            _Shape.Rotation = nudRotataion.Value
+            _Shape.Rotation = nudRotation.Value
             ReflectWaterMark()
         End If
     End Sub
@@ -378,7 +378,7 @@ Partial Public Class ShapeSettings
             recFirstColor.Tag = _Shape.FirstColor
             recsecondColor.Fill = New System.Windows.Media.SolidColorBrush(_Shape.SecondColor)
             recsecondColor.Tag = _Shape.SecondColor
-            nudRotataion.Value = _Shape.Rotation
+            nudRotation.Value = _Shape.Rotation
 
             txtTop.Text = _Shape.CustomPositionTop
             txtLeft.Text = _Shape.CustomPositionLeft

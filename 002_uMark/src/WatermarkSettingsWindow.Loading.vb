@@ -404,7 +404,7 @@ Partial Public Class WatermarkSettingsWindow
         lblTransparency.Content = CStr(_WMark.Transparency & "%")
 
         'Rotation
-        nudRotataion.Value = _WMark.Rotation
+        nudRotation.Value = _WMark.Rotation
 
         ' Read before the tiling boxes are set: their handlers may check a preset cell, whose
         ' handler overwrites Position.

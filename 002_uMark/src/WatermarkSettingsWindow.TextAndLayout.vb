@@ -106,10 +106,10 @@ Partial Public Class WatermarkSettingsWindow
         If IsLoaded Then
             Dim presetRotationIndex As Integer = cmbPresetRotation.SelectedIndex
             ' -1 means nothing is selected. Each item's Tag holds the angle. Setting
-            ' nudRotataion.Value raises its ValueChanged handler, which updates _WMark.Rotation
+            ' nudRotation.Value raises its ValueChanged handler, which updates _WMark.Rotation
             ' and the preview.
             If presetRotationIndex <> -1 Then
-                nudRotataion.Value = CInt(cmbPresetRotation.Items(presetRotationIndex).Tag.ToString)
+                nudRotation.Value = CInt(cmbPresetRotation.Items(presetRotationIndex).Tag.ToString)
             End If
         End If
     End Sub
@@ -408,13 +408,13 @@ Partial Public Class WatermarkSettingsWindow
         ReflectWaterMark()
     End Sub
 
-    Private Sub nudRotataion_ValueChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of Object)) Handles _
-        nudRotataion.ValueChanged
+    Private Sub nudRotation_ValueChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of Object)) Handles _
+        nudRotation.ValueChanged
         If IsLoaded Then
             ' A cleared up-down field is reset to 0 before its value is copied into
             ' _WMark.Rotation.
-            If String.IsNullOrEmpty(nudRotataion.Text.Trim) Then nudRotataion.Value = 0
-            _WMark.Rotation = nudRotataion.Value
+            If String.IsNullOrEmpty(nudRotation.Text.Trim) Then nudRotation.Value = 0
+            _WMark.Rotation = nudRotation.Value
             ReflectWaterMark()
         End If
     End Sub
