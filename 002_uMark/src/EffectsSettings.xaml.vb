@@ -272,17 +272,17 @@ Public Class EffectsSettings
         End If
     End Sub
 
-    Private Sub txtHorizontalSpred_TextChanged(sender As Object, e As TextChangedEventArgs) Handles txtHorizontalSpred.TextChanged
+    Private Sub txtShadowSpread_TextChanged(sender As Object, e As TextChangedEventArgs) Handles txtShadowSpread.TextChanged
         If Me.IsLoaded Then
-            If IsNumeric(txtHorizontalSpred.Text) Then
-                If txtHorizontalSpred.Text.Contains(".") Then
-                    txtHorizontalSpred.Text = CInt(txtHorizontalSpred.Text)
+            If IsNumeric(txtShadowSpread.Text) Then
+                If txtShadowSpread.Text.Contains(".") Then
+                    txtShadowSpread.Text = CInt(txtShadowSpread.Text)
                 End If
             Else
-                txtHorizontalSpred.Text = 0
+                txtShadowSpread.Text = 0
             End If
-            _Effect.ShadowSpread = txtHorizontalSpred.Text
-            Dim val As Double = txtHorizontalSpred.Text
+            _Effect.ShadowSpread = txtShadowSpread.Text
+            Dim val As Double = txtShadowSpread.Text
             CType(Owner, MainWindow).AddEffects(_Effect, True)
         End If
 
@@ -338,7 +338,7 @@ Public Class EffectsSettings
             ' Val reads the leading number and yields 0 for text that does not start with one, so
             ' "12px" gives 12 and "" gives 0.
             _Effect.ShadowSize = Val(txtShadowSize.Text)
-            _Effect.ShadowSpread = Val(txtHorizontalSpred.Text)
+            _Effect.ShadowSpread = Val(txtShadowSpread.Text)
             CType(Owner, MainWindow).AddEffects(_Effect, True)
         End If
 
@@ -353,7 +353,7 @@ Public Class EffectsSettings
             End If
             GetDirection()
             _Effect.ShadowSize = Val(txtShadowSize.Text)
-            _Effect.ShadowSpread = Val(txtHorizontalSpred.Text)
+            _Effect.ShadowSpread = Val(txtShadowSpread.Text)
             CType(Owner, MainWindow).AddEffects(_Effect, True)
         End If
     End Sub
@@ -367,7 +367,7 @@ Public Class EffectsSettings
             End If
             GetDirection()
             _Effect.ShadowSize = Val(txtShadowSize.Text)
-            _Effect.ShadowSpread = Val(txtHorizontalSpred.Text)
+            _Effect.ShadowSpread = Val(txtShadowSpread.Text)
             CType(Owner, MainWindow).AddEffects(_Effect, True)
         End If
     End Sub
@@ -381,7 +381,7 @@ Public Class EffectsSettings
             End If
             GetDirection()
             _Effect.ShadowSize = Val(txtShadowSize.Text)
-            _Effect.ShadowSpread = Val(txtHorizontalSpred.Text)
+            _Effect.ShadowSpread = Val(txtShadowSpread.Text)
             CType(Owner, MainWindow).AddEffects(_Effect, True)
         End If
     End Sub
@@ -451,7 +451,7 @@ Public Class EffectsSettings
         If Me.IsLoaded Then
             GetDirection()
             _Effect.ShadowSize = Val(txtShadowSize.Text)
-            _Effect.ShadowSpread = Val(txtHorizontalSpred.Text)
+            _Effect.ShadowSpread = Val(txtShadowSpread.Text)
             CType(Owner, MainWindow).AddEffects(_Effect, True)
             If Not tglTop.IsChecked AndAlso Not tglBottom.IsChecked AndAlso Not tglLeft.IsChecked AndAlso Not tglRight.IsChecked Then
                 tglAll.IsChecked = False
@@ -463,7 +463,7 @@ Public Class EffectsSettings
         If Me.IsLoaded Then
             GetDirection()
             _Effect.ShadowSize = Val(txtShadowSize.Text)
-            _Effect.ShadowSpread = Val(txtHorizontalSpred.Text)
+            _Effect.ShadowSpread = Val(txtShadowSpread.Text)
             CType(Owner, MainWindow).AddEffects(_Effect, True)
             If Not tglTop.IsChecked AndAlso Not tglBottom.IsChecked AndAlso Not tglLeft.IsChecked AndAlso Not tglRight.IsChecked Then
                 tglAll.IsChecked = False
@@ -475,7 +475,7 @@ Public Class EffectsSettings
         If Me.IsLoaded Then
             GetDirection()
             _Effect.ShadowSize = Val(txtShadowSize.Text)
-            _Effect.ShadowSpread = Val(txtHorizontalSpred.Text)
+            _Effect.ShadowSpread = Val(txtShadowSpread.Text)
             CType(Owner, MainWindow).AddEffects(_Effect, True)
             If Not tglTop.IsChecked AndAlso Not tglBottom.IsChecked AndAlso Not tglLeft.IsChecked AndAlso Not tglRight.IsChecked Then
                 tglAll.IsChecked = False
@@ -487,7 +487,7 @@ Public Class EffectsSettings
         If Me.IsLoaded Then
             GetDirection()
             _Effect.ShadowSize = Val(txtShadowSize.Text)
-            _Effect.ShadowSpread = Val(txtHorizontalSpred.Text)
+            _Effect.ShadowSpread = Val(txtShadowSpread.Text)
             CType(Owner, MainWindow).AddEffects(_Effect, True)
             If Not tglTop.IsChecked AndAlso Not tglBottom.IsChecked AndAlso Not tglLeft.IsChecked AndAlso Not tglRight.IsChecked Then
                 tglAll.IsChecked = False
@@ -508,7 +508,7 @@ Public Class EffectsSettings
             tglRight.IsChecked = True
             _Effect.EnableShadow = True
             _Effect.ShadowSize = Val(txtShadowSize.Text)
-            _Effect.ShadowSpread = Val(txtHorizontalSpred.Text)
+            _Effect.ShadowSpread = Val(txtShadowSpread.Text)
             CType(Owner, MainWindow).AddEffects(_Effect, True)
         End If
     End Sub
@@ -570,7 +570,7 @@ Public Class EffectsSettings
             chkApplyWatermarkOnBorder.IsChecked = _Effect.ApplyWatermarkOnBorder
             recShadowColor.Fill = New Media.SolidColorBrush(_Effect.ShadowColor)
             txtShadowSize.Text = sz
-            txtHorizontalSpred.Text = spr
+            txtShadowSpread.Text = spr
         End If
     End Sub
 
