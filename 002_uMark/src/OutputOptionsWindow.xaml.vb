@@ -267,13 +267,13 @@ Partial Public Class OutputOptionsWindow
         ' value, an element with no text, or text that CBool or CInt cannot convert. One bad entry
         ' therefore leaves the remaining settings restored.
         On Error Resume Next
-        Dim outputFoler As String, xmldoc As XmlDocument, outputSetting As XmlNode
+        Dim outputFolder As String, xmldoc As XmlDocument, outputSetting As XmlNode
         ' The registry folder is applied first. A writable SavePath from the XML file then
         ' overrides it.
-        outputFoler = GetRegValue(Registry.CurrentUser, "Software\Landaren\uMark", "OutputPath")
-        If Not String.IsNullOrEmpty(outputFoler) And Directory.Exists(outputFoler) And IsAccessible(outputFoler) Then
+        outputFolder = GetRegValue(Registry.CurrentUser, "Software\Landaren\uMark", "OutputPath")
+        If Not String.IsNullOrEmpty(outputFolder) And Directory.Exists(outputFolder) And IsAccessible(outputFolder) Then
 
-            txtSaveLocation.Text = outputFoler
+            txtSaveLocation.Text = outputFolder
         End If
 
         'Load the last used output settings
