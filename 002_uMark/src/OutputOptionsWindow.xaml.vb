@@ -522,8 +522,6 @@ Partial Public Class OutputOptionsWindow
     ''' one-frame PNG encoder.
     ''' </summary>
     Private Function getImageFromControl(ByVal controlToConvert As Grid) As PngBitmapEncoder
-        Dim scale = controlToConvert.LayoutTransform
-
         Dim startSize = New Size(controlToConvert.ActualWidth, controlToConvert.ActualHeight)
         controlToConvert.Measure(startSize)
         controlToConvert.Arrange(New Rect(startSize))
@@ -773,7 +771,7 @@ Partial Public Class OutputOptionsWindow
                 writer.WriteElementString("DontEnlarge", chkDontEnlarge.IsChecked.ToString)
                 writer.WriteElementString("Combine", chkCombine.IsChecked.ToString)
                 writer.WriteElementString("DirectoryStructure", chkDirectoryStructure.IsChecked.ToString)
-                writer.WriteElementString("ExifDataToInclude", CInt(cmbExifInclude.SelectedIndex))
+                writer.WriteElementString("ExifDataToInclude", cmbExifInclude.SelectedIndex)
 
                 writer.WriteEndElement()
                 writer.WriteEndDocument()
