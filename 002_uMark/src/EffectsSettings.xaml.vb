@@ -254,7 +254,6 @@ Public Class EffectsSettings
                 txtShadowSize.Text = 0
             End If
             _Effect.ShadowSize = txtShadowSize.Text
-            Dim val As Double = txtShadowSize.Text
             CType(Owner, MainWindow).AddEffects(_Effect, True)
         End If
     End Sub
@@ -282,7 +281,6 @@ Public Class EffectsSettings
                 txtShadowSpread.Text = 0
             End If
             _Effect.ShadowSpread = txtShadowSpread.Text
-            Dim val As Double = txtShadowSpread.Text
             CType(Owner, MainWindow).AddEffects(_Effect, True)
         End If
 
