@@ -399,9 +399,9 @@ Partial Public Class WatermarkSettingsWindow
         End If
 
         'Transparency
-        sldTransparency.Value = CDbl(_WMark.Transparency)
+        sldTransparency.Value = _WMark.Transparency
         ' Shown with a percent sign, e.g. 40 becomes "40%".
-        lblTransparency.Content = CStr(_WMark.Transparency & "%")
+        lblTransparency.Content = _WMark.Transparency & "%"
 
         'Rotation
         nudRotation.Value = _WMark.Rotation
