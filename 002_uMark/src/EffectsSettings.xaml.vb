@@ -43,7 +43,7 @@ Public Class EffectsSettings
     ''' always opaque. The single border colour is kept in RightBorderColor, which LoadEffects reads
     ''' back for the swatch.
     ''' </summary>
-    Private Sub Button1_Click(sender As Object, e As RoutedEventArgs) Handles Button1.Click
+    Private Sub btnChangeBorderColor_Click(sender As Object, e As RoutedEventArgs) Handles btnChangeBorderColor.Click
         If Me.IsLoaded Then
             If Me.IsLoaded Then
 
@@ -152,7 +152,7 @@ Public Class EffectsSettings
     End Sub
     ''' <summary>
     ''' Closing is cancelled and the window is hidden instead, because a closed WPF Window cannot be
-    ''' shown again and Instance keeps returning this one object. Button2's Close also ends up here.
+    ''' shown again and Instance keeps returning this one object. btnOK's Close also ends up here.
     ''' </summary>
     Private Sub EffectsSettings_Closing(sender As Object, e As CancelEventArgs) Handles Me.Closing
         e.Cancel = True
@@ -234,7 +234,7 @@ Public Class EffectsSettings
     ''' <summary>
     ''' Pushes the final state, then calls Close, which the Closing handler turns into Hide.
     ''' </summary>
-    Private Sub Button2_Click(sender As Object, e As RoutedEventArgs) Handles Button2.Click
+    Private Sub btnOK_Click(sender As Object, e As RoutedEventArgs) Handles btnOK.Click
         CType(Owner, MainWindow).AddEffects(_Effect, True)
         Me.Close()
     End Sub
@@ -638,7 +638,7 @@ Public Class EffectsSettings
     Private Sub SetLanguage()
         grpBorderSettings.Header = General.Phrases("246")
         grpShadow.Header = General.Phrases("247")
-        Button1.Content = General.Phrases("73")
+        btnChangeBorderColor.Content = General.Phrases("73")
         chkApplyWatermarkOnBorder.Content = General.Phrases("257")
         chkAllSize.Content = General.Phrases("252")
         chkTopSide.Content = General.Phrases("253")
@@ -649,7 +649,7 @@ Public Class EffectsSettings
         lblSize.Content = General.Phrases("260")
         lblSpread.Content = General.Phrases("259")
         lblDirection.Content = General.Phrases("261")
-        Button2.Content = General.Phrases("99")
+        btnOK.Content = General.Phrases("99")
         btnChangeShadowColor.Content = General.Phrases("73")
         Me.Title = General.Phrases("278")
 

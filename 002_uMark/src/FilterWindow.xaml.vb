@@ -41,7 +41,7 @@ Public Class FilterWindow
         PrevBorder = Control
     End Sub
 
-    Private Sub Button1_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles Button1.Click
+    Private Sub btnClose_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles btnClose.Click
         Me.Close()
     End Sub
 
@@ -77,7 +77,7 @@ Public Class FilterWindow
         ' The XAML holds the English texts, so only other languages look up phrases.
         If General.Lang <> "en" Then
             Me.Title = General.Phrases("298")
-            Button1.Content = General.Phrases("297")
+            btnClose.Content = General.Phrases("297")
         End If
     End Sub
 

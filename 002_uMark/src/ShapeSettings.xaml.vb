@@ -50,7 +50,7 @@ Partial Public Class ShapeSettings
         End Get
     End Property
 
-    Private Sub Button1_Click(sender As Object, e As RoutedEventArgs) Handles Button1.Click
+    Private Sub btnSolidColor_Click(sender As Object, e As RoutedEventArgs) Handles btnSolidColor.Click
         If Me.IsLoaded Then
             Dim colorpicker As New System.Windows.Forms.colordialog()
             ' Only R, G and B are copied from the Windows Forms color, so the WPF color is always
@@ -83,7 +83,7 @@ Partial Public Class ShapeSettings
                 recFirstColor.Visibility = Windows.Visibility.Hidden
                 btnFirstColor.Visibility = Windows.Visibility.Hidden
                 btnSecondColor.Visibility = Windows.Visibility.Hidden
-                Button1.Visibility = Windows.Visibility.Visible
+                btnSolidColor.Visibility = Windows.Visibility.Visible
                 recSolidColor.Visibility = Windows.Visibility.Visible
             ElseIf rbGradient.IsChecked Then
                 pnlGradient.Visibility = Windows.Visibility.Visible
@@ -91,7 +91,7 @@ Partial Public Class ShapeSettings
                 recFirstColor.Visibility = Windows.Visibility.Visible
                 btnFirstColor.Visibility = Windows.Visibility.Visible
                 btnSecondColor.Visibility = Windows.Visibility.Visible
-                Button1.Visibility = Windows.Visibility.Hidden
+                btnSolidColor.Visibility = Windows.Visibility.Hidden
                 recSolidColor.Visibility = Windows.Visibility.Hidden
             End If
         End If
@@ -131,7 +131,7 @@ Partial Public Class ShapeSettings
         End If
     End Sub
 
-    Private Sub Button2_Click(sender As Object, e As RoutedEventArgs) Handles Button2.Click
+    Private Sub btnSwapColors_Click(sender As Object, e As RoutedEventArgs) Handles btnSwapColors.Click
         If Me.IsLoaded Then
             Dim b As System.Windows.Media.Brush = recFirstColor.Fill
             Dim d As System.Windows.Media.Brush = recsecondColor.Fill
@@ -618,7 +618,7 @@ Partial Public Class ShapeSettings
         rbGradient.Content = General.Phrases("241")
         btnFirstColor.Content = General.Phrases("242")
         btnSecondColor.Content = General.Phrases("243")
-        Button2.Content = General.Phrases("244")
+        btnSwapColors.Content = General.Phrases("244")
         Title = General.Phrases("277")
 
         Me.gbOptions.Header = General.Phrases("76")
@@ -639,7 +639,7 @@ Partial Public Class ShapeSettings
         lblLeft.Content = General.Phrases("94")
         lblTop.Content = General.Phrases("95")
         btnOK.Content = General.Phrases("99")
-        Button1.Content = General.Phrases("73")
+        btnSolidColor.Content = General.Phrases("73")
 
 
     End Sub
