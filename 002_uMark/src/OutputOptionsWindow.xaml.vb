@@ -59,13 +59,13 @@ Partial Public Class OutputOptionsWindow
             chkRename.Content = phrases("109")
             lblRenameFormat.Content = phrases("110")
             btnRenameMacro.Content = phrases("111")
-            MenuItem1.Header = "[O] = " & phrases("112")
-            MenuItem2.Header = "[#] = " & phrases("113") & " (1,2,3...)"
-            MenuItem3.Header = "[##] = " & phrases("114") & " (01,02,03...)"
-            MenuItem4.Header = "[###] = " & phrases("115") & " (001,002,003...)"
-            MenuItem5.Header = "[####] = " & phrases("116") & " (0001,0002,0003...)"
-            MenuItem6.Header = "[D] = " & phrases("117") & " (MMDDYYYY)"
-            MenuItem7.Header = "[DD] = " & phrases("117") & " (DDMMYYYY)"
+            mnuMacroOriginalName.Header = "[O] = " & phrases("112")
+            mnuMacroNumber.Header = "[#] = " & phrases("113") & " (1,2,3...)"
+            mnuMacroNumber2.Header = "[##] = " & phrases("114") & " (01,02,03...)"
+            mnuMacroNumber3.Header = "[###] = " & phrases("115") & " (001,002,003...)"
+            mnuMacroNumber4.Header = "[####] = " & phrases("116") & " (0001,0002,0003...)"
+            mnuMacroDateMDY.Header = "[D] = " & phrases("117") & " (MMDDYYYY)"
+            mnuMacroDateDMY.Header = "[DD] = " & phrases("117") & " (DDMMYYYY)"
             gbResize.Header = phrases("118")
             chkResize.Content = phrases("119")
             chkPreserveAspectRatio.Content = phrases("120")
@@ -555,12 +555,12 @@ Partial Public Class OutputOptionsWindow
 
         Return True
     End Function
-    Private Sub MenuItem1_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles MenuItem1.Click
+    Private Sub mnuMacroOriginalName_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles mnuMacroOriginalName.Click
         ' The macro is inserted at the caret. Selected text is kept, not replaced.
         txtRenameFormat.Text = txtRenameFormat.Text.Insert(txtRenameFormat.SelectionStart, "[O]")
     End Sub
 
-    Private Sub MenuItem2_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles MenuItem2.Click
+    Private Sub mnuMacroNumber_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles mnuMacroNumber.Click
         Dim number As String
         ' The typed text goes after the hashes; for example, entering 5 gives "[##5]" in the next
         ' items. Cancel returns an empty string, giving "[#]".
@@ -568,29 +568,29 @@ Partial Public Class OutputOptionsWindow
         txtRenameFormat.Text = txtRenameFormat.Text.Insert(txtRenameFormat.SelectionStart, "[#" & number & "]")
     End Sub
 
-    Private Sub MenuItem3_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles MenuItem3.Click
+    Private Sub mnuMacroNumber2_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles mnuMacroNumber2.Click
         Dim number As String
         number = InputBox(Phrases("378"), , "1")
         txtRenameFormat.Text = txtRenameFormat.Text.Insert(txtRenameFormat.SelectionStart, "[##" & number & "]")
     End Sub
 
-    Private Sub MenuItem4_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles MenuItem4.Click
+    Private Sub mnuMacroNumber3_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles mnuMacroNumber3.Click
         Dim number As String
         number = InputBox(Phrases("378"), , "1")
         txtRenameFormat.Text = txtRenameFormat.Text.Insert(txtRenameFormat.SelectionStart, "[###" & number & "]")
     End Sub
 
-    Private Sub MenuItem5_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles MenuItem5.Click
+    Private Sub mnuMacroNumber4_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles mnuMacroNumber4.Click
         Dim number As String
         number = InputBox(Phrases("378"), , "1")
         txtRenameFormat.Text = txtRenameFormat.Text.Insert(txtRenameFormat.SelectionStart, "[####" & number & "]")
     End Sub
 
-    Private Sub MenuItem6_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles MenuItem6.Click
+    Private Sub mnuMacroDateMDY_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles mnuMacroDateMDY.Click
         txtRenameFormat.Text = txtRenameFormat.Text.Insert(txtRenameFormat.SelectionStart, "[D]")
     End Sub
 
-    Private Sub MenuItem7_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles MenuItem7.Click
+    Private Sub mnuMacroDateDMY_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles mnuMacroDateDMY.Click
         txtRenameFormat.Text = txtRenameFormat.Text.Insert(txtRenameFormat.SelectionStart, "[DD]")
     End Sub
 
