@@ -133,19 +133,19 @@ Partial Public Class ShapeSettings
 
     Private Sub btnSwapColors_Click(sender As Object, e As RoutedEventArgs) Handles btnSwapColors.Click
         If Me.IsLoaded Then
-            Dim b As System.Windows.Media.Brush = recFirstColor.Fill
-            Dim d As System.Windows.Media.Brush = recsecondColor.Fill
+            Dim firstBrush As System.Windows.Media.Brush = recFirstColor.Fill
+            Dim secondBrush As System.Windows.Media.Brush = recsecondColor.Fill
             ' The first Tag is saved before it is overwritten, so the two swatches trade both
             ' brush and color.
-            Dim ca As Color = recFirstColor.Tag
-            recFirstColor.Fill = d
+            Dim firstColor As Color = recFirstColor.Tag
+            recFirstColor.Fill = secondBrush
             recFirstColor.Tag = recsecondColor.Tag
             ' The color is read from the brush itself, so the second swatch's Fill must be a
             ' SolidColorBrush.
-            _Shape.FirstColor = CType(d, System.Windows.Media.SolidColorBrush).Color
-            recsecondColor.Fill = b
-            recsecondColor.Tag = ca
-            _Shape.SecondColor = ca
+            _Shape.FirstColor = CType(secondBrush, System.Windows.Media.SolidColorBrush).Color
+            recsecondColor.Fill = firstBrush
+            recsecondColor.Tag = firstColor
+            _Shape.SecondColor = firstColor
             GenerateGradients()
             ReflectWaterMark()
         End If
