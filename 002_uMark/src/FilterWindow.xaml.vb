@@ -45,13 +45,13 @@ Public Class FilterWindow
         Me.Close()
     End Sub
 
-    Private Sub brdEffectBubblegum_MouseEnter(sender As System.Object, e As System.Windows.Input.MouseEventArgs) Handles brdEffectBubblegum.MouseEnter, brdEffectDelhi.MouseEnter, brdEffectEarth.MouseEnter, brdEffectEvening.MouseEnter, brdEffectHaze.MouseEnter, brdEffectKeyhole.MouseEnter, brdEffectLumina.MouseEnter, brdEffectMatrix.MouseEnter, brdEffectOldTV.MouseEnter, brdEffectParis.MouseEnter, brdEffectRome.MouseEnter, brdEffectRome.MouseEnter, brdEffectVintage.MouseEnter
+    Private Sub brdEffectBubblegum_MouseEnter(sender As System.Object, e As System.Windows.Input.MouseEventArgs) Handles brdEffectBubblegum.MouseEnter, brdEffectDelhi.MouseEnter, brdEffectEarth.MouseEnter, brdEffectEvening.MouseEnter, brdEffectHaze.MouseEnter, brdEffectKeyhole.MouseEnter, brdEffectLumina.MouseEnter, brdEffectMatrix.MouseEnter, brdEffectOldTV.MouseEnter, brdEffectParis.MouseEnter, brdEffectRome.MouseEnter, brdEffectVintage.MouseEnter
         Dim b As Border = CType(sender, Border)
         b.Background = Brushes.Blue
         b.BorderBrush = Brushes.Blue
     End Sub
 
-    Private Sub brdEffectBubblegum_MouseLeave(sender As System.Object, e As System.Windows.Input.MouseEventArgs) Handles brdEffectBubblegum.MouseLeave, brdEffectDelhi.MouseLeave, brdEffectEarth.MouseLeave, brdEffectEvening.MouseLeave, brdEffectHaze.MouseLeave, brdEffectKeyhole.MouseLeave, brdEffectLumina.MouseLeave, brdEffectMatrix.MouseLeave, brdEffectOldTV.MouseLeave, brdEffectParis.MouseLeave, brdEffectRome.MouseLeave, brdEffectRome.MouseLeave, brdEffectVintage.MouseLeave
+    Private Sub brdEffectBubblegum_MouseLeave(sender As System.Object, e As System.Windows.Input.MouseEventArgs) Handles brdEffectBubblegum.MouseLeave, brdEffectDelhi.MouseLeave, brdEffectEarth.MouseLeave, brdEffectEvening.MouseLeave, brdEffectHaze.MouseLeave, brdEffectKeyhole.MouseLeave, brdEffectLumina.MouseLeave, brdEffectMatrix.MouseLeave, brdEffectOldTV.MouseLeave, brdEffectParis.MouseLeave, brdEffectRome.MouseLeave, brdEffectVintage.MouseLeave
         Dim b As Border = CType(sender, Border)
         ' The selected thumbnail keeps its blue highlight when the mouse leaves it.
         If b.Tag <> Main.SelectedFilter Then
