@@ -20,7 +20,7 @@ Public Class FilterWindow
     Private _Filter As Filter
     Private PrevBorder As Border
 
-    Private Sub brdEffectBubblegum_MouseLeftButtonDown(sender As System.Object, e As System.Windows.Input.MouseButtonEventArgs) Handles brdEffectBubblegum.MouseLeftButtonDown, brdEffectDelhi.MouseLeftButtonDown, brdEffectEarth.MouseLeftButtonDown, brdEffectEvening.MouseLeftButtonDown, brdEffectHaze.MouseLeftButtonDown, brdEffectKeyhole.MouseLeftButtonDown, brdEffectLumina.MouseLeftButtonDown, brdEffectMatrix.MouseLeftButtonDown, brdEffectOldTV.MouseLeftButtonDown, brdEffectParis.MouseLeftButtonDown, brdEffectRome.MouseLeftButtonDown, brdEffectVintage.MouseLeftButtonDown
+    Private Sub brdEffect_MouseLeftButtonDown(sender As System.Object, e As System.Windows.Input.MouseButtonEventArgs) Handles brdEffectBubblegum.MouseLeftButtonDown, brdEffectDelhi.MouseLeftButtonDown, brdEffectEarth.MouseLeftButtonDown, brdEffectEvening.MouseLeftButtonDown, brdEffectHaze.MouseLeftButtonDown, brdEffectKeyhole.MouseLeftButtonDown, brdEffectLumina.MouseLeftButtonDown, brdEffectMatrix.MouseLeftButtonDown, brdEffectOldTV.MouseLeftButtonDown, brdEffectParis.MouseLeftButtonDown, brdEffectRome.MouseLeftButtonDown, brdEffectVintage.MouseLeftButtonDown
         Dim b As Border = CType(sender, Border)
         ' Each Tag holds a Filter value set in the XAML, so a new thumbnail needs a matching Tag.
         Main.SelectedFilter = CType(CInt(b.Tag), Filter)
@@ -45,13 +45,13 @@ Public Class FilterWindow
         Me.Close()
     End Sub
 
-    Private Sub brdEffectBubblegum_MouseEnter(sender As System.Object, e As System.Windows.Input.MouseEventArgs) Handles brdEffectBubblegum.MouseEnter, brdEffectDelhi.MouseEnter, brdEffectEarth.MouseEnter, brdEffectEvening.MouseEnter, brdEffectHaze.MouseEnter, brdEffectKeyhole.MouseEnter, brdEffectLumina.MouseEnter, brdEffectMatrix.MouseEnter, brdEffectOldTV.MouseEnter, brdEffectParis.MouseEnter, brdEffectRome.MouseEnter, brdEffectVintage.MouseEnter
+    Private Sub brdEffect_MouseEnter(sender As System.Object, e As System.Windows.Input.MouseEventArgs) Handles brdEffectBubblegum.MouseEnter, brdEffectDelhi.MouseEnter, brdEffectEarth.MouseEnter, brdEffectEvening.MouseEnter, brdEffectHaze.MouseEnter, brdEffectKeyhole.MouseEnter, brdEffectLumina.MouseEnter, brdEffectMatrix.MouseEnter, brdEffectOldTV.MouseEnter, brdEffectParis.MouseEnter, brdEffectRome.MouseEnter, brdEffectVintage.MouseEnter
         Dim b As Border = CType(sender, Border)
         b.Background = Brushes.Blue
         b.BorderBrush = Brushes.Blue
     End Sub
 
-    Private Sub brdEffectBubblegum_MouseLeave(sender As System.Object, e As System.Windows.Input.MouseEventArgs) Handles brdEffectBubblegum.MouseLeave, brdEffectDelhi.MouseLeave, brdEffectEarth.MouseLeave, brdEffectEvening.MouseLeave, brdEffectHaze.MouseLeave, brdEffectKeyhole.MouseLeave, brdEffectLumina.MouseLeave, brdEffectMatrix.MouseLeave, brdEffectOldTV.MouseLeave, brdEffectParis.MouseLeave, brdEffectRome.MouseLeave, brdEffectVintage.MouseLeave
+    Private Sub brdEffect_MouseLeave(sender As System.Object, e As System.Windows.Input.MouseEventArgs) Handles brdEffectBubblegum.MouseLeave, brdEffectDelhi.MouseLeave, brdEffectEarth.MouseLeave, brdEffectEvening.MouseLeave, brdEffectHaze.MouseLeave, brdEffectKeyhole.MouseLeave, brdEffectLumina.MouseLeave, brdEffectMatrix.MouseLeave, brdEffectOldTV.MouseLeave, brdEffectParis.MouseLeave, brdEffectRome.MouseLeave, brdEffectVintage.MouseLeave
         Dim b As Border = CType(sender, Border)
         ' The selected thumbnail keeps its blue highlight when the mouse leaves it.
         If b.Tag <> Main.SelectedFilter Then

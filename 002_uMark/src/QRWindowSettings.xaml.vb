@@ -241,7 +241,7 @@ Public Class QRWindowSettings
         End If
     End Sub
 
-    Private Sub rbPresetPositionBR_Checked(sender As Object, e As RoutedEventArgs) Handles rbPresetPositionTL.Checked, rbPresetPositionMC.Checked, rbPresetPositionTC.Checked, rbPresetPositionTR.Checked, rbPresetPositionML.Checked, rbPresetPositionMR.Checked, rbPresetPositionBL.Checked, rbPresetPositionBC.Checked, rbPresetPositionBR.Checked
+    Private Sub rbPresetPositionCell_Checked(sender As Object, e As RoutedEventArgs) Handles rbPresetPositionTL.Checked, rbPresetPositionMC.Checked, rbPresetPositionTC.Checked, rbPresetPositionTR.Checked, rbPresetPositionML.Checked, rbPresetPositionMR.Checked, rbPresetPositionBL.Checked, rbPresetPositionBC.Checked, rbPresetPositionBR.Checked
         If Me.IsLoaded Then
             Dim rb As RadioButton = sender
             ' All nine radios share this handler, and only the one that became checked writes the

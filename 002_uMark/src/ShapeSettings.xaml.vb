@@ -200,7 +200,7 @@ Partial Public Class ShapeSettings
     ''' One handler serves all five gradient swatches and maps by control Name; a renamed swatch
     ''' still gets highlighted but leaves GradientType unchanged.
     ''' </summary>
-    Private Sub recVertical_MouseDown(sender As Object, e As System.Windows.Input.MouseButtonEventArgs) Handles recDiagonalLeft.MouseDown, recDiagonalRight.MouseDown, recHorizontal.MouseDown, recRadial.MouseDown, recVertical.MouseDown
+    Private Sub recGradient_MouseDown(sender As Object, e As System.Windows.Input.MouseButtonEventArgs) Handles recDiagonalLeft.MouseDown, recDiagonalRight.MouseDown, recHorizontal.MouseDown, recRadial.MouseDown, recVertical.MouseDown
         If Me.IsLoaded Then
             DeselectAllGradients()
             Dim currentRectangle As Rectangle = sender
@@ -491,7 +491,7 @@ Partial Public Class ShapeSettings
     ''' One handler serves all nine preset buttons; each Tag must be integer text that maps to a
     ''' WatermarkPosition value.
     ''' </summary>
-    Private Sub rbPresetPositionBR_Checked(sender As Object, e As RoutedEventArgs) Handles rbPresetPositionBC.Checked, rbPresetPositionBL.Checked, rbPresetPositionBR.Checked, rbPresetPositionML.Checked, rbPresetPositionMC.Checked, rbPresetPositionMR.Checked, rbPresetPositionTC.Checked, rbPresetPositionTL.Checked, rbPresetPositionTR.Checked
+    Private Sub rbPresetPositionCell_Checked(sender As Object, e As RoutedEventArgs) Handles rbPresetPositionBC.Checked, rbPresetPositionBL.Checked, rbPresetPositionBR.Checked, rbPresetPositionML.Checked, rbPresetPositionMC.Checked, rbPresetPositionMR.Checked, rbPresetPositionTC.Checked, rbPresetPositionTL.Checked, rbPresetPositionTR.Checked
         If Me.IsLoaded Then
             Dim rbSender As RadioButton = CType(sender, RadioButton)
             If rbSender.IsChecked And rbPresetPosition.IsChecked Then

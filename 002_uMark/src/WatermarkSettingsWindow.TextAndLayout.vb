@@ -388,12 +388,12 @@ Partial Public Class WatermarkSettingsWindow
         ReflectWaterMark()
     End Sub
 
-    Private Sub chkUnderline_Checked(sender As Object, e As RoutedEventArgs)
+    Private Sub btnUnderline_Checked(sender As Object, e As RoutedEventArgs)
         _WMark.FontUnderline = btnUnderline.IsChecked
         ReflectWaterMark()
     End Sub
 
-    Private Sub chkUnderline_Unchecked(sender As Object, e As RoutedEventArgs)
+    Private Sub btnUnderline_Unchecked(sender As Object, e As RoutedEventArgs)
         _WMark.FontUnderline = btnUnderline.IsChecked
         ReflectWaterMark()
     End Sub

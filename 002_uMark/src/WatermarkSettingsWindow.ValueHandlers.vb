@@ -316,7 +316,7 @@ Partial Public Class WatermarkSettingsWindow
     ''' One handler serves the nine preset cells; each Tag is a WatermarkPosition. A cell checked
     ''' while the custom position is chosen (LoadWatermark does so) leaves the position as it is.
     ''' </summary>
-    Private Sub rbPresetPositionBR_Checked(sender As Object, e As RoutedEventArgs) Handles rbPresetPositionTL.Checked, rbPresetPositionTC.Checked, rbPresetPositionTR.Checked, rbPresetPositionML.Checked, rbPresetPositionMC.Checked, rbPresetPositionMR.Checked, rbPresetPositionBL.Checked, rbPresetPositionBC.Checked, rbPresetPositionBR.Checked
+    Private Sub rbPresetPositionCell_Checked(sender As Object, e As RoutedEventArgs) Handles rbPresetPositionTL.Checked, rbPresetPositionTC.Checked, rbPresetPositionTR.Checked, rbPresetPositionML.Checked, rbPresetPositionMC.Checked, rbPresetPositionMR.Checked, rbPresetPositionBL.Checked, rbPresetPositionBC.Checked, rbPresetPositionBR.Checked
         If IsLoaded Then
             Dim rbSender As RadioButton = CType(sender, RadioButton)
             If rbSender.IsChecked And rbPresetPosition.IsChecked Then
