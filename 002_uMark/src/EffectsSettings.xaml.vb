@@ -43,7 +43,7 @@ Public Class EffectsSettings
     ''' always opaque. The single border colour is kept in RightBorderColor, which LoadEffects reads
     ''' back for the swatch.
     ''' </summary>
-    Private Sub Button1_Click(sender As Object, e As RoutedEventArgs) Handles Button1.Click
+    Private Sub btnChangeBorderColor_Click(sender As Object, e As RoutedEventArgs) Handles btnChangeBorderColor.Click
         If Me.IsLoaded Then
             If Me.IsLoaded Then
 
@@ -152,7 +152,7 @@ Public Class EffectsSettings
     End Sub
     ''' <summary>
     ''' Closing is cancelled and the window is hidden instead, because a closed WPF Window cannot be
-    ''' shown again and Instance keeps returning this one object. Button2's Close also ends up here.
+    ''' shown again and Instance keeps returning this one object. btnOK's Close also ends up here.
     ''' </summary>
     Private Sub EffectsSettings_Closing(sender As Object, e As CancelEventArgs) Handles Me.Closing
         e.Cancel = True
@@ -234,7 +234,7 @@ Public Class EffectsSettings
     ''' <summary>
     ''' Pushes the final state, then calls Close, which the Closing handler turns into Hide.
     ''' </summary>
-    Private Sub Button2_Click(sender As Object, e As RoutedEventArgs) Handles Button2.Click
+    Private Sub btnOK_Click(sender As Object, e As RoutedEventArgs) Handles btnOK.Click
         CType(Owner, MainWindow).AddEffects(_Effect, True)
         Me.Close()
     End Sub
@@ -254,7 +254,6 @@ Public Class EffectsSettings
                 txtShadowSize.Text = 0
             End If
             _Effect.ShadowSize = txtShadowSize.Text
-            Dim val As Double = txtShadowSize.Text
             CType(Owner, MainWindow).AddEffects(_Effect, True)
         End If
     End Sub
@@ -272,17 +271,16 @@ Public Class EffectsSettings
         End If
     End Sub
 
-    Private Sub txtHorizontalSpred_TextChanged(sender As Object, e As TextChangedEventArgs) Handles txtHorizontalSpred.TextChanged
+    Private Sub txtShadowSpread_TextChanged(sender As Object, e As TextChangedEventArgs) Handles txtShadowSpread.TextChanged
         If Me.IsLoaded Then
-            If IsNumeric(txtHorizontalSpred.Text) Then
-                If txtHorizontalSpred.Text.Contains(".") Then
-                    txtHorizontalSpred.Text = CInt(txtHorizontalSpred.Text)
+            If IsNumeric(txtShadowSpread.Text) Then
+                If txtShadowSpread.Text.Contains(".") Then
+                    txtShadowSpread.Text = CInt(txtShadowSpread.Text)
                 End If
             Else
-                txtHorizontalSpred.Text = 0
+                txtShadowSpread.Text = 0
             End If
-            _Effect.ShadowSpread = txtHorizontalSpred.Text
-            Dim val As Double = txtHorizontalSpred.Text
+            _Effect.ShadowSpread = txtShadowSpread.Text
             CType(Owner, MainWindow).AddEffects(_Effect, True)
         End If
 
@@ -338,7 +336,7 @@ Public Class EffectsSettings
             ' Val reads the leading number and yields 0 for text that does not start with one, so
             ' "12px" gives 12 and "" gives 0.
             _Effect.ShadowSize = Val(txtShadowSize.Text)
-            _Effect.ShadowSpread = Val(txtHorizontalSpred.Text)
+            _Effect.ShadowSpread = Val(txtShadowSpread.Text)
             CType(Owner, MainWindow).AddEffects(_Effect, True)
         End If
 
@@ -353,7 +351,7 @@ Public Class EffectsSettings
             End If
             GetDirection()
             _Effect.ShadowSize = Val(txtShadowSize.Text)
-            _Effect.ShadowSpread = Val(txtHorizontalSpred.Text)
+            _Effect.ShadowSpread = Val(txtShadowSpread.Text)
             CType(Owner, MainWindow).AddEffects(_Effect, True)
         End If
     End Sub
@@ -367,7 +365,7 @@ Public Class EffectsSettings
             End If
             GetDirection()
             _Effect.ShadowSize = Val(txtShadowSize.Text)
-            _Effect.ShadowSpread = Val(txtHorizontalSpred.Text)
+            _Effect.ShadowSpread = Val(txtShadowSpread.Text)
             CType(Owner, MainWindow).AddEffects(_Effect, True)
         End If
     End Sub
@@ -381,7 +379,7 @@ Public Class EffectsSettings
             End If
             GetDirection()
             _Effect.ShadowSize = Val(txtShadowSize.Text)
-            _Effect.ShadowSpread = Val(txtHorizontalSpred.Text)
+            _Effect.ShadowSpread = Val(txtShadowSpread.Text)
             CType(Owner, MainWindow).AddEffects(_Effect, True)
         End If
     End Sub
@@ -451,7 +449,7 @@ Public Class EffectsSettings
         If Me.IsLoaded Then
             GetDirection()
             _Effect.ShadowSize = Val(txtShadowSize.Text)
-            _Effect.ShadowSpread = Val(txtHorizontalSpred.Text)
+            _Effect.ShadowSpread = Val(txtShadowSpread.Text)
             CType(Owner, MainWindow).AddEffects(_Effect, True)
             If Not tglTop.IsChecked AndAlso Not tglBottom.IsChecked AndAlso Not tglLeft.IsChecked AndAlso Not tglRight.IsChecked Then
                 tglAll.IsChecked = False
@@ -463,7 +461,7 @@ Public Class EffectsSettings
         If Me.IsLoaded Then
             GetDirection()
             _Effect.ShadowSize = Val(txtShadowSize.Text)
-            _Effect.ShadowSpread = Val(txtHorizontalSpred.Text)
+            _Effect.ShadowSpread = Val(txtShadowSpread.Text)
             CType(Owner, MainWindow).AddEffects(_Effect, True)
             If Not tglTop.IsChecked AndAlso Not tglBottom.IsChecked AndAlso Not tglLeft.IsChecked AndAlso Not tglRight.IsChecked Then
                 tglAll.IsChecked = False
@@ -475,7 +473,7 @@ Public Class EffectsSettings
         If Me.IsLoaded Then
             GetDirection()
             _Effect.ShadowSize = Val(txtShadowSize.Text)
-            _Effect.ShadowSpread = Val(txtHorizontalSpred.Text)
+            _Effect.ShadowSpread = Val(txtShadowSpread.Text)
             CType(Owner, MainWindow).AddEffects(_Effect, True)
             If Not tglTop.IsChecked AndAlso Not tglBottom.IsChecked AndAlso Not tglLeft.IsChecked AndAlso Not tglRight.IsChecked Then
                 tglAll.IsChecked = False
@@ -487,7 +485,7 @@ Public Class EffectsSettings
         If Me.IsLoaded Then
             GetDirection()
             _Effect.ShadowSize = Val(txtShadowSize.Text)
-            _Effect.ShadowSpread = Val(txtHorizontalSpred.Text)
+            _Effect.ShadowSpread = Val(txtShadowSpread.Text)
             CType(Owner, MainWindow).AddEffects(_Effect, True)
             If Not tglTop.IsChecked AndAlso Not tglBottom.IsChecked AndAlso Not tglLeft.IsChecked AndAlso Not tglRight.IsChecked Then
                 tglAll.IsChecked = False
@@ -508,7 +506,7 @@ Public Class EffectsSettings
             tglRight.IsChecked = True
             _Effect.EnableShadow = True
             _Effect.ShadowSize = Val(txtShadowSize.Text)
-            _Effect.ShadowSpread = Val(txtHorizontalSpred.Text)
+            _Effect.ShadowSpread = Val(txtShadowSpread.Text)
             CType(Owner, MainWindow).AddEffects(_Effect, True)
         End If
     End Sub
@@ -570,7 +568,7 @@ Public Class EffectsSettings
             chkApplyWatermarkOnBorder.IsChecked = _Effect.ApplyWatermarkOnBorder
             recShadowColor.Fill = New Media.SolidColorBrush(_Effect.ShadowColor)
             txtShadowSize.Text = sz
-            txtHorizontalSpred.Text = spr
+            txtShadowSpread.Text = spr
         End If
     End Sub
 
@@ -640,7 +638,7 @@ Public Class EffectsSettings
     Private Sub SetLanguage()
         grpBorderSettings.Header = General.Phrases("246")
         grpShadow.Header = General.Phrases("247")
-        Button1.Content = General.Phrases("73")
+        btnChangeBorderColor.Content = General.Phrases("73")
         chkApplyWatermarkOnBorder.Content = General.Phrases("257")
         chkAllSize.Content = General.Phrases("252")
         chkTopSide.Content = General.Phrases("253")
@@ -651,7 +649,7 @@ Public Class EffectsSettings
         lblSize.Content = General.Phrases("260")
         lblSpread.Content = General.Phrases("259")
         lblDirection.Content = General.Phrases("261")
-        Button2.Content = General.Phrases("99")
+        btnOK.Content = General.Phrases("99")
         btnChangeShadowColor.Content = General.Phrases("73")
         Me.Title = General.Phrases("278")
 

@@ -50,7 +50,7 @@ Partial Public Class ShapeSettings
         End Get
     End Property
 
-    Private Sub Button1_Click(sender As Object, e As RoutedEventArgs) Handles Button1.Click
+    Private Sub btnSolidColor_Click(sender As Object, e As RoutedEventArgs) Handles btnSolidColor.Click
         If Me.IsLoaded Then
             Dim colorpicker As New System.Windows.Forms.colordialog()
             ' Only R, G and B are copied from the Windows Forms color, so the WPF color is always
@@ -83,7 +83,7 @@ Partial Public Class ShapeSettings
                 recFirstColor.Visibility = Windows.Visibility.Hidden
                 btnFirstColor.Visibility = Windows.Visibility.Hidden
                 btnSecondColor.Visibility = Windows.Visibility.Hidden
-                Button1.Visibility = Windows.Visibility.Visible
+                btnSolidColor.Visibility = Windows.Visibility.Visible
                 recSolidColor.Visibility = Windows.Visibility.Visible
             ElseIf rbGradient.IsChecked Then
                 pnlGradient.Visibility = Windows.Visibility.Visible
@@ -91,7 +91,7 @@ Partial Public Class ShapeSettings
                 recFirstColor.Visibility = Windows.Visibility.Visible
                 btnFirstColor.Visibility = Windows.Visibility.Visible
                 btnSecondColor.Visibility = Windows.Visibility.Visible
-                Button1.Visibility = Windows.Visibility.Hidden
+                btnSolidColor.Visibility = Windows.Visibility.Hidden
                 recSolidColor.Visibility = Windows.Visibility.Hidden
             End If
         End If
@@ -131,21 +131,21 @@ Partial Public Class ShapeSettings
         End If
     End Sub
 
-    Private Sub Button2_Click(sender As Object, e As RoutedEventArgs) Handles Button2.Click
+    Private Sub btnSwapColors_Click(sender As Object, e As RoutedEventArgs) Handles btnSwapColors.Click
         If Me.IsLoaded Then
-            Dim b As System.Windows.Media.Brush = recFirstColor.Fill
-            Dim d As System.Windows.Media.Brush = recsecondColor.Fill
+            Dim firstBrush As System.Windows.Media.Brush = recFirstColor.Fill
+            Dim secondBrush As System.Windows.Media.Brush = recsecondColor.Fill
             ' The first Tag is saved before it is overwritten, so the two swatches trade both
             ' brush and color.
-            Dim ca As Color = recFirstColor.Tag
-            recFirstColor.Fill = d
+            Dim firstColor As Color = recFirstColor.Tag
+            recFirstColor.Fill = secondBrush
             recFirstColor.Tag = recsecondColor.Tag
             ' The color is read from the brush itself, so the second swatch's Fill must be a
             ' SolidColorBrush.
-            _Shape.FirstColor = CType(d, System.Windows.Media.SolidColorBrush).Color
-            recsecondColor.Fill = b
-            recsecondColor.Tag = ca
-            _Shape.SecondColor = ca
+            _Shape.FirstColor = CType(secondBrush, System.Windows.Media.SolidColorBrush).Color
+            recsecondColor.Fill = firstBrush
+            recsecondColor.Tag = firstColor
+            _Shape.SecondColor = firstColor
             GenerateGradients()
             ReflectWaterMark()
         End If
@@ -200,7 +200,7 @@ Partial Public Class ShapeSettings
     ''' One handler serves all five gradient swatches and maps by control Name; a renamed swatch
     ''' still gets highlighted but leaves GradientType unchanged.
     ''' </summary>
-    Private Sub recVertical_MouseDown(sender As Object, e As System.Windows.Input.MouseButtonEventArgs) Handles recDiagonalLeft.MouseDown, recDiagonalRight.MouseDown, recHorizontal.MouseDown, recRadial.MouseDown, recVertical.MouseDown
+    Private Sub recGradient_MouseDown(sender As Object, e As System.Windows.Input.MouseButtonEventArgs) Handles recDiagonalLeft.MouseDown, recDiagonalRight.MouseDown, recHorizontal.MouseDown, recRadial.MouseDown, recVertical.MouseDown
         If Me.IsLoaded Then
             DeselectAllGradients()
             Dim currentRectangle As Rectangle = sender
@@ -271,7 +271,7 @@ Partial Public Class ShapeSettings
             If selIndex <> -1 Then
                 ' This only sets the spinner; its ValueChanged handler stores the rotation and
                 ' refreshes. Each item's Tag must be integer text.
-                nudRotataion.Value = CInt(cmbPresetRotation.Items(selIndex).Tag.ToString())
+                nudRotation.Value = CInt(cmbPresetRotation.Items(selIndex).Tag.ToString())
             End If
         End If
     End Sub
@@ -312,13 +312,13 @@ Partial Public Class ShapeSettings
         End If
     End Sub
 
-    Private Sub nudRotataion_ValueChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of Object)) Handles nudRotataion.ValueChanged
+    Private Sub nudRotation_ValueChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of Object)) Handles nudRotation.ValueChanged
         If Me.IsLoaded Then
             ' An emptied spinner is reset to 0, which raises ValueChanged again with that value.
-            If String.IsNullOrEmpty(nudRotataion.Text.Trim()) Then
-                nudRotataion.Value = 0
+            If String.IsNullOrEmpty(nudRotation.Text.Trim()) Then
+                nudRotation.Value = 0
             End If
-            _Shape.Rotation = nudRotataion.Value
+            _Shape.Rotation = nudRotation.Value
             ReflectWaterMark()
         End If
     End Sub
@@ -378,7 +378,7 @@ Partial Public Class ShapeSettings
             recFirstColor.Tag = _Shape.FirstColor
             recsecondColor.Fill = New System.Windows.Media.SolidColorBrush(_Shape.SecondColor)
             recsecondColor.Tag = _Shape.SecondColor
-            nudRotataion.Value = _Shape.Rotation
+            nudRotation.Value = _Shape.Rotation
 
             txtTop.Text = _Shape.CustomPositionTop
             txtLeft.Text = _Shape.CustomPositionLeft
@@ -491,7 +491,7 @@ Partial Public Class ShapeSettings
     ''' One handler serves all nine preset buttons; each Tag must be integer text that maps to a
     ''' WatermarkPosition value.
     ''' </summary>
-    Private Sub rbPresetPositionBR_Checked(sender As Object, e As RoutedEventArgs) Handles rbPresetPositionBC.Checked, rbPresetPositionBL.Checked, rbPresetPositionBR.Checked, rbPresetPositionML.Checked, rbPresetPositionMC.Checked, rbPresetPositionMR.Checked, rbPresetPositionTC.Checked, rbPresetPositionTL.Checked, rbPresetPositionTR.Checked
+    Private Sub rbPresetPositionCell_Checked(sender As Object, e As RoutedEventArgs) Handles rbPresetPositionBC.Checked, rbPresetPositionBL.Checked, rbPresetPositionBR.Checked, rbPresetPositionML.Checked, rbPresetPositionMC.Checked, rbPresetPositionMR.Checked, rbPresetPositionTC.Checked, rbPresetPositionTL.Checked, rbPresetPositionTR.Checked
         If Me.IsLoaded Then
             Dim rbSender As RadioButton = CType(sender, RadioButton)
             If rbSender.IsChecked And rbPresetPosition.IsChecked Then
@@ -618,7 +618,7 @@ Partial Public Class ShapeSettings
         rbGradient.Content = General.Phrases("241")
         btnFirstColor.Content = General.Phrases("242")
         btnSecondColor.Content = General.Phrases("243")
-        Button2.Content = General.Phrases("244")
+        btnSwapColors.Content = General.Phrases("244")
         Title = General.Phrases("277")
 
         Me.gbOptions.Header = General.Phrases("76")
@@ -639,7 +639,7 @@ Partial Public Class ShapeSettings
         lblLeft.Content = General.Phrases("94")
         lblTop.Content = General.Phrases("95")
         btnOK.Content = General.Phrases("99")
-        Button1.Content = General.Phrases("73")
+        btnSolidColor.Content = General.Phrases("73")
 
 
     End Sub

@@ -399,12 +399,12 @@ Partial Public Class WatermarkSettingsWindow
         End If
 
         'Transparency
-        sldTransparency.Value = CDbl(_WMark.Transparency)
+        sldTransparency.Value = _WMark.Transparency
         ' Shown with a percent sign, e.g. 40 becomes "40%".
-        lblTransparency.Content = CStr(_WMark.Transparency & "%")
+        lblTransparency.Content = _WMark.Transparency & "%"
 
         'Rotation
-        nudRotataion.Value = _WMark.Rotation
+        nudRotation.Value = _WMark.Rotation
 
         ' Read before the tiling boxes are set: their handlers may check a preset cell, whose
         ' handler overwrites Position.
