@@ -24,7 +24,7 @@ Partial Class frmAddFiles
     Friend WithEvents btnBrowse As System.Windows.Forms.Button
     Friend WithEvents ImagePath As System.Windows.Forms.ColumnHeader
     Friend WithEvents btnStart As System.Windows.Forms.Button
-    Friend WithEvents Button1 As System.Windows.Forms.Button
+    Friend WithEvents btnCancel As System.Windows.Forms.Button
     Friend WithEvents ImageList1 As System.Windows.Forms.ImageList
     Friend WithEvents OpenFileDialog1 As System.Windows.Forms.OpenFileDialog
     Friend WithEvents btnRemoveAll As System.Windows.Forms.Button
@@ -43,7 +43,7 @@ Partial Class frmAddFiles
         Me.ImagePath = New System.Windows.Forms.ColumnHeader
         Me.ImageList1 = New System.Windows.Forms.ImageList(Me.components)
         Me.Label2 = New System.Windows.Forms.Label
-        Me.Button1 = New System.Windows.Forms.Button
+        Me.btnCancel = New System.Windows.Forms.Button
         Me.OpenFileDialog1 = New System.Windows.Forms.OpenFileDialog
         Me.btnRemoveAll = New System.Windows.Forms.Button
         Me.SuspendLayout()
@@ -126,12 +126,12 @@ Partial Class frmAddFiles
         Me.Label2.TabIndex = 8
         Me.Label2.Text = "You can add upto 50 images in the Lite version."
         '
-        'Button1
+        'btnCancel
         '
-        Me.Button1.Location = New System.Drawing.Point(104, 384)
-        Me.Button1.Name = "Button1"
-        Me.Button1.TabIndex = 9
-        Me.Button1.Text = "&Cancel"
+        Me.btnCancel.Location = New System.Drawing.Point(104, 384)
+        Me.btnCancel.Name = "btnCancel"
+        Me.btnCancel.TabIndex = 9
+        Me.btnCancel.Text = "&Cancel"
         '
         'OpenFileDialog1
         '
@@ -151,7 +151,7 @@ Partial Class frmAddFiles
         Me.AutoScaleBaseSize = New System.Drawing.Size(5, 13)
         Me.ClientSize = New System.Drawing.Size(594, 418)
         Me.Controls.Add(Me.btnRemoveAll)
-        Me.Controls.Add(Me.Button1)
+        Me.Controls.Add(Me.btnCancel)
         Me.Controls.Add(Me.Label2)
         Me.Controls.Add(Me.lvImages)
         Me.Controls.Add(Me.btnStart)

@@ -23,7 +23,7 @@ Public Class frmAddFiles
 "SendMessageA" (ByVal hwnd As IntPtr, ByVal wMsg As IntPtr, ByVal _
 wParam As IntPtr, ByVal lParam As Object) As IntPtr
 
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnAdd.Click
+    Private Sub btnAdd_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnAdd.Click
         If lvImages.Items.Count >= 50 Then
             MsgBox("You can process only 50 images at a time with uMark Lite", vbInformation)
             Exit Sub
@@ -50,7 +50,7 @@ wParam As IntPtr, ByVal lParam As Object) As IntPtr
 
     End Sub
 
-    Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnBrowse.Click
+    Private Sub btnBrowse_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnBrowse.Click
         FolderBrowserDialog1.ShowDialog(Me)
 
         If FolderBrowserDialog1.SelectedPath = "" Then
@@ -60,7 +60,7 @@ wParam As IntPtr, ByVal lParam As Object) As IntPtr
         End If
     End Sub
 
-    Private Sub Button1_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
+    Private Sub btnCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCancel.Click
         Me.Close()
     End Sub
 

@@ -352,7 +352,7 @@ Public Class frmMain
     ''' <summary>
     ''' Opens the professional edition page in the default browser.
     ''' </summary>
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnUMarkPro.Click
+    Private Sub btnUMarkPro_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnUMarkPro.Click
         Process.Start("http://www.vendor.example/umark/DownloadUmark.aspx?o=Lite")
     End Sub
 End Class
