@@ -542,7 +542,7 @@ Module General
                 Query = "/app1/ifd/exif/subifd:{uint=" & ExifTagID & "}"
             End If
             Try
-                Dim result As Object = CType(data.GetQuery(Query), Object)
+                Dim result As Object = data.GetQuery(Query)
                 If result Is Nothing Then result = data.GetQuery("/app1/ifd/exif:{uint=" & ExifTagID & "}")
                 ' A 64-bit result is read as one packed rational, signed (SRATIONAL) when it is an
                 ' Int64 and unsigned when a ULong. BitConverter.GetBytes puts the
@@ -661,8 +661,8 @@ Module General
                 Else
                     Dim v As Double
                     ' A zero denominator is shown as "0.0" instead of dividing by zero.
-                    If CType(denominator, UInt64) <> 0 Then
-                        v = CType(numerator, UInt64) / CType(denominator, UInt64)
+                    If denominator <> 0 Then
+                        v = numerator / denominator
                     Else
                         v = 0
                     End If
@@ -1208,7 +1208,7 @@ Module General
                 ' fetched with the relative name, while the stored location prefixes the parent
                 ' path to give the full query.
                 For Each metadataQuery As String In metaData
-                    Dim metadataquerywr As String = (CStr(query & metadataQuery))
+                    Dim metadataquerywr As String = query & metadataQuery
                     Dim value As Object = metaData.GetQuery(metadataQuery)
 
                     Dim TempMD As New RawMetadataItem
