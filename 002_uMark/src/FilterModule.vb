@@ -5,7 +5,6 @@ Module FilterModule
       ' Corner radius is 2.5% of width, at least 10. For example, 1000 px gives 25, and 300 px
       ' gives 7.5, which rounds to 8 and is raised to 10.
       Dim widthR = Math.Max(Convert.ToInt32(bmp.Width * 2.5 / 100), 10)
-      Dim padding = Math.Max(bmp.Width * 1 \ 100, 10)
       Select Case Main.SelectedFilter
          Case Filter.Paris
             bmp = FilterEffects.Effects.Grayscale(bmp)

@@ -513,14 +513,12 @@ Module General
     Public Function GetEXIFValue(ByVal ExifTagID As String, ByVal ImageName As String,
                                  Optional ByVal DateFormat As String = "") As String
 
-        Dim Str As String = ""
-
         Try
             ' Only .jpg and .jpeg are read, compared case-insensitively after trimming. Any other
             ' extension returns "" without opening the file.
             Select Case Path.GetExtension(ImageName).Trim.ToLower
                 Case ".jpg", ".jpeg"
-                Case Else : Return Str
+                Case Else : Return ""
             End Select
 
             ' The file is closed when the Using block is left, by a Return or a throw alike.
@@ -640,7 +638,6 @@ Module General
 
             Dim Value As String = ""
             Dim i As Integer = 0
-            Dim encoding As New UTF8Encoding
             ' Each value is 8 bytes: a 4-byte numerator followed by a 4-byte denominator. A length
             ' that is not a multiple of 8 makes the read at i + 4 throw, and the whole result
             ' becomes "".
@@ -648,7 +645,6 @@ Module General
                 Dim numerator As UInteger = BitConverter.ToUInt32(Fraction, i)
                 Dim numeratorS As Integer = BitConverter.ToInt32(Fraction, i)
                 Dim denominator As UInteger = BitConverter.ToUInt32(Fraction, i + 4)
-                Dim denominatorS As Integer = BitConverter.ToInt32(Fraction, i + 4)
                 If Signed AndAlso numeratorS < 0 Then
                     Value = String.Concat(Value, "-")
                     numerator = CUInt(-CLng(numeratorS))
