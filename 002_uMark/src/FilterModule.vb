@@ -4,7 +4,7 @@ Module FilterModule
    Function ApplyFilter(bmp As Bitmap) As Bitmap
       ' Corner radius is 2.5% of width, at least 10. For example, 1000 px gives 25, and 300 px
       ' gives 7.5, which rounds to 8 and is raised to 10.
-      Dim widthR = Math.Max(Convert.ToInt32(bmp.Width * 2.5 / 100), 10)
+      Dim cornerRadius = Math.Max(Convert.ToInt32(bmp.Width * 2.5 / 100), 10)
       Select Case Main.SelectedFilter
          Case Filter.Paris
             bmp = FilterEffects.Effects.Grayscale(bmp)
@@ -47,7 +47,7 @@ Module FilterModule
                .InBlue = New AForge.IntRange(0, 143)}.Apply(bmp)
             Return bmp
          Case Filter.Rounded
-            bmp = FilterEffects.Effects.RoundCorners(bmp, widthR, Color.Transparent)
+            bmp = FilterEffects.Effects.RoundCorners(bmp, cornerRadius, Color.Transparent)
             Return bmp
          Case Filter.Earth
             bmp = New AForge.Imaging.Filters.LevelsLinear With {

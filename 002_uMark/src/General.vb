@@ -758,8 +758,8 @@ Module General
 
         ' ExifTags must already be filled by InitializeExifTags. An ID that is not in the table
         ' throws KeyNotFoundException, and nothing here catches it.
-        Dim lc As String = ExifTags.Item(ExifTagID)
-        Select Case lc
+        Dim tagName As String = ExifTags.Item(ExifTagID)
+        Select Case tagName
             Case "LightSource"
                 ' Each branch but ApertureValue uses CInt. A non-numeric code, such as a
                 ' space-separated array string from GetEXIFValue, throws InvalidCastException. A
@@ -1204,11 +1204,11 @@ Module General
                 ' fetched with the relative name, while the stored location prefixes the parent
                 ' path to give the full query.
                 For Each metadataQuery As String In metaData
-                    Dim metadataquerywr As String = query & metadataQuery
+                    Dim fullQuery As String = query & metadataQuery
                     Dim value As Object = metaData.GetQuery(metadataQuery)
 
                     Dim TempMD As New RawMetadataItem
-                    TempMD.location = metadataquerywr
+                    TempMD.location = fullQuery
                     TempMD.value = value
                     ' Type is passed down unchanged, so every nested item carries the caller's
                     ' value.
@@ -1224,7 +1224,7 @@ Module General
                             ' A failure inside one nested block is swallowed here so its siblings
                             ' are still captured. An error at the current level ends the loop for
                             ' the rest of that level.
-                            CaptureMetadata(metadataValue, metadataquerywr, Type)
+                            CaptureMetadata(metadataValue, fullQuery, Type)
                         Catch ex As Exception
 
                         End Try
