@@ -285,7 +285,7 @@ Partial Public Class MainWindow
                 qrControl.DarkBrush = Brushes.Black
 
                 Dim WaterMarkWidth As Integer
-                If w.ResizeFormat = ResizeType.Precentage Then
+                If w.ResizeFormat = ResizeType.Percentage Then
                     If w.ResizeByWidth Then
                         ' Percentage sizes are fractions, not 0..100: ResizeWidth 0.2 on a
                         ' 1000-pixel image gives 200. The Double result is rounded into an
@@ -548,7 +548,7 @@ Partial Public Class MainWindow
                             SaveLastWatermark = True
                             If wOrg.Height > 0 And wOrg.Width > 0 Then
                                 wOrg.ResizeImage = True
-                                wOrg.ResizeFormat = ResizeType.Precentage
+                                wOrg.ResizeFormat = ResizeType.Percentage
                                 ' Resizing an image keeps the aspect ratio of originalWidth x
                                 ' originalHeight. For example, with an original of 400x200,
                                 ' dragging to width 300 with ResizeByWidth gives a height of 150.

@@ -4,11 +4,7 @@
 ''' </summary>
 Public Class OutputOptions
 
-    ''' <summary>
-    ''' Precentage and Percentage are one value under two spellings.
-    ''' </summary>
     Public Enum ResizeType
-        Precentage = 0
         Percentage = 0
         Absolute = 1
         LongestSide = 2

@@ -191,7 +191,7 @@ Partial Public Class OutputOptionsWindow
                 OutputFormat.ResizeFormat = OutputOptions.ResizeType.LongestSide
                 OutputFormat.LongestSideSize = txtLongSize.Text
             Else
-                OutputFormat.ResizeFormat = OutputOptions.ResizeType.Precentage
+                OutputFormat.ResizeFormat = OutputOptions.ResizeType.Percentage
                 If String.IsNullOrEmpty(txtResizePercentW.Text) Then
                     OutputFormat.ResizeWidth = Nothing
                 Else : OutputFormat.ResizeWidth = txtResizePercentW.Text

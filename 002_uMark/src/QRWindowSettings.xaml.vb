@@ -78,7 +78,7 @@ Public Class QRWindowSettings
         ' Selecting the combo item runs its handler, which rewrites ResizeWidth from the text box's
         ' previous value; the loaded size is put back.
         Dim LoadedResizeWidth As Double = _QRMark.ResizeWidth
-        If _QRMark.ResizeFormat = ResizeType.Precentage Then
+        If _QRMark.ResizeFormat = ResizeType.Percentage Then
             cmbResizeWidthType.SelectedIndex = 1
         Else
             cmbResizeWidthType.SelectedIndex = 0
@@ -93,7 +93,7 @@ Public Class QRWindowSettings
             cmbQRBackground.SelectedIndex = 0
         End If
 
-        If _QRMark.ResizeFormat = ResizeType.Precentage Then
+        If _QRMark.ResizeFormat = ResizeType.Percentage Then
             ' Percent sizes are stored as fractions, so 0.25 is shown as 25.
             txtWidth.Text = (_QRMark.ResizeWidth * 100)
         Else
@@ -317,7 +317,7 @@ Public Class QRWindowSettings
             If cmbResizeWidthType.SelectedIndex = 1 Then
                 ' Percent is stored as a fraction, so 25 in the box becomes 0.25.
                 _QRMark.ResizeWidth = Convert.ToDouble(txtWidth.Text.Trim) / 100
-                _QRMark.ResizeFormat = ResizeType.Precentage
+                _QRMark.ResizeFormat = ResizeType.Percentage
             Else
                 _QRMark.Width = Convert.ToDouble(txtWidth.Text.Trim)
                 _QRMark.ResizeFormat = ResizeType.Absolute
@@ -331,7 +331,7 @@ Public Class QRWindowSettings
         If Me.IsLoaded Then
 
             If cmbResizeWidthType.SelectedIndex = 1 Then
-                _QRMark.ResizeFormat = ResizeType.Precentage
+                _QRMark.ResizeFormat = ResizeType.Percentage
                 ' Switching to percent reinterprets the number already in the box. Switching to
                 ' pixels keeps the Width last written from it.
                 _QRMark.ResizeWidth = Convert.ToDouble(txtWidth.Text.Trim) / 100

@@ -39,11 +39,7 @@ Public Enum WatermarkFill
     Radial = 4
 End Enum
 
-''' <summary>
-''' Precentage and Percentage are one value under two spellings.
-''' </summary>
 Public Enum ResizeType
-    Precentage = 0
     Percentage = 0
     Absolute = 1
 End Enum

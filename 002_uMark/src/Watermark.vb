@@ -129,7 +129,7 @@ Public Class Watermark
         ElseIf t = WatermarkType.QRCode Then
             ResizeWidth = 0.2
             ResizeByWidth = True
-            ResizeFormat = ResizeType.Precentage
+            ResizeFormat = ResizeType.Percentage
             ' QRCode starts with an empty Text, while the other types leave Text as Nothing.
             Text = ""
             ' Overrides the black ShadowColor set above; moving this before the shared defaults
