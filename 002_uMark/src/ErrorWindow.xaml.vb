@@ -2,20 +2,20 @@ Imports System.Windows.Controls
 
 Public Class ErrorWindow
    Private Sub btnCopyToClipBoard_Click(sender As Object, e As Windows.RoutedEventArgs) Handles btnCopyToClipBoard.Click
-      My.Computer.Clipboard.SetText(txtErrorMesage.Text)
+      My.Computer.Clipboard.SetText(txtErrorMessage.Text)
       MsgBox(General.Phrases.Item("230"))
    End Sub
 
-   Private Sub btnSendErrormesage_Click(sender As Object, e As Windows.RoutedEventArgs) Handles btnSendErrormesage.Click
+   Private Sub btnSendErrorMessage_Click(sender As Object, e As Windows.RoutedEventArgs) Handles btnSendErrorMessage.Click
       ' UploadValues blocks until the server replies, so the button stays disabled to stop
       ' repeated sends.
-      btnSendErrormesage.IsEnabled = False
+      btnSendErrorMessage.IsEnabled = False
       Me.Cursor = Windows.Input.Cursors.Wait
       ' An empty address is still sent, as an empty value.
       Dim sender_email As String = txtEmail.Text.Trim.ToLower
       Using ws As Net.WebClient = New Net.WebClient()
          Try
-            Dim err_text As String = txtErrorMesage.Text
+            Dim err_text As String = txtErrorMessage.Text
             Dim s As System.Collections.Specialized.NameValueCollection = New Specialized.NameValueCollection()
             s.Add("err", err_text)
             s.Add("email", sender_email)
@@ -36,7 +36,7 @@ Public Class ErrorWindow
          Finally
             ' Runs on every path, including after Close, so the button and cursor are always
             ' restored.
-            btnSendErrormesage.IsEnabled = True
+            btnSendErrorMessage.IsEnabled = True
             Me.Cursor = Windows.Input.Cursors.Arrow
          End Try
       End Using

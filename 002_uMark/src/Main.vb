@@ -157,7 +157,7 @@ Partial Module Main
     Private Sub ShowErrorWindow(ByVal ErrorText As String)
         If System.Windows.Application.Current IsNot Nothing AndAlso System.Windows.Application.Current.Dispatcher.CheckAccess Then
             Dim ErrWindow As New ErrorWindow
-            ErrWindow.txtErrorMesage.Text = ErrorText
+            ErrWindow.txtErrorMessage.Text = ErrorText
             ErrWindow.ShowDialog()
         End If
     End Sub
