@@ -15,9 +15,8 @@ Public Class ErrorWindow
       Dim sender_email As String = txtEmail.Text.Trim.ToLower
       Using ws As Net.WebClient = New Net.WebClient()
          Try
-            Dim err_text As String = txtErrorMessage.Text
             Dim s As System.Collections.Specialized.NameValueCollection = New Specialized.NameValueCollection()
-            s.Add("err", err_text)
+            s.Add("err", txtErrorMessage.Text)
             s.Add("email", sender_email)
             s.Add("p", "2")
             Dim data As Byte() = ws.UploadValues(ServiceAddress & "PostError.ashx", "POST", s)
