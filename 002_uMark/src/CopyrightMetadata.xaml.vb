@@ -103,8 +103,7 @@ Public Class CopyrightMetadata
 #Region "Translations"
 
     Private Sub SetLanguage()
-        ' Title is a String, while Content accepts any object.
-        Me.Title = CStr(General.Phrases("337"))
+        Me.Title = General.Phrases("337")
         lblCopyRight.Content = General.Phrases("337")
         lblCopyrightStatus.Content = General.Phrases("338")
         lblRightsUsageTerms.Content = General.Phrases("339")
