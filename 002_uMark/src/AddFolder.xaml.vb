@@ -15,12 +15,12 @@ Public Class AddFolder
             Me.btnSelectFolder.Content = General.Phrases.Item("103")
             Me.chkIncludeSubDirectories.Content = General.Phrases.Item("136")
             Me.gbExtensions.Header = General.Phrases.Item("137")
-            Me.Label1.Content = General.Phrases.Item("138")
+            Me.lblExtensions.Content = General.Phrases.Item("138")
             Me.lblAdd.Content = General.Phrases.Item("139")
         End If
     End Sub
 
-    Private Sub Button4_Click(sender As Object, e As RoutedEventArgs) Handles Button4.Click
+    Private Sub btnAdd_Click(sender As Object, e As RoutedEventArgs) Handles btnAdd.Click
         ' An empty path keeps the dialog open, but a typed path is not checked for existence here.
         If String.IsNullOrEmpty(txtDirectory.Text) Then
             MsgBox(General.Phrases.Item("140"))
