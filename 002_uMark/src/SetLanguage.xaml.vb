@@ -9,7 +9,7 @@ Imports System.Xml
 
 Public Class SetLanguage
 
-  Private Sub Hyperlink1_Click(sender As Object, e As RoutedEventArgs) Handles Hyperlink1.Click
+  Private Sub lnkDownloadMore_Click(sender As Object, e As RoutedEventArgs) Handles lnkDownloadMore.Click
     gbLanguages.Visibility = Windows.Visibility.Visible
     Dim li As New ListBoxItem
     li.Content = Phrases("181")
@@ -43,7 +43,7 @@ Public Class SetLanguage
     End Try
   End Sub
 
-  Private Sub Button1_Click(sender As Object, e As RoutedEventArgs) Handles Button1.Click
+  Private Sub btnOK_Click(sender As Object, e As RoutedEventArgs) Handles btnOK.Click
     ' Eventuell Sprache ändern
     If cmbLanguage.SelectedItem IsNot Nothing AndAlso CType(cmbLanguage.SelectedItem, ComboBoxItem).Tag <> Lang Then
       Lang = CType(cmbLanguage.SelectedItem, ComboBoxItem).Tag
@@ -59,9 +59,9 @@ Public Class SetLanguage
     If Lang = "en" Then Return
     Title = Phrases("50")
     lblSelect.Content = Phrases("50")
-    Button1.Content = Phrases("99")
-    Hyperlink1.Inlines.Clear()
-    Hyperlink1.Inlines.Add(Phrases("178"))
+    btnOK.Content = Phrases("99")
+    lnkDownloadMore.Inlines.Clear()
+    lnkDownloadMore.Inlines.Add(Phrases("178"))
     gbLanguages.Header = Phrases("179")
     btnDownload.Content = Phrases("180")
   End Sub
