@@ -38,17 +38,17 @@ Public Class ImportSettings
         If ImportType = 1 Then
             txtNote.Text = Phrases("299")
             lblImport.Content = Phrases("314")
-            BUttonIcon.Source = New BitmapImage(New Uri("/uMark;component/Images/import_icon.png", UriKind.Relative))
+            ButtonIcon.Source = New BitmapImage(New Uri("/uMark;component/Images/import_icon.png", UriKind.Relative))
             Me.Title = Phrases("299")
         ElseIf ImportType = 2 Then
             lblImport.Content = Phrases("301")
             txtNote.Text = Phrases("300")
-            BUttonIcon.Source = New BitmapImage(New Uri("/uMark;component/Images/export.png", UriKind.Relative))
+            ButtonIcon.Source = New BitmapImage(New Uri("/uMark;component/Images/export.png", UriKind.Relative))
             Me.Title = Phrases("301")
         Else
             txtNote.Text = Phrases("168")
             lblImport.Content = Phrases("169")
-            BUttonIcon.Source = New BitmapImage(New Uri("/uMark;component/Images/import_icon.png", UriKind.Relative))
+            ButtonIcon.Source = New BitmapImage(New Uri("/uMark;component/Images/import_icon.png", UriKind.Relative))
             Me.Title = Phrases("169")
         End If
 
@@ -68,7 +68,7 @@ Public Class ImportSettings
     ''' <summary>
     ''' Closes with True whatever txtDirectory holds.
     ''' </summary>
-    Private Sub Button1_Click(sender As Object, e As RoutedEventArgs) Handles Button1.Click
+    Private Sub btnImport_Click(sender As Object, e As RoutedEventArgs) Handles btnImport.Click
         Me.DialogResult = True
         Me.Close()
     End Sub
