@@ -82,7 +82,7 @@ namespace Exift
         /// TIFF, and a TIFF's XMP and IPTC blocks (XMP is copied on its own).</summary>
         private static readonly HashSet<ushort> NotCopied = new HashSet<ushort>
         {
-            0x0100, 0x0101, 0x0102, 0x0103, 0x0106, 0x0111, 0x0115, 0x0116, 0x0117, 0x011C,
+            0x0100, 0x0101, 0x0102, 0x0103, 0x0106, StripOffsetsTag, 0x0115, 0x0116, StripByteCountsTag, 0x011C,
             0x013D, 0x0140, 0x0142, 0x0143, 0x0144, 0x0145, 0x0152, 0x0153, 0x0201, 0x0202,
             XmpEntryTag, IptcEntryTag,
         };
