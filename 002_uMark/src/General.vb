@@ -513,14 +513,12 @@ Module General
     Public Function GetEXIFValue(ByVal ExifTagID As String, ByVal ImageName As String,
                                  Optional ByVal DateFormat As String = "") As String
 
-        Dim Str As String = ""
-
         Try
             ' Only .jpg and .jpeg are read, compared case-insensitively after trimming. Any other
             ' extension returns "" without opening the file.
             Select Case Path.GetExtension(ImageName).Trim.ToLower
                 Case ".jpg", ".jpeg"
-                Case Else : Return Str
+                Case Else : Return ""
             End Select
 
             ' The file is closed when the Using block is left, by a Return or a throw alike.
@@ -542,7 +540,7 @@ Module General
                 Query = "/app1/ifd/exif/subifd:{uint=" & ExifTagID & "}"
             End If
             Try
-                Dim result As Object = CType(data.GetQuery(Query), Object)
+                Dim result As Object = data.GetQuery(Query)
                 If result Is Nothing Then result = data.GetQuery("/app1/ifd/exif:{uint=" & ExifTagID & "}")
                 ' A 64-bit result is read as one packed rational, signed (SRATIONAL) when it is an
                 ' Int64 and unsigned when a ULong. BitConverter.GetBytes puts the
@@ -640,7 +638,6 @@ Module General
 
             Dim Value As String = ""
             Dim i As Integer = 0
-            Dim encoding As New UTF8Encoding
             ' Each value is 8 bytes: a 4-byte numerator followed by a 4-byte denominator. A length
             ' that is not a multiple of 8 makes the read at i + 4 throw, and the whole result
             ' becomes "".
@@ -648,7 +645,6 @@ Module General
                 Dim numerator As UInteger = BitConverter.ToUInt32(Fraction, i)
                 Dim numeratorS As Integer = BitConverter.ToInt32(Fraction, i)
                 Dim denominator As UInteger = BitConverter.ToUInt32(Fraction, i + 4)
-                Dim denominatorS As Integer = BitConverter.ToInt32(Fraction, i + 4)
                 If Signed AndAlso numeratorS < 0 Then
                     Value = String.Concat(Value, "-")
                     numerator = CUInt(-CLng(numeratorS))
@@ -661,8 +657,8 @@ Module General
                 Else
                     Dim v As Double
                     ' A zero denominator is shown as "0.0" instead of dividing by zero.
-                    If CType(denominator, UInt64) <> 0 Then
-                        v = CType(numerator, UInt64) / CType(denominator, UInt64)
+                    If denominator <> 0 Then
+                        v = numerator / denominator
                     Else
                         v = 0
                     End If
@@ -762,8 +758,8 @@ Module General
 
         ' ExifTags must already be filled by InitializeExifTags. An ID that is not in the table
         ' throws KeyNotFoundException, and nothing here catches it.
-        Dim lc As String = ExifTags.Item(ExifTagID)
-        Select Case lc
+        Dim tagName As String = ExifTags.Item(ExifTagID)
+        Select Case tagName
             Case "LightSource"
                 ' Each branch but ApertureValue uses CInt. A non-numeric code, such as a
                 ' space-separated array string from GetEXIFValue, throws InvalidCastException. A
@@ -1208,11 +1204,11 @@ Module General
                 ' fetched with the relative name, while the stored location prefixes the parent
                 ' path to give the full query.
                 For Each metadataQuery As String In metaData
-                    Dim metadataquerywr As String = (CStr(query & metadataQuery))
+                    Dim fullQuery As String = query & metadataQuery
                     Dim value As Object = metaData.GetQuery(metadataQuery)
 
                     Dim TempMD As New RawMetadataItem
-                    TempMD.location = metadataquerywr
+                    TempMD.location = fullQuery
                     TempMD.value = value
                     ' Type is passed down unchanged, so every nested item carries the caller's
                     ' value.
@@ -1228,7 +1224,7 @@ Module General
                             ' A failure inside one nested block is swallowed here so its siblings
                             ' are still captured. An error at the current level ends the loop for
                             ' the rest of that level.
-                            CaptureMetadata(metadataValue, metadataquerywr, Type)
+                            CaptureMetadata(metadataValue, fullQuery, Type)
                         Catch ex As Exception
 
                         End Try
