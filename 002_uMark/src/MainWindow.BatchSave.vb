@@ -533,12 +533,12 @@ Partial Public Class MainWindow
                 Try
                     PlayPauseMode = "P"
                     lblPause.Content = Phrases("370")
-                    Dim Process As Uri = New Uri("/uMark;component/Images/uMark16.png", UriKind.Relative)
+                    Dim pendingIcon As Uri = New Uri("/uMark;component/Images/uMark16.png", UriKind.Relative)
                     For p As Integer = 0 To lstImages.Items.Count - 1
                         Dim itm As ListBoxItem = DirectCast(lstImages.Items(p), ListBoxItem)
                         Dim ChildStack As StackPanel = DirectCast(itm.Content, StackPanel)
                         Dim statusIcon As Image = DirectCast(ChildStack.Children(1), Image)
-                        statusIcon.Source = New BitmapImage(Process)
+                        statusIcon.Source = New BitmapImage(pendingIcon)
                     Next
 
                     DisableControls()
@@ -586,7 +586,7 @@ Partial Public Class MainWindow
     Private Sub SetOutputDirectory(ByVal SourcePath As String, ByVal Outputpath As String)
 
         ' An exact string match, so the same folder spelled differently is not matched.
-        Dim matchingItems = InputImageList.FindAll(Function(GG) GG.ImageDirectory = SourcePath)
+        Dim matchingItems = InputImageList.FindAll(Function(item) item.ImageDirectory = SourcePath)
         For Each element As InputImage In matchingItems
             element.OutputDirectory = Outputpath
         Next
@@ -627,8 +627,8 @@ Partial Public Class MainWindow
     ''' True when any image's folder is an ancestor of SourcePath.
     ''' </summary>
     Public Function HasParent(ByVal SourcePath As String, ByVal DistinctFolder As System.Collections.Generic.IEnumerable(Of InputImage)) As Boolean
-        For Each VV As InputImage In DistinctFolder
-            If IsSubfolder(VV.ImageDirectory, SourcePath) Then
+        For Each item As InputImage In DistinctFolder
+            If IsSubfolder(item.ImageDirectory, SourcePath) Then
                 Return True
             End If
         Next
